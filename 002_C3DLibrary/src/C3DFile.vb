@@ -59,7 +59,7 @@ Public Class C3DFile
             file.WriteByte(Convert.ToByte(256 - MyID))
             SaveString(file, MyName)
             ' The offset covers 2 offset bytes, 1 length byte and the description.
-            SaveUInt16(file, MyDescription.Length + 3)
+            SaveUInt16(file, GetEncodedBytesLength(MyDescription) + 3)
             file.WriteByte(GetEncodedBytesLength(MyDescription))
             SaveString(file, MyDescription)
 
@@ -367,7 +367,7 @@ Public Class C3DFile
                 ' every string padded to maxStringLength, and the description. It adds 5 for the
                 ' offset field, type, dimension count and description length. For example, 4
                 ' strings of 16 with 1 dimension and no description give 2 + 64 + 5 = 71.
-                SaveUInt16(file, MyDimensionCount + 1 + Me.ElementCount * maxStringLength + MyDescription.Length + 5)
+                SaveUInt16(file, MyDimensionCount + 1 + Me.ElementCount * maxStringLength + GetEncodedBytesLength(MyDescription) + 5)
                 file.WriteByte(255)
                 file.WriteByte(Convert.ToByte(MyDimensionCount + 1))
                 ' With no values, the sizes read from the file are written back so the shape
@@ -394,7 +394,7 @@ Public Class C3DFile
                 Next
 
             Else
-                SaveUInt16(file, MyDimensionCount + +Me.ElementCount * nBytesPerObject + MyDescription.Length + 5)
+                SaveUInt16(file, MyDimensionCount + +Me.ElementCount * nBytesPerObject + GetEncodedBytesLength(MyDescription) + 5)
                 file.WriteByte(nBytesPerObject)
                 file.WriteByte(Convert.ToByte(MyDimensionCount))
                 If MyValues.Length = 0 Then
@@ -434,7 +434,9 @@ Public Class C3DFile
                         If nBytesPerObject = 1 Then
                             file.WriteByte(CType(MyValues(i), Byte))
                         Else
-                            file.Write(BitConverter.GetBytes(MyValues(i)), 0, nBytesPerObject)
+                            ' A Byte (an added event's GENERIC_FLAGS) is written as a Short, as GetBytes
+                            ' has no Byte overload and Byte widens to both Short and Half.
+                            file.Write(BitConverter.GetBytes(If(TypeOf MyValues(i) Is Byte, CShort(MyValues(i)), MyValues(i))), 0, nBytesPerObject)
                         End If
                     End If
                 Next
@@ -635,6 +637,17 @@ Public Class C3DFile
         Protected MyDescription As String = ""
         Protected MyIsLocked As Boolean = False
     End Class
+
+    ''' <summary>
+    ''' Saves a 2-byte unsigned value, low byte first, to file stream.
+    ''' Shared so that C3DFile and its groups and parameters use the same writer.
+    ''' </summary>
+    ''' <param name="file">Output stream</param>
+    ''' <param name="value">Value to be saved; values outside 0 to 65535 throw OverflowException</param>
+    ''' <remarks></remarks>
+    Private Shared Sub SaveUInt16(ByRef file As Stream, value As UInt16)
+        file.Write(BitConverter.GetBytes(value), 0, 2)
+    End Sub
 
 
     Private MyParamSectionStart As Byte = 0 '2 bytes
@@ -1299,6 +1312,15 @@ Public Class C3DFile
 
     Public Function Save() As Boolean
         Try
+            ' These are set before measuring, DATA_START with a placeholder of the same size, so the
+            ' measured size is the size written. Index {0, -1} stores each one as a single scalar.
+            ' The frames are written as floats, so the scale is stored negative.
+            Me.SetParameterValue("POINT", "DATA_START", CUShort(0), {0, -1})
+            Me.SetParameterValue("POINT", "USED", MyTrajectories.Length, {0, -1})
+            Me.SetParameterValue("ANALOG", "USED", MyAnalogChannels.Length, {0, -1})
+            Me.SetParameterValue("EVENT", "USED", MyEvents.Length, {0, -1})
+            Me.SetParameterValue("ANALYSIS", "USED", MyParameters.Length, {0, -1})
+            Me.SetParameterValue("POINT", "SCALE", -Math.Abs(MyVideoScale), {0, -1})
 
             ' The parameter section is built in memory only to measure its size and place the data
             ' start block. The section actually written is produced again further down.
@@ -1314,14 +1336,7 @@ Public Class C3DFile
             Dim FirstDataBlockIndex As UInt16 = 2 + ParamData.Length \ 512
             If (ParamData.Length Mod 512) > 0 Then FirstDataBlockIndex += 1
 
-            ' These are set after measuring, so the measured size holds only when these parameters
-            ' already exist and keep their encoded size. Index {0, -1} stores each one as a single
-            ' scalar.
             Me.SetParameterValue("POINT", "DATA_START", FirstDataBlockIndex, {0, -1})
-            Me.SetParameterValue("POINT", "USED", MyTrajectories.Length, {0, -1})
-            Me.SetParameterValue("ANALOG", "USED", MyAnalogChannels.Length, {0, -1})
-            Me.SetParameterValue("EVENT", "USED", MyEvents.Length, {0, -1})
-            Me.SetParameterValue("ANALYSIS", "USED", MyParameters.Length, {0, -1})
 
             Dim F As FileStream = File.Create(MyFilePath)
             F.WriteByte(MyParamSectionStart)
@@ -1334,7 +1349,7 @@ Public Class C3DFile
             SaveUInt16(F, MyStartFrame)
             SaveUInt16(F, MyEndFrame)
             SaveUInt16(F, 0)
-            F.Write(BitConverter.GetBytes(MyVideoScale), 0, 4)
+            F.Write(BitConverter.GetBytes(-Math.Abs(MyVideoScale)), 0, 4)
 
             SaveUInt16(F, FirstDataBlockIndex) 'first data blocks
             SaveUInt16(F, MyAnalogToVideoRatio)
@@ -1503,7 +1518,18 @@ Public Class C3DFile
             ii(0) += 1
             ii(1) -= 255
         End While
-        MyTrajectories(i) = New C3DTrajectory(TrajectoryLabel, Unit, ii, Me, X, Y, Z, R)
+        ' The arrays start at startFrame. They are placed from StartFrame on, and frames they do not
+        ' cover get residual -1 (invalid).
+        Dim XYZR()() As Single = {X, Y, Z, R}
+        For c As Integer = 0 To 3
+            Dim a(MyEndFrame - MyStartFrame) As Single
+            For f As Integer = 0 To a.Length - 1
+                Dim k As Integer = f + MyStartFrame - startFrame
+                a(f) = If(k >= 0 AndAlso k < XYZR(c).Length, XYZR(c)(k), If(c = 3, -1.0F, 0.0F))
+            Next
+            XYZR(c) = a
+        Next
+        MyTrajectories(i) = New C3DTrajectory(TrajectoryLabel, Unit, ii, Me, XYZR(0), XYZR(1), XYZR(2), XYZR(3))
 
     End Sub
 

@@ -32,10 +32,10 @@ Public Class C3DParameter
     Public Overrides Property Name() As String
         Get
             Dim C = Context
-            ' The side is prefixed without a space: stored "Knee Angle" with context Left reads
-            ' back as "LeftKnee Angle".
+            ' The side is prefixed with a space: stored "Knee Angle" with context Left reads
+            ' back as "Left Knee Angle".
             If C.Name = "Left" OrElse C.Name = "Right" Then
-                Return C.Name & MyBase.Name
+                Return C.Name & " " & MyBase.Name
             Else
                 Return MyBase.Name
             End If

@@ -111,7 +111,9 @@ Public Class C3DTrajectory
         file.Write(BitConverter.GetBytes(MyRXYZ(1)(videoFrame - MyFile.StartFrame)), 0, 4)
         file.Write(BitConverter.GetBytes(MyRXYZ(2)(videoFrame - MyFile.StartFrame)), 0, 4)
         file.Write(BitConverter.GetBytes(MyRXYZ(3)(videoFrame - MyFile.StartFrame)), 0, 4)
-        file.Write(BitConverter.GetBytes(MyRXYZ(0)(videoFrame - MyFile.StartFrame)), 0, 4)
+        ' A positive residual is written unscaled again, as ReadData expects to find it.
+        Dim r As Single = MyRXYZ(0)(videoFrame - MyFile.StartFrame)
+        file.Write(BitConverter.GetBytes(If(r > 0, r / Math.Abs(MyFile.VideoScale), r)), 0, 4)
     End Sub
 
     ''' <summary>
@@ -294,13 +296,14 @@ Public Class C3DTrajectory
         Dim tmp As Integer = CInt((1 + time * MyFile.VideoRate - MyFile.StartFrame) * 100)
         Dim idx As Integer = tmp \ 100
         Dim [rem] As Integer = tmp Mod 100
-        If idx >= 0 AndAlso idx < MyRXYZ(0).Length Then
+        If tmp >= 0 AndAlso idx < MyRXYZ(0).Length Then
             If [rem] = 0 Then Return CreateTrajectoryComponent(component, idx)
             ' Interpolation needs a following frame, so a fractional time after the last frame
             ' gives Unknown.
             If idx < MyRXYZ(0).Length - 1 Then
                 ' Linear blend with weights (100 - rem) / 100 and rem / 100. For XYZ the result is
-                ' occluded if either frame is.
+                ' occluded if either frame is; other components are Unknown if either frame is invalid.
+                If CreateTrajectoryComponent(component, idx + 1) Is C3DType.Unknown Then Return C3DType.Unknown
                 Return CreateTrajectoryComponent(component, idx) * (100 - [rem]) * 0.01 + CreateTrajectoryComponent(component, idx + 1) * [rem] * 0.01
             End If
         End If
