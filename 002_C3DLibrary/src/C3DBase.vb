@@ -94,8 +94,4 @@ Public MustInherit Class C3DBase
             Return obj Is Me
         End If
     End Function
-
-    Public Overrides Function GetHashCode() As Integer
-        Return MyBase.GetHashCode()
-    End Function
 End Class

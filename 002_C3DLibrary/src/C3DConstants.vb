@@ -6,11 +6,11 @@ Imports System.Globalization
 Public Module C3DConstants
     ''' <summary>
     ''' Parallel arrays: the singular and plural POINT parameter names of each type group and the
-    ''' unit a new group of that type gets. GetTypeGroupFromUnit takes the first group with the unit.
+    ''' unit a new group of that type gets (GetTypeGroupFromUnit).
     ''' </summary>
-    Public ReadOnly C3D_TYPEGROUPS As String() = {"MARKER", "ANGLE", "FORCE", "MOMENT", "POWER", "SCALAR"}
-    Public ReadOnly C3D_TYPEGROUPS_PLURAL As String() = {"MARKERS", "ANGLES", "FORCES", "MOMENTS", "POWERS", "SCALARS"}
-    Public ReadOnly C3D_TYPEGROUPS_UNITS As String() = {"mm", "deg", "N", "Nmm", "W", ""}
+    Public ReadOnly C3D_TYPEGROUPS As String() = {"MARKER", "ANGLE", "FORCE", "MOMENT", "POWER"}
+    Public ReadOnly C3D_TYPEGROUPS_PLURAL As String() = {"MARKERS", "ANGLES", "FORCES", "MOMENTS", "POWERS"}
+    Public ReadOnly C3D_TYPEGROUPS_UNITS As String() = {"mm", "deg", "N", "Nmm", "W"}
 
     ''' <summary>
     ''' Parameters whose 1 and 2-byte values are read as unsigned: counts, frame numbers and blocks.
