@@ -279,6 +279,8 @@ Public Class C3DFileTests
     Public Sub Save_GrowingParameterSection_KeepsDataStart()
         Dim w As New C3DWriter()
         w.Point("LASI", 1, 2, 3, 0, 4, 5, 6, 0)
+        ' The first Write adds the POINT entries; two byte-array fillers (13 bytes each plus their
+        ' values) then bring the section to 500 bytes past a block boundary.
         w.Write(C3DWriter.TempPath("grow"))
         Dim need As Integer = (500 - w.ParameterSection(0).Length Mod 512 + 512) Mod 512 - 2 * 13
         w.Raw("POINT", "FILL1", 1, {200}, New Byte(199) {})
