@@ -437,9 +437,9 @@ Friend Class ArchiveViewModel
         Dim targetNode As EclipseNodeTreeViewModel = MyNode.Parent
         Dim CreatedNode As Integer = targetNode.CreateChild(NodeAndFileTypes.EclipseNodeTypes.Find(Function(item As EclipseNodeType) item.Stereotype = "ARCHIVED"), MyNode.Name)
         If CreatedNode > 0 Then
-            With targetNode(CreatedNode)
-                .MetaDataValue(, "PATH") = destinationPath
-                .MetaDataValue(, "TYPE") = MyNode.NodeType.Stereotype
+            With targetNode.EclipseNode(CreatedNode)
+                .MetaDataValue("", "PATH") = destinationPath
+                .MetaDataValue("", "TYPE") = MyNode.NodeType.Stereotype
             End With
         End If
     End Sub

@@ -2,6 +2,7 @@ Option Strict On
 Option Explicit On
 
 
+Namespace My
 <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(), _
  Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "12.0.0.0"), _
  Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
@@ -162,3 +163,15 @@ Partial Friend NotInheritable Class MySettings
         End Set
     End Property
 End Class
+End Namespace
+
+Namespace My
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As Global.EclipseBrowserWPF.My.MySettings
+            Get
+                Return Global.EclipseBrowserWPF.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

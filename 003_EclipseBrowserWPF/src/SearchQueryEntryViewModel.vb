@@ -19,6 +19,14 @@ Partial Class SearchQueryEntryViewModel
 
     Public Property CurrentlySelected As Boolean
 
+    ''' <summary>
+    ''' A blank entry starts on the first item of the first category.
+    ''' </summary>
+    Sub New(parent As SearchQueryViewModelBase)
+        Me.New(New XElement("Entry"), parent)
+        Category = Categories(0)
+    End Sub
+
     Sub New(xe As XElement, parent As SearchQueryViewModelBase)
         MyBase.New(xe, parent)
         Try

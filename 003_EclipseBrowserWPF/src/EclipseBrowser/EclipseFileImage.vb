@@ -6,6 +6,9 @@ Namespace EclipseBrowser
 ''' One entry per FileImage element.
 ''' </summary>
 Class EclipseFileImage
+    Public Name As String               'Name of the removable file type, this must be unique enough to use as a part of a tag value
+    Public ImageName As String          'Name of an image to display as an overlay image for this type
+    Public MultiImageName As String     'Name of an already loaded BitmapImage in the ImageSources dictionary.
 
     Public Property FileImageCode As String
 
@@ -44,6 +47,10 @@ Class EclipseFileImage
 
     Public Sub New(ByVal xe As XElement)
         Me.MyXE = xe
+        Name = GetString(xe.@Name, "")
+        ImageName = GetString(xe.@Image, "")
+        ' ImageName is read first because it is passed as the fallback value for MultiImage.
+        MultiImageName = GetString(xe.@MultiImage, ImageName)
 
         With xe
             Me.FileImageCode = .@FileImageCode
@@ -53,7 +60,7 @@ Class EclipseFileImage
 
             ' The query runs against the file types already loaded when this image is built.
             Dim parents = From win In EclipseFileTypes
-                          Where win.FileTypeCode.Equals(.@FileTypeCode)
+                          Where win.FileType.Equals(.@FileTypeCode)
 
             ' FileType is set only when exactly one file type has this code. With zero or several
             ' matches it stays Nothing.

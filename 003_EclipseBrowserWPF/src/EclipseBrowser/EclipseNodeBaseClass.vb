@@ -452,7 +452,7 @@ Namespace EclipseBrowser
                     If result Is Nothing Then
                         ' A default is used only when exactly one Default code matches the key
                         ' prefix. Otherwise the result is "".
-                        Dim internalVals = From e In XMLDefaults.GlobalSettingsXML.Descendants(XName.Get("MetaDataCode", "")) Where key.StartsWith(e.@KeyStartsWith) AndAlso GetBoolean(e.@<Default>) Select e
+                        Dim internalVals = From e In XMLDefaults.GlobalSettingsXML.Descendants(XName.Get("MetaDataCode", "")) Where key.StartsWith(e.@KeyStartsWith) AndAlso GetBoolean(e.@<Default>, False) Select e
                         If internalVals.Count = 1 Then
                             result = internalVals(0).@InternalString
                         End If
@@ -519,7 +519,7 @@ Namespace EclipseBrowser
             vComputed = False
             For Each xEntry In xEntries
                 KeyValue = xEntry.@ExternalString
-                If GetBoolean(xEntry.@<Default>) Then
+                If GetBoolean(xEntry.@<Default>, False) Then
                     vComputed = True
                 End If
             Next

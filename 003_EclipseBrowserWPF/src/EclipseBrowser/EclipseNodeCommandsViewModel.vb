@@ -127,8 +127,14 @@ Namespace EclipseBrowser
 
     End Class
 
-    Friend Class TurnLeftClickIntoRightClick
+    Friend Class ShowFileShortcutMenuCommand
         Implements System.Windows.Input.ICommand
+
+        Private MyImage As EclipseFileImage
+
+        Public Sub New(ByVal image As EclipseFileImage)
+            MyImage = image
+        End Sub
 
 #Region "ICommand"
 

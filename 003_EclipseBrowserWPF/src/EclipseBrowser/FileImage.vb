@@ -60,7 +60,7 @@ Namespace EclipseBrowser
                     For J As Integer = 1 To MyEclipseFile.FileType.Tags.Length - 1
                         ' Only tagged files that exist on disk are offered for overwriting the
                         ' master. The submenu is dropped when none exist.
-                        If File.Exists(MyEclipseFile(MyEclipseFile.FileType.Tags(J))) Then
+                        If File.Exists(MyEclipseFile.TaggedPath(MyEclipseFile.FileType.Tags(J))) Then
                             Moverwrite.Items.Add(New MenuItem With {.Header = New TextBlock With {.Text = MyEclipseFile.FileType.Tags(J).Desc}, .Command = New OverwriteMasterCommand(MyEclipseFile), .CommandParameter = MyEclipseFile.FileType.Tags(J)})
                         End If
                     Next
