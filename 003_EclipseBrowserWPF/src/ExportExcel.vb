@@ -51,7 +51,7 @@ Module ExportExcel
                 For Row = 0 To arr.GetLength(0) - 1   'do each row
                     Dim line = ""
                     For Col = 0 To arr.GetLength(1) - 1   'do each col
-                        If Not String.IsNullOrEmpty(line) Then line += If(delimiter_is_comma, ",", vbTab)
+                        If Col > 0 Then line += If(delimiter_is_comma, ",", vbTab)
 
                         ' A cell holding Nothing throws here; the message box reports it and the
                         ' rows written so far are kept.

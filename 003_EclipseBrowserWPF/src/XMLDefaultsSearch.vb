@@ -57,7 +57,7 @@ Module XMLDefaultsSearch
                                                  <Event Name="Right Foot Strike" Context="Right" Label="Foot Strike" OldName="RightFootContact"/>
                                                  <Event Name="Right Foot Off" Context="Right" Label="Foot Off" OldName="RightFootOff"/>
                                                  <Event Name="Right General" Context="Right" Label="Event" OldName="RightGeneral"/>
-                                                 <Event Name="General Foot Strike" Context="General" Label="Foont Strike" OldName="GeneralFootContact"/>
+                                                 <Event Name="General Foot Strike" Context="General" Label="Foot Strike" OldName="GeneralFootContact"/>
                                                  <Event Name="General Foot Off" Context="General" Label="Foot Off" OldName="GeneralFootOff"/>
                                                  <Event Name="General General" Context="General" Label="Event" OldName="GeneralGeneral"/>
                                                  <ReturnFunction Name="Maximum" Function="MAX"/>

@@ -40,6 +40,7 @@ Namespace EclipseBrowser
             SchemeBox.ItemsSource = Globals.SearchSchemes
             ReturnTypeBox.ItemsSource = NodeAndFileTypes.EclipseNodeTypes
             DataTree.ItemsSource = MyRoots
+            GridViewColumns.SetDisplayMarkedNodePath(NodeGridView, False)
             InitTreeView()
             Dim folder = AsmPreferencesViewModel.CurrentFolder
             If String.IsNullOrEmpty(folder) AndAlso AsmPreferencesViewModel.CurrentDB IsNot Nothing Then folder = AsmPreferencesViewModel.CurrentDB.FolderPath
@@ -74,6 +75,14 @@ Namespace EclipseBrowser
             CancelSearch_Click(Nothing, Nothing)
             If TreeViewVisible Then SaveWidths()
             My.Settings.Save()
+        End Sub
+
+        ''' <summary>
+        ''' Back and forward select through SelectMe, which skips the tree node's IsSelected override.
+        ''' </summary>
+        Private Sub DataTree_SelectedItemChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object))
+            Dim node = TryCast(e.NewValue, EclipseNodeTreeViewModel)
+            If node IsNot Nothing AndAlso node.IsSelected AndAlso node IsNot EclipseNodeTreeViewModel.CurrentlySelectedTreeNode Then RaiseNewActiveNodeEvent(node)
         End Sub
 
         Private Sub SaveWidths()

@@ -153,8 +153,7 @@ Class EclipseAllColumnsViewModel
             ' An entry must match the stereotype and, when a database is open, its scheme name.
             ' With no database, every scheme of the stereotype matches.
             Dim slist = From p In Me.MyAllColumnsLayoutXML.Descendants("Columns") Where p.@Stereotype = Me.Stereotype AndAlso (Globals.AsmPreferencesViewModel.CurrentDB Is Nothing OrElse p.@Scheme = Globals.AsmPreferencesViewModel.CurrentDB.Scheme.Name) Select p
-            ' Preset so that a later failure still leaves a layout to work from.
-            Me.MyColumnLayoutXML = XMLDefaults.DefaultColumnLayoutXML.Descendants("Columns")(0)
+            Me.MyColumnLayoutXML = Nothing
 
 
             ' Only a single match is used as is. Several matches fall through to the copy below.
@@ -205,11 +204,11 @@ Class EclipseAllColumnsViewModel
             For Each columnxml In MyColumnLayoutXML.Descendants("Column")
                 For Each defcolx In Globals.AsmPreferencesViewModel.CurrentlyDefinedColumns
                     If (defcolx.Label = If(columnxml.@Type, columnxml.@Label)) Then
-                        MySourceCollection.Add(defcolx)
                         ' These are the shared column objects, so the stereotype and width set
                         ' here stay on them.
                         defcolx.ReferenceStereotype = Me.MyCurrentStereotype
                         If (columnxml.@Width IsNot Nothing) Then defcolx.Width = Globals.GetInteger(columnxml.@Width, 100)
+                        MySourceCollection.Add(defcolx)
                         Exit For
                     End If
                 Next

@@ -281,6 +281,7 @@ Namespace EclipseBrowser
                         match = New EclipseNodeFilesEntry(Me, MyFile)
                     End If
                     Me.Children.Add(match)
+                    CurrentBrowser.RaiseNodeCreated(match)
                 End If
                 ' An existing metadata file is never overwritten.
                 If Not System.IO.File.Exists(System.IO.Path.Combine(match.NodePath, fileName)) Then match.SaveMetaDataFile(System.IO.Path.Combine(match.NodePath, fileName), Nothing)
@@ -416,7 +417,8 @@ Namespace EclipseBrowser
                         ' Skips unrecognised files and types that own a folder, since those appear
                         ' as folder nodes.
                         If ReadFile.FileType Is Nothing OrElse ReadFile.FileType.NodeType Is Nothing OrElse ReadFile.FileType.NodeType.HasFolder Then Continue For
-                        Dim MyMatch = MyChildren.Find(Function(item) item.Name = ReadFile.Name AndAlso item.NodeType Is ReadFile.FileType.NodeType AndAlso
+                        Dim fileNodeType = If(ReadFile.FileType Is NodeAndFileTypes.MetaDataFileType, NodeAndFileTypes.GetTypeEncodedInFilename(ReadFile.FilePath), ReadFile.FileType.NodeType)
+                        Dim MyMatch = MyChildren.Find(Function(item) item.Name = ReadFile.Name AndAlso item.NodeType Is fileNodeType AndAlso
                                                                           Not item.NodeType.HasFolder)
                         If MyMatch Is Nothing Then
                             Dim FileEntry = New EclipseNodeFilesEntry(Me, ReadFile)

@@ -79,7 +79,7 @@ Namespace EclipseBrowser
             For Each fileGroup In node.AssociatedFiles
                 If fileGroup.FileType.HasExtension(".c3d") Then
                     'We also keep a static reference to the last open C3D file so it does not have to be opened every time
-                    If MyCurrentlyOpenC3D Is Nothing OrElse Not MyCurrentlyOpenC3D.FileName = fileGroup.Filename.Filename Then
+                    If MyCurrentlyOpenC3D Is Nothing OrElse Not MyCurrentlyOpenC3D.FilePath = IO.Path.ChangeExtension(IO.Path.Combine(node.NodePath, fileGroup.Filename.Filename), ".c3d") Then
                         ' Cleared first so that if the constructor throws, the old file is not
                         ' left cached under a name it no longer matches.
                         MyCurrentlyOpenC3D = Nothing
@@ -107,7 +107,7 @@ Namespace EclipseBrowser
                     If MyComponent >= 1 Then
                         Dim lst As New List(Of Single())
                         Dim A As C3DLibrary.C3DTrajectory = MyCurrentlyOpenC3D.GetTrajectory(MyVariableName)
-                        If Not A Is Nothing Then
+                        If A.IsValid Then
                             For Each T1 In lstA1
                                 ' With no end events, each start event gives a single sample
                                 ' instead of a window.

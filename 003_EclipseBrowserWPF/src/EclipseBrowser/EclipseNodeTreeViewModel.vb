@@ -199,7 +199,7 @@ Namespace EclipseBrowser
                 If TypeOf MyEclipseNode Is EclipseNodeSearchResultContainer Then Return MyParent.SearchResultsNode(sqvm)
                 Dim result As EclipseNodeSearchContainerViewModel = Nothing
                 For Each item As EclipseNodeViewModel In MyTreeViewChildren
-                    If IsSearchContainer AndAlso item.Name = sqvm.Name Then
+                    If item.IsSearchContainer AndAlso item.Name = sqvm.Name Then
                         result = item
                         Exit For
                     End If

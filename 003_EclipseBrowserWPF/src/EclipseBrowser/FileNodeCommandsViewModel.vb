@@ -179,6 +179,8 @@ Namespace EclipseBrowser
                 ' backup.
                 Dim mArchiveWindow As New ArchiveWindow
                 Dim mArchiveViewModel As New ArchiveViewModel(MyNode, False, mArchiveWindow)
+                'Set the archive type
+                mArchiveViewModel.BackupIsTrueArchiveIsFalse = (MyNode.Stereotype <> "ARCHIVED")
                 ' The path is split into file name and folder, e.g. "D:\bak\n.zip" gives "n.zip"
                 ' and "D:\bak".
                 mArchiveViewModel.DestinationFilename = Path.GetFileName(MyBackupFilePath)
@@ -186,9 +188,6 @@ Namespace EclipseBrowser
 
                 'Start this milling....that's all you have to do here :)
                 mArchiveViewModel.StartCountingFiles()
-
-                'Set the archive type
-                mArchiveViewModel.BackupIsTrueArchiveIsFalse = (MyNode.Stereotype <> "ARCHIVED")
 
                 'Now do the XAML
                 mArchiveWindow.DataContext = mArchiveViewModel
