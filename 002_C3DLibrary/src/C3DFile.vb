@@ -432,7 +432,7 @@ Public Class C3DFile
                         Next
                     Else
                         If nBytesPerObject = 1 Then
-                            file.WriteByte(CType(MyValues(i), Byte))
+                            file.WriteByte(CByte(CInt(MyValues(i)) And &HFF))
                         Else
                             ' A Byte (an added event's GENERIC_FLAGS) is written as a Short, as GetBytes
                             ' has no Byte overload and Byte widens to both Short and Half.

@@ -261,7 +261,8 @@ Public Class C3DFileTests
         Return -1
     End Function
 
-    ' 1 and 2-byte values are unsigned only for the names in C3D_UnsignedParameters.
+    ' 1 and 2-byte values are unsigned only for the names in C3D_UnsignedParameters; Save writes
+    ' them back as read.
     <Theory>
     <InlineData("FRAMES", 2, 40000)>
     <InlineData("GAPS", 2, -25536)>
@@ -270,7 +271,9 @@ Public Class C3DFileTests
     Public Sub UnsignedParameters_ReadByName(name As String, size As Byte, expected As Integer)
         Dim w = C3DWriter.Sample()
         w.Raw("TRIAL", name, size, {}, BitConverter.GetBytes(CUShort(If(size = 1, 200, 40000))).Take(size).ToArray())
-        Assert.Equal(expected, CInt(Open(w, "unsigned").GetParameterValue("TRIAL", name, 0, 0)))
+        Dim c3d = Open(w, "unsigned")
+        Assert.Equal(expected, CInt(c3d.GetParameterValue("TRIAL", name, 0, 0)))
+        Assert.Equal(expected, CInt(Reopen(c3d, "unsignedsaved").GetParameterValue("TRIAL", name, 0, 0)))
     End Sub
 
     ' Save adds the ANALOG, EVENT and ANALYSIS groups with USED to a section that ends just before a
