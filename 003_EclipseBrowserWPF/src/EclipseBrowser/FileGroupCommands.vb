@@ -1,26 +1,9 @@
 Namespace EclipseBrowser
 
     ''' <summary>
-    ''' Always executable; subclasses supply Execute only.
-    ''' </summary>
-    Friend MustInherit Class CommandBase
-        Implements System.Windows.Input.ICommand
-
-        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
-            Return True
-        End Function
-
-        Public Event CanExecuteChanged As EventHandler Implements System.Windows.Input.ICommand.CanExecuteChanged
-
-        Public MustOverride Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
-
-    End Class
-
-    ''' <summary>
     ''' The commands of a file icon's menu, each bound to the icon's file group.
     ''' </summary>
     Friend MustInherit Class FileGroupCommandBase
-        Inherits CommandBase
 
         Protected MyFileGroup As EclipseFileGroup
 
@@ -45,12 +28,19 @@ Namespace EclipseBrowser
     ''' </summary>
     Friend Class OpenFileCommand
         Inherits FileGroupCommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Public Sub New(ByVal group As EclipseFileGroup)
             MyBase.New(group)
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             Try
                 Process.Start(IO.Path.Combine(MyFileGroup.ParentNode.NodePath, CStr(parameter)))
             Catch ex As Exception
@@ -65,12 +55,19 @@ Namespace EclipseBrowser
     ''' </summary>
     Friend Class DeleteFileCommand
         Inherits FileGroupCommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Public Sub New(ByVal group As EclipseFileGroup)
             MyBase.New(group)
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             If MessageBox.Show("Delete """ & CStr(parameter) & """?", "Confirm Delete", MessageBoxButton.YesNo, MessageBoxImage.Question) <> MessageBoxResult.Yes Then Exit Sub
             Try
                 IO.File.Delete(IO.Path.Combine(MyFileGroup.ParentNode.NodePath, CStr(parameter)))
@@ -88,12 +85,19 @@ Namespace EclipseBrowser
     ''' </summary>
     Friend Class CopyFileCommand
         Inherits FileGroupCommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Public Sub New(ByVal group As EclipseFileGroup)
             MyBase.New(group)
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             Try
                 Dim mTarget As String = MyFileGroup.TaggedPath(DirectCast(parameter, EclipseFileTag))
                 IO.File.Copy(MasterPath, mTarget)
@@ -110,12 +114,19 @@ Namespace EclipseBrowser
     ''' </summary>
     Friend Class OverwriteMasterCommand
         Inherits FileGroupCommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Public Sub New(ByVal group As EclipseFileGroup)
             MyBase.New(group)
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             Dim mTag As EclipseFileTag = DirectCast(parameter, EclipseFileTag)
             If MessageBox.Show("Overwrite """ & IO.Path.GetFileName(MasterPath) & """ with """ & IO.Path.GetFileName(MyFileGroup.TaggedPath(mTag)) & """?", "Confirm Overwrite", MessageBoxButton.YesNo, MessageBoxImage.Question) <> MessageBoxResult.Yes Then Exit Sub
             Try
@@ -133,12 +144,19 @@ Namespace EclipseBrowser
     ''' </summary>
     Friend Class ConfigureTagsCommand
         Inherits FileGroupCommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Public Sub New(ByVal group As EclipseFileGroup)
             MyBase.New(group)
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             Dim mTag As EclipseFileTag = DirectCast(parameter, EclipseFileTag)
             Dim mWindow As New EnterText With {.Title = "Tag description", .SchemeName = mTag.Desc}
             mWindow.ShowDialog()
@@ -154,7 +172,13 @@ Namespace EclipseBrowser
     ''' its host program when its type names one.
     ''' </summary>
     Friend Class EditFileCommand
-        Inherits CommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Private MyImage As EclipseFileImage
 
@@ -162,7 +186,7 @@ Namespace EclipseBrowser
             MyImage = image
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             Dim mNode As EclipseNodeViewModel = TryCast(parameter, EclipseNodeViewModel)
             If mNode Is Nothing Then Exit Sub
             Dim mGroup As EclipseFileGroup = mNode.AssociatedFiles.Find(Function(g) g.FileType.FileImage Is MyImage)

@@ -4,7 +4,13 @@ Namespace EclipseBrowser
     ''' Parameter: the parent EclipseNodeTreeViewModel, else the selected tree node.
     ''' </summary>
     Friend Class CreateNodeCommand
-        Inherits CommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Private MyNodeType As EclipseNodeType
 
@@ -12,7 +18,7 @@ Namespace EclipseBrowser
             MyNodeType = nodeType
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             Dim mParent As EclipseNodeTreeViewModel = If(TryCast(parameter, EclipseNodeTreeViewModel), EclipseNodeTreeViewModel.CurrentlySelectedTreeNode)
             If mParent Is Nothing Then Exit Sub
             Try
@@ -28,9 +34,15 @@ Namespace EclipseBrowser
     ''' Parameter: a folder path, or a node whose path is opened.
     ''' </summary>
     Friend Class OpenExplorerCommand
-        Inherits CommandBase
+        Implements System.Windows.Input.ICommand
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
+
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             If TypeOf parameter Is EclipseNodeViewModelBaseClass Then parameter = DirectCast(parameter, EclipseNodeViewModelBaseClass).NodePath
             Try
                 Process.Start("explorer.exe", """" & CStr(parameter) & """")
@@ -46,11 +58,17 @@ Namespace EclipseBrowser
     ''' export themselves; other lists give a header row and one row per child in the shown columns.
     ''' </summary>
     Friend MustInherit Class ExportListCommandBase
-        Inherits CommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Protected MustOverride ReadOnly Property ToExcel As Boolean
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             Dim mNode As EclipseNodeTreeViewModel = If(TryCast(parameter, EclipseNodeTreeViewModel), EclipseNodeTreeViewModel.CurrentlySelectedTreeNode)
             If mNode Is Nothing Then Exit Sub
             If TypeOf mNode Is EclipseNodeSearchContainerViewModel Then
@@ -113,7 +131,13 @@ Namespace EclipseBrowser
     ''' They edit the shown list's columns, GridViewColumnCollectionBehaviour.CurrentColumns.
     ''' </summary>
     Friend Class AddColumnCommand
-        Inherits CommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Private MyColumn As EclipseColumnViewModel
 
@@ -121,14 +145,20 @@ Namespace EclipseBrowser
             MyColumn = col
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             GridViewColumnCollectionBehaviour.CurrentColumns.InsertAfter(MyColumn, DirectCast(parameter, EclipseColumnViewModel))
         End Sub
 
     End Class
 
     Friend Class SelectColumnCommand
-        Inherits CommandBase
+        Implements System.Windows.Input.ICommand
+
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
         Private MyColumn As EclipseColumnViewModel
 
@@ -136,16 +166,22 @@ Namespace EclipseBrowser
             MyColumn = col
         End Sub
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             GridViewColumnCollectionBehaviour.CurrentColumns.Replace(MyColumn, DirectCast(parameter, EclipseColumnViewModel))
         End Sub
 
     End Class
 
     Friend Class RemoveColumnCommand
-        Inherits CommandBase
+        Implements System.Windows.Input.ICommand
 
-        Public Overrides Sub Execute(ByVal parameter As Object)
+        Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
+            Return True
+        End Function
+
+        Public Event CanExecuteChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
+
+        Public Sub Execute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
             GridViewColumnCollectionBehaviour.CurrentColumns.Remove(DirectCast(parameter, EclipseColumnViewModel))
         End Sub
 
