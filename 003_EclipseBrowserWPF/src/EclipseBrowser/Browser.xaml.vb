@@ -45,6 +45,7 @@ Namespace EclipseBrowser
             Dim folder = AsmPreferencesViewModel.CurrentFolder
             If String.IsNullOrEmpty(folder) AndAlso AsmPreferencesViewModel.CurrentDB IsNot Nothing Then folder = AsmPreferencesViewModel.CurrentDB.FolderPath
             SetCurrentFolder(folder, True)
+            ' The first read of CurrentMarkedNodes loads the marked nodes from file.
             Dim marks = EclipseNodeViewModel.CurrentMarkedNodes
             AddHandler MySubNodeTimer.Tick, AddressOf CheckForSubNodes
             MySubNodeTimer.Start()
