@@ -160,8 +160,10 @@ Partial Class SearchQueryEntryViewModel
 
     Private ReadOnly Property ComparisonCodeString As Object
         Get
-            ' With no stored operator, the type's first code string is used.
-            Return If(MyXE.@ComparisonOperator, MySearchableItem.Type.ComparisonCodeStrings(0))
+            ' With no stored operator, or one that is not a code of the item's type, the type's
+            ' first code string is used.
+            Dim codes = MySearchableItem.Type.ComparisonCodeStrings
+            Return If(codes.Contains(MyXE.@ComparisonOperator), MyXE.@ComparisonOperator, codes(0))
         End Get
     End Property
 

@@ -1,5 +1,5 @@
-' Stand-in for Microsoft Excel (a host program reached through COM, not served here): only the
-' members the browser calls. It keeps what it is given in memory; it writes no spreadsheet.
+' Stand-in for Microsoft Excel (a host program reached through COM; its interop assembly is not
+' on NuGet and Excel runs on Windows): only the members the browser calls. It keeps what it is given in memory; it writes no spreadsheet.
 Imports System.Runtime.InteropServices
 
 Namespace Excel
@@ -12,23 +12,23 @@ Namespace Excel
     End Class
 
     Public Class Workbooks
-        Inherits List(Of Workbook)
+        Private ReadOnly MyWorkbooks As New List(Of Workbook)
 
-        Public Overloads Function Add(Optional template As Object = Nothing) As Workbook
+        Public Function Add(Optional template As Object = Nothing) As Workbook
             Dim wb As New Workbook
-            MyBase.Add(wb)
+            MyWorkbooks.Add(wb)
             Return wb
         End Function
     End Class
 
     Public Class Workbook
-        Public ReadOnly Property Worksheets As New Sheets(Me)
+        Public ReadOnly Property Worksheets As New Sheets
     End Class
 
     Public Class Sheets
         Private ReadOnly MySheets As New List(Of Worksheet)
 
-        Friend Sub New(book As Workbook)
+        Friend Sub New()
             MySheets.Add(New Worksheet(Me))
         End Sub
 

@@ -1,5 +1,5 @@
-' Stand-in for Microsoft Outlook (a host program reached through COM, not served here): only the
-' members the browser calls. It keeps what it is given; it sends no mail.
+' Stand-in for Microsoft Outlook (a host program reached through COM; its interop assembly is not
+' on NuGet and Outlook runs on Windows): only the members the browser calls. It keeps what it is given; it sends no mail.
 Namespace Outlook
     Public Enum OlItemType
         olMailItem = 0
@@ -24,10 +24,10 @@ Namespace Outlook
     End Class
 
     Public Class Attachments
-        Inherits List(Of String)
+        Private ReadOnly MyFiles As New List(Of String)
 
-        Public Overloads Sub Add(source As Object, Optional type As Object = Nothing, Optional position As Object = Nothing, Optional displayName As Object = Nothing)
-            MyBase.Add(CStr(source))
+        Public Sub Add(source As Object, Optional type As Object = Nothing, Optional position As Object = Nothing, Optional displayName As Object = Nothing)
+            MyFiles.Add(CStr(source))
         End Sub
     End Class
 End Namespace

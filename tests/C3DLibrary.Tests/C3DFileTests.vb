@@ -6,9 +6,9 @@ Imports C3DLibrary
 Imports Xunit
 
 ''' <summary>
-''' The library jobs 1 to 9 through C3DFile, then the rules and error paths they rest on. Every test
-''' writes its own file with C3DWriter. One class, so tests run one at a time (C3DFile keeps the
-''' float format of the last file opened in a shared field).
+''' Opening, reading, editing, saving and exporting through C3DFile, then the rules and error
+''' paths they rest on. Every test writes its own file with C3DWriter. One class, so tests run
+''' one at a time (C3DFile keeps the float format of the last file opened in a shared field).
 ''' </summary>
 Public Class C3DFileTests
     Private Shared Function Open(path As String) As C3DFile
@@ -30,10 +30,10 @@ Public Class C3DFileTests
         Return x.Element(list).Elements().First(Function(e) e.@Name = name)
     End Function
 
-    ' Job 1
+    ' Opening a file reads its header, parameters and entity counts.
     <Fact>
     Public Sub Open_ReadsHeaderAndParameters()
-        Dim c3d = Open(C3DWriter.Sample(), "job1")
+        Dim c3d = Open(C3DWriter.Sample(), "open")
         Assert.Null(c3d.ErrorMessage)
         Assert.Equal({1, 10, 2}, {c3d.StartFrame, c3d.EndFrame, c3d.AnalogToVideoRatio})
         Assert.Equal(100.0F, c3d.VideoRate)
@@ -44,10 +44,10 @@ Public Class C3DFileTests
         Assert.Equal("Pat", c3d.SubjectNames)
     End Sub
 
-    ' Job 2
+    ' Trajectories by label, index and time, with occluded frames and units.
     <Fact>
     Public Sub Trajectories_ReadByLabelIndexAndTime()
-        Dim c3d = Open(C3DWriter.Sample(), "job2")
+        Dim c3d = Open(C3DWriter.Sample(), "trajectories")
         Dim lasi = c3d.GetTrajectory("LASI"), rasi = c3d.GetTrajectory(1)
         Assert.Same(lasi, c3d.GetTrajectory(0))
         Assert.False(c3d.GetTrajectory("NOPE").IsValid)
@@ -62,10 +62,10 @@ Public Class C3DFileTests
         Assert.Equal("deg", c3d.GetTypeGroup("LKneeAngles").Unit)
     End Sub
 
-    ' Job 3
+    ' Events by index, context and label, and the contexts themselves.
     <Fact>
     Public Sub Events_AndContexts()
-        Dim c3d = Open(C3DWriter.Sample(), "job3")
+        Dim c3d = Open(C3DWriter.Sample(), "events")
         Dim e = c3d.GetEvent(0)
         Assert.Equal({"0.02", "Foot Strike", "Left", "Pat"}, {e.Time.ToString(Globalization.CultureInfo.InvariantCulture), e.Label, e.Context.Name, e.Subject.Name})
         Assert.Null(c3d.GetEvent(3))
@@ -78,10 +78,10 @@ Public Class C3DFileTests
         Assert.False(c3d.GetContext("Nowhere").IsValid)
     End Sub
 
-    ' Job 4
+    ' Subjects, analog channels and force plates.
     <Fact>
     Public Sub Subjects_AnalogChannels_ForcePlates()
-        Dim c3d = Open(C3DWriter.Sample(), "job4")
+        Dim c3d = Open(C3DWriter.Sample(), "entities")
         Dim s = c3d.GetSubject("Pat")
         Assert.Equal({"PlugInGait", ""}, {s.MarkerSet, s.LabelPrefix})
         Assert.False(c3d.GetSubject("Nobody").IsValid)
@@ -97,10 +97,11 @@ Public Class C3DFileTests
         Assert.Equal(New Short() {1, 2, 3, 4, 5, 6}, fp.AnalogChannelIndices)
     End Sub
 
-    ' Job 5; a side is read back with its space ("Left Step Length").
+    ' Analysis parameters are read and set; a side is read back with its space
+    ' ("Left Step Length").
     <Fact>
     Public Sub AnalysisParameters_GetAndSet()
-        Dim c3d = Open(C3DWriter.Sample(), "job5")
+        Dim c3d = Open(C3DWriter.Sample(), "analysis")
         Assert.Equal({"Left Step Length", "Cadence"}, c3d.GetParameterNames("Pat"))
         Assert.Equal(0.6F, c3d.GetParameter("Left Step Length", "Pat").Value)
         c3d.SetParameter(New C3DParamTransferClass("Right Step Length", "Pat", "m", 0.62F))
@@ -110,15 +111,15 @@ Public Class C3DFileTests
         Assert.Equal("m", c3d.GetParameter("Right Step Length", "Pat").Unit)
     End Sub
 
-    ' Job 6; SetTrajectory places data from startFrame on, and Save writes the added event's byte
-    ' flag into the file's 2-byte GENERIC_FLAGS.
+    ' Added events and trajectories are saved; SetTrajectory places data from startFrame on, and
+    ' Save writes the added event's byte flag into the file's 2-byte GENERIC_FLAGS.
     <Fact>
     Public Sub AddEventAndSetTrajectory_AreSaved()
-        Dim c3d = Open(C3DWriter.Sample(), "job6")
+        Dim c3d = Open(C3DWriter.Sample(), "added")
         Assert.True(c3d.AddEvent(New C3DAddEvent(0.06F, "Right", "Foot Strike")))
         Assert.False(c3d.AddEvent(New C3DAddEvent(0.06F, "Right", "Foot Strike")))
         c3d.SetTrajectory("LTOE", "mm", 3, {1, 2, 3}, {4, 5, 6}, {7, 8, 9}, {0, 0, 0})
-        Dim re = Reopen(c3d, "job6saved")
+        Dim re = Reopen(c3d, "addedsaved")
         Assert.Equal({0.06F}, re.GetEvents("Right", "Foot Strike"))
         Assert.Equal(4, re.TrajectoryCount)
         Dim toe = re.GetTrajectory("LTOE")
@@ -126,24 +127,25 @@ Public Class C3DFileTests
         Assert.Equal("2 5 8", toe.GetPointAt(4).ToString())
     End Sub
 
-    ' Job 7; integer files are saved as floats, and residuals keep their value.
+    ' SaveAs reopens the same data; integer files are saved as floats, and residuals keep their
+    ' value.
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
     Public Sub SaveAs_ReopensSameData(floating As Boolean)
-        Dim c3d = Open(C3DWriter.Sample(floating), "job7")
+        Dim c3d = Open(C3DWriter.Sample(floating), "resave")
         Dim before = c3d.SaveAsXML()
-        Dim after = Reopen(c3d, "job7saved").SaveAsXML()
+        Dim after = Reopen(c3d, "resaved").SaveAsXML()
         For Each part In {"Subjects", "Contexts", "Events", "Trajectories", "AnalogChannels", "ForcePlates", "Parameters"}
             Assert.Equal(before.Element(part).ToString(), after.Element(part).ToString())
         Next
     End Sub
 
-    ' Job 8
+    ' The XML export of the entities and of the parameters no entity reads.
     <Fact>
     Public Sub SaveAsXML_ExportsEntitiesAndUnreadParameters()
-        Dim x = Open(C3DWriter.Sample(), "job8").SaveAsXML()
-        Assert.Equal({"job8.c3d", "100", "200", "1", "10"}, {x.@SourceC3D, x.@VideoRate, x.@AnalogRate, x.@StartFrame, x.@EndFrame})
+        Dim x = Open(C3DWriter.Sample(), "xmlexport").SaveAsXML()
+        Assert.Equal({"xmlexport.c3d", "100", "200", "1", "10"}, {x.@SourceC3D, x.@VideoRate, x.@AnalogRate, x.@StartFrame, x.@EndFrame})
         Assert.Equal("3", x.Element("Trajectories").@Elements)
         Dim lasi = Entity(x, "Trajectories", "LASI")
         Assert.Equal({"mm", "Pat", "10 20 30 40 50 60 70 80 90 100"}, {lasi.@Unit, lasi.@Subject, lasi.Element("X").Value})
@@ -154,10 +156,10 @@ Public Class C3DFileTests
         Assert.DoesNotContain(x.Elements("GROUP").Elements("PARAM"), Function(p) p.@Name = "ACTUAL_START_FIELD")
     End Sub
 
-    ' Job 9
+    ' Arithmetic on points and values read from a file, and the bounding box.
     <Fact>
     Public Sub ValueArithmetic_OnFileValues()
-        Dim c3d = Open(C3DWriter.Sample(), "job9")
+        Dim c3d = Open(C3DWriter.Sample(), "arithmetic")
         Dim lasi = c3d.GetTrajectory("LASI"), rasi = c3d.GetTrajectory("RASI")
         Assert.Equal("0 13.5 30", ((lasi.GetPointAt(2) + rasi.GetPointAt(2)) / 2).ToString())
         Assert.False((lasi.GetPointAt(4) - rasi.GetPointAt(4)).IsValid())
@@ -245,7 +247,7 @@ Public Class C3DFileTests
     Public Sub LockedNames_AreReadAndSaved()
         Dim w = C3DWriter.Sample()
         w.LockGroup("TRIAL")
-        w.Raw("TRIAL", "LOCKED_INFO", 2, {}, BitConverter.GetBytes(7S), locked:=True)
+        w.RawParameter("TRIAL", "LOCKED_INFO", 2, {}, BitConverter.GetBytes(7S), locked:=True)
         Dim c3d = Open(w, "locked")
         Assert.Equal(7, CInt(c3d.GetParameterValue("TRIAL", "LOCKED_INFO", 0, 0)))
         Reopen(c3d, "lockedsaved")
@@ -270,7 +272,7 @@ Public Class C3DFileTests
     <InlineData("FLAGS", 1, -56)>
     Public Sub UnsignedParameters_ReadByName(name As String, size As Byte, expected As Integer)
         Dim w = C3DWriter.Sample()
-        w.Raw("TRIAL", name, size, {}, BitConverter.GetBytes(CUShort(If(size = 1, 200, 40000))).Take(size).ToArray())
+        w.RawParameter("TRIAL", name, size, {}, BitConverter.GetBytes(CUShort(If(size = 1, 200, 40000))).Take(size).ToArray())
         Dim c3d = Open(w, "unsigned")
         Assert.Equal(expected, CInt(c3d.GetParameterValue("TRIAL", name, 0, 0)))
         Assert.Equal(expected, CInt(Reopen(c3d, "unsignedsaved").GetParameterValue("TRIAL", name, 0, 0)))
@@ -286,8 +288,8 @@ Public Class C3DFileTests
         ' values) then bring the section to 500 bytes past a block boundary.
         w.Write(C3DWriter.TempPath("grow"))
         Dim need As Integer = (500 - w.ParameterSection(0).Length Mod 512 + 512) Mod 512 - 2 * 13
-        w.Raw("POINT", "FILL1", 1, {200}, New Byte(199) {})
-        w.Raw("POINT", "FILL2", 1, {CByte(need - 200)}, New Byte(need - 201) {})
+        w.RawParameter("POINT", "FILL1", 1, {200}, New Byte(199) {})
+        w.RawParameter("POINT", "FILL2", 1, {CByte(need - 200)}, New Byte(need - 201) {})
         Dim c3d = Open(w, "grow")
         Dim re = Reopen(c3d, "growsaved")
         Assert.Equal("4 5 6", re.GetTrajectory("LASI").GetPointAt(2).ToString())
@@ -306,7 +308,7 @@ Public Class C3DFileTests
     Public Sub Save_NonAsciiDescriptions_KeepsOffsets()
         Dim w = C3DWriter.Sample()
         w.GroupDescriptions("POINT") = "Punkte für Größen"
-        w.Raw("POINT", "UNITS", 255, {16, 1}, Encoding.ASCII.GetBytes("mm".PadRight(16)), "Maßeinheit")
+        w.RawParameter("POINT", "UNITS", 255, {16, 1}, Encoding.ASCII.GetBytes("mm".PadRight(16)), "Maßeinheit")
         Dim re = Reopen(Open(w, "utf8"), "utf8saved")
         Dim point = re.SaveAsXML().Elements("GROUP").Single(Function(g) g.@Name = "POINT")
         Assert.Equal("Punkte für Größen", point.@Description)

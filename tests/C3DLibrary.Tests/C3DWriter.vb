@@ -10,10 +10,10 @@ Imports System.Text
 Public Class C3DWriter
     Public Floating As Boolean = True
     Public Dec As Boolean = False
-    Public Scale As Single = 0.1F
-    Public Rate As Single = 100
+    Private Const Scale As Single = 0.1F
+    Private Const Rate As Single = 100
+    Private Const FirstFrame As Short = 1
     Public Ratio As Short = 0
-    Public FirstFrame As Short = 1
     Public Frames As Integer = 0
     Public GroupDescriptions As New Dictionary(Of String, String)
     Private ReadOnly MyGroups As New List(Of String)
@@ -22,7 +22,9 @@ Public Class C3DWriter
     Private ReadOnly MyPoints As New List(Of (Label As String, XYZR As Single()))
     Private ReadOnly MyAnalog As New List(Of (Label As String, Samples As Single()))
 
-    ''' <summary>Frames of x, y, z and residual word; the frame count follows the first point.</summary>
+    ''' <summary>
+    ''' Frames of x, y, z and residual word; the frame count follows the first point.
+    ''' </summary>
     Public Sub Point(label As String, ParamArray xyzr As Single())
         MyPoints.Add((label, xyzr))
         If Frames = 0 Then Frames = xyzr.Length \ 4
@@ -36,8 +38,10 @@ Public Class C3DWriter
         MyLocked.Add(name)
     End Sub
 
-    ''' <summary>A parameter given again replaces the earlier one in its place.</summary>
-    Public Sub Raw(group As String, name As String, size As Byte, dims As Byte(), data As Byte(), Optional desc As String = "", Optional locked As Boolean = False)
+    ''' <summary>
+    ''' A parameter given again replaces the earlier one in its place.
+    ''' </summary>
+    Public Sub RawParameter(group As String, name As String, size As Byte, dims As Byte(), data As Byte(), Optional desc As String = "", Optional locked As Boolean = False)
         If Not MyGroups.Contains(group) Then MyGroups.Add(group)
         Dim n As Byte() = Encoding.UTF8.GetBytes(name), d As Byte() = Encoding.UTF8.GetBytes(desc)
         Dim m As New MemoryStream()
@@ -55,44 +59,50 @@ Public Class C3DWriter
         If i < 0 Then MyParams.Add((group, name, m.ToArray())) Else MyParams(i) = (group, name, m.ToArray())
     End Sub
 
-    ''' <summary>Strings padded to the longest (at least 16); inner &gt; 0 makes a 2-D parameter.</summary>
-    Public Sub Str(group As String, name As String, values As String(), Optional inner As Integer = 0)
+    ''' <summary>
+    ''' Strings padded to the longest (at least 16); inner &gt; 0 makes a 2-D parameter.
+    ''' </summary>
+    Public Sub StringParameter(group As String, name As String, values As String(), Optional inner As Integer = 0)
         Dim w As Integer = Math.Max(16, values.Max(Function(v) Encoding.UTF8.GetByteCount(v)))
         Dim data = values.SelectMany(Function(v) Encoding.UTF8.GetBytes(v.PadRight(w))).ToArray()
-        Raw(group, name, 255, If(inner > 0, {CByte(w), CByte(inner), CByte(values.Length \ inner)}, {CByte(w), CByte(values.Length)}), data)
+        RawParameter(group, name, 255, If(inner > 0, {CByte(w), CByte(inner), CByte(values.Length \ inner)}, {CByte(w), CByte(values.Length)}), data)
     End Sub
 
-    Public Sub Int(group As String, name As String, ParamArray values As Short())
-        Raw(group, name, 2, {CByte(values.Length)}, values.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
+    Public Sub IntegerParameter(group As String, name As String, ParamArray values As Short())
+        RawParameter(group, name, 2, {CByte(values.Length)}, values.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
     End Sub
 
-    Public Sub Flt(group As String, name As String, dims As Byte(), ParamArray values As Single())
-        Raw(group, name, 4, dims, values.SelectMany(Function(v) Enc(v)).ToArray())
+    Public Sub FloatParameter(group As String, name As String, dims As Byte(), ParamArray values As Single())
+        RawParameter(group, name, 4, dims, values.SelectMany(Function(v) EncodeFloat(v)).ToArray())
     End Sub
 
-    ''' <summary>A float as stored: PC, or DEC (16-bit halves swapped, exponent 2 higher).</summary>
-    Public Function Enc(v As Single) As Byte()
+    ''' <summary>
+    ''' A float as stored: PC, or DEC (16-bit halves swapped, exponent 2 higher).
+    ''' </summary>
+    Public Function EncodeFloat(v As Single) As Byte()
         If Not Dec OrElse v = 0 Then Return BitConverter.GetBytes(v)
         Dim b As Byte() = BitConverter.GetBytes(v * 4)
         Return {b(2), b(3), b(0), b(1)}
     End Function
 
-    ''' <summary>Adds the POINT and ANALOG entries the data needs unless given, then writes.</summary>
+    ''' <summary>
+    ''' Adds the POINT and ANALOG entries the data needs unless given, then writes.
+    ''' </summary>
     Public Function Write(path As String) As String
         Dim add = Sub(g As String, n As String, size As Byte, data As Byte())
-                      If Not MyParams.Exists(Function(p) p.Group = g AndAlso p.Name = n) Then Raw(g, n, size, {}, data)
+                      If Not MyParams.Exists(Function(p) p.Group = g AndAlso p.Name = n) Then RawParameter(g, n, size, {}, data)
                   End Sub
         add("POINT", "USED", 2, BitConverter.GetBytes(CShort(MyPoints.Count)))
-        add("POINT", "SCALE", 4, Enc(If(Floating, -Scale, Scale)))
-        add("POINT", "RATE", 4, Enc(Rate))
+        add("POINT", "SCALE", 4, EncodeFloat(If(Floating, -Scale, Scale)))
+        add("POINT", "RATE", 4, EncodeFloat(Rate))
         add("POINT", "DATA_START", 2, {0, 0})
-        If MyPoints.Count > 0 AndAlso Not MyParams.Exists(Function(p) p.Name = "LABELS" AndAlso p.Group = "POINT") Then Str("POINT", "LABELS", MyPoints.Select(Function(p) p.Label).ToArray())
+        If MyPoints.Count > 0 AndAlso Not MyParams.Exists(Function(p) p.Name = "LABELS" AndAlso p.Group = "POINT") Then StringParameter("POINT", "LABELS", MyPoints.Select(Function(p) p.Label).ToArray())
         If MyAnalog.Count > 0 Then
             add("ANALOG", "USED", 2, BitConverter.GetBytes(CShort(MyAnalog.Count)))
-            If Not MyParams.Exists(Function(p) p.Name = "LABELS" AndAlso p.Group = "ANALOG") Then Str("ANALOG", "LABELS", MyAnalog.Select(Function(p) p.Label).ToArray())
+            If Not MyParams.Exists(Function(p) p.Name = "LABELS" AndAlso p.Group = "ANALOG") Then StringParameter("ANALOG", "LABELS", MyAnalog.Select(Function(p) p.Label).ToArray())
         End If
         Dim dataStart As Integer = 2 + (ParameterSection(0).Length + 511) \ 512
-        Raw("POINT", "DATA_START", 2, {}, BitConverter.GetBytes(CUShort(dataStart)))
+        RawParameter("POINT", "DATA_START", 2, {}, BitConverter.GetBytes(CUShort(dataStart)))
 
         Dim f As New MemoryStream()
         Dim header(511) As Byte
@@ -101,17 +111,17 @@ Public Class C3DWriter
         BitConverter.GetBytes(CUShort(MyAnalog.Count * Ratio)).CopyTo(header, 4)
         BitConverter.GetBytes(CUShort(FirstFrame)).CopyTo(header, 6)
         BitConverter.GetBytes(CUShort(FirstFrame + Frames - 1)).CopyTo(header, 8)
-        Enc(If(Floating, -Scale, Scale)).CopyTo(header, 12)
+        EncodeFloat(If(Floating, -Scale, Scale)).CopyTo(header, 12)
         BitConverter.GetBytes(CUShort(dataStart)).CopyTo(header, 16)
         BitConverter.GetBytes(Ratio).CopyTo(header, 18)
-        Enc(Rate).CopyTo(header, 20)
+        EncodeFloat(Rate).CopyTo(header, 20)
         f.Write(header, 0, 512)
         Dim ps As Byte() = ParameterSection(dataStart - 2)
         f.Write(ps, 0, ps.Length)
         f.SetLength(512 * (dataStart - 1))
         f.Position = f.Length
         Dim put = Sub(v As Single, isWord As Boolean)
-                      Dim b As Byte() = If(Floating, Enc(v), BitConverter.GetBytes(CShort(If(isWord, v, Math.Round(v / Scale)))))
+                      Dim b As Byte() = If(Floating, EncodeFloat(v), BitConverter.GetBytes(CShort(If(isWord, v, Math.Round(v / Scale)))))
                       f.Write(b, 0, b.Length)
                   End Sub
         For fr As Integer = 0 To Frames - 1
@@ -131,7 +141,9 @@ Public Class C3DWriter
         Return path
     End Function
 
-    ''' <summary>The parameter section without padding: 4-byte heading, then the entries.</summary>
+    ''' <summary>
+    ''' The parameter section without padding: 4-byte heading, then the entries.
+    ''' </summary>
     Public Function ParameterSection(blocks As Integer) As Byte()
         Dim m As New MemoryStream()
         m.Write({1, 80, CByte(blocks), If(Dec, CByte(85), CByte(84))}, 0, 4)
@@ -177,46 +189,46 @@ Public Class C3DWriter
         w.Point("LKneeAngles", knee.ToArray())
         w.Analog("Fz", Enumerable.Range(0, 20).Select(Function(i) CSng(10 * i)).ToArray())
         w.Analog("Fx", Enumerable.Range(0, 20).Select(Function(i) CSng(-i)).ToArray())
-        w.Str("POINT", "TYPE_GROUPS", {"MARKERS", "MARKER", "ANGLES", "ANGLE"}, 2)
-        w.Str("POINT", "DESCRIPTIONS", {"", "", ""})
-        w.Str("POINT", "MARKERS", {"LASI", "RASI"})
-        w.Str("POINT", "ANGLES", {"LKneeAngles"})
-        w.Str("POINT", "MARKER_UNITS", {"mm"})
-        w.Str("POINT", "ANGLE_UNITS", {"deg"})
-        w.Flt("ANALOG", "SCALE", {2}, 0.5F, 1)
-        w.Int("ANALOG", "OFFSET", 0, 0)
-        w.Flt("ANALOG", "GEN_SCALE", {}, 2)
-        w.Str("ANALOG", "UNITS", {"N", "N"})
-        w.Int("SUBJECTS", "USED", 1)
-        w.Str("SUBJECTS", "NAMES", {"Pat"})
-        w.Str("SUBJECTS", "MARKER_SETS", {"PlugInGait"})
-        w.Int("EVENT_CONTEXT", "USED", 3)
-        w.Str("EVENT_CONTEXT", "LABELS", {"Left", "Right", "General"})
-        w.Int("EVENT_CONTEXT", "ICON_IDS", 0, 1, 2)
-        w.Raw("EVENT_CONTEXT", "COLOURS", 2, {3, 3}, New Short() {255, 0, 0, 0, 255, 0, 0, 0, 255}.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
-        w.Int("EVENT", "USED", 3)
-        w.Str("EVENT", "CONTEXTS", {"Left", "Left", "Left"})
-        w.Str("EVENT", "LABELS", {"Foot Strike", "Foot Strike", "Foot Off"})
-        w.Str("EVENT", "SUBJECTS", {"Pat", "Pat", "Pat"})
-        w.Flt("EVENT", "TIMES", {2, 3}, 0, 0.08F, 0, 0.02F, 0, 0.05F)
-        w.Int("EVENT", "ICON_IDS", 1, 1, 2)
-        w.Int("EVENT", "GENERIC_FLAGS", 0, 0, 0)
-        w.Str("EVENT", "DESCRIPTIONS", {"", "", ""})
-        w.Int("ANALYSIS", "USED", 2)
-        w.Str("ANALYSIS", "NAMES", {"Step Length", "Cadence"})
-        w.Str("ANALYSIS", "CONTEXTS", {"Left", "General"})
-        w.Str("ANALYSIS", "SUBJECTS", {"Pat", "Pat"})
-        w.Str("ANALYSIS", "UNITS", {"m", "steps/min"})
-        w.Str("ANALYSIS", "DESCRIPTIONS", {"", ""})
-        w.Flt("ANALYSIS", "VALUES", {2}, 0.6F, 110)
-        w.Int("FORCE_PLATFORM", "USED", 1)
-        w.Int("FORCE_PLATFORM", "TYPE", 2)
-        w.Flt("FORCE_PLATFORM", "CORNERS", {3, 4, 1}, 0, 0, 0, 500, 0, 0, 500, 400, 0, 0, 400, 0)
-        w.Flt("FORCE_PLATFORM", "ORIGIN", {3, 1}, 1, 2, -40)
-        w.Raw("FORCE_PLATFORM", "CHANNEL", 2, {6, 1}, New Short() {1, 2, 3, 4, 5, 6}.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
-        w.Int("TRIAL", "ACTUAL_START_FIELD", 1, 0)
-        w.Int("TRIAL", "ACTUAL_END_FIELD", 10, 0)
-        w.Str("MANUFACTURER", "SOFTWARE", {"C3DWriter"})
+        w.StringParameter("POINT", "TYPE_GROUPS", {"MARKERS", "MARKER", "ANGLES", "ANGLE"}, 2)
+        w.StringParameter("POINT", "DESCRIPTIONS", {"", "", ""})
+        w.StringParameter("POINT", "MARKERS", {"LASI", "RASI"})
+        w.StringParameter("POINT", "ANGLES", {"LKneeAngles"})
+        w.StringParameter("POINT", "MARKER_UNITS", {"mm"})
+        w.StringParameter("POINT", "ANGLE_UNITS", {"deg"})
+        w.FloatParameter("ANALOG", "SCALE", {2}, 0.5F, 1)
+        w.IntegerParameter("ANALOG", "OFFSET", 0, 0)
+        w.FloatParameter("ANALOG", "GEN_SCALE", {}, 2)
+        w.StringParameter("ANALOG", "UNITS", {"N", "N"})
+        w.IntegerParameter("SUBJECTS", "USED", 1)
+        w.StringParameter("SUBJECTS", "NAMES", {"Pat"})
+        w.StringParameter("SUBJECTS", "MARKER_SETS", {"PlugInGait"})
+        w.IntegerParameter("EVENT_CONTEXT", "USED", 3)
+        w.StringParameter("EVENT_CONTEXT", "LABELS", {"Left", "Right", "General"})
+        w.IntegerParameter("EVENT_CONTEXT", "ICON_IDS", 0, 1, 2)
+        w.RawParameter("EVENT_CONTEXT", "COLOURS", 2, {3, 3}, New Short() {255, 0, 0, 0, 255, 0, 0, 0, 255}.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
+        w.IntegerParameter("EVENT", "USED", 3)
+        w.StringParameter("EVENT", "CONTEXTS", {"Left", "Left", "Left"})
+        w.StringParameter("EVENT", "LABELS", {"Foot Strike", "Foot Strike", "Foot Off"})
+        w.StringParameter("EVENT", "SUBJECTS", {"Pat", "Pat", "Pat"})
+        w.FloatParameter("EVENT", "TIMES", {2, 3}, 0, 0.08F, 0, 0.02F, 0, 0.05F)
+        w.IntegerParameter("EVENT", "ICON_IDS", 1, 1, 2)
+        w.IntegerParameter("EVENT", "GENERIC_FLAGS", 0, 0, 0)
+        w.StringParameter("EVENT", "DESCRIPTIONS", {"", "", ""})
+        w.IntegerParameter("ANALYSIS", "USED", 2)
+        w.StringParameter("ANALYSIS", "NAMES", {"Step Length", "Cadence"})
+        w.StringParameter("ANALYSIS", "CONTEXTS", {"Left", "General"})
+        w.StringParameter("ANALYSIS", "SUBJECTS", {"Pat", "Pat"})
+        w.StringParameter("ANALYSIS", "UNITS", {"m", "steps/min"})
+        w.StringParameter("ANALYSIS", "DESCRIPTIONS", {"", ""})
+        w.FloatParameter("ANALYSIS", "VALUES", {2}, 0.6F, 110)
+        w.IntegerParameter("FORCE_PLATFORM", "USED", 1)
+        w.IntegerParameter("FORCE_PLATFORM", "TYPE", 2)
+        w.FloatParameter("FORCE_PLATFORM", "CORNERS", {3, 4, 1}, 0, 0, 0, 500, 0, 0, 500, 400, 0, 0, 400, 0)
+        w.FloatParameter("FORCE_PLATFORM", "ORIGIN", {3, 1}, 1, 2, -40)
+        w.RawParameter("FORCE_PLATFORM", "CHANNEL", 2, {6, 1}, New Short() {1, 2, 3, 4, 5, 6}.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
+        w.IntegerParameter("TRIAL", "ACTUAL_START_FIELD", 1, 0)
+        w.IntegerParameter("TRIAL", "ACTUAL_END_FIELD", 10, 0)
+        w.StringParameter("MANUFACTURER", "SOFTWARE", {"C3DWriter"})
         Return w
     End Function
 End Class

@@ -64,7 +64,7 @@ Namespace EclipseBrowser
             UnknownImage = New DrawingImage
             Dim names = From a In GlobalSettingsXML.<NodeTypes>.<NodeType>.Concat(GlobalSettingsXML.<FileImages>.<FileImage>).Attributes
                         Where a.Name = "Image" OrElse a.Name = "MultiImage" Select a.Value
-            For Each imageName In names.Concat({"CheckBoxes24", "Erase24", "Search16", "proEclipse12", "proEclipse48"})
+            For Each imageName In names.Concat({"CheckBoxes24", "Erase24", "Search16"})
                 ImageSources(imageName) = UnknownImage
             Next
         End Sub
@@ -220,7 +220,7 @@ Namespace EclipseBrowser
         End Sub
 
         Public Sub ShowAboutBox()
-            Dim about As New AboutBox With {.DataContext = New AboutBoxViewModel}
+            Dim about As New AboutBox
             about.ShowDialog()
         End Sub
 
@@ -232,22 +232,32 @@ Namespace EclipseBrowser
                 Dim report = EclipseNodeTreeViewModel.CurrentlySelectedTreeNode.ListViewSelection.Find(Function(n) n.Stereotype = ST_Report)
                 If report Is Nothing Then Return
                 If String.IsNullOrEmpty(ReportPolygonReportToFusionPath) Then InitializeFusion()
-                If String.IsNullOrEmpty(ReportPolygonReportToFusionPath) Then Throw New IO.FileNotFoundException(SubjectMeasurementsModule.PolygonAdapterFilename & " was not found.")
                 Process.Start(ReportPolygonReportToFusionPath, """" & report.NodePath & """ """ & AsmPreferencesViewModel.FusionFile & """")
             Catch ex As Exception
                 MessageBox.Show("Error: " & ex.Message, "Export to Fusion", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End Sub
 
+        ''' <summary>
+        ''' Also called from the archive worker, so the event is raised on the UI thread.
+        ''' </summary>
         Friend Sub RaiseEditDataEvent(nodeID As Integer, section As String, subSection As String, key As String)
-            RaiseEvent EditData(nodeID, section, subSection, key)
+            If Dispatcher.CheckAccess() Then
+                RaiseEvent EditData(nodeID, section, subSection, key)
+            Else
+                Dispatcher.BeginInvoke(Sub() RaiseEvent EditData(nodeID, section, subSection, key))
+            End If
         End Sub
 
         ''' <summary>
         ''' Also called from search threads, so the event is raised on the UI thread.
         ''' </summary>
         Friend Sub RaiseNodeCreated(node As EclipseNodeBaseClass)
-            Dispatcher.BeginInvoke(Sub() RaiseEvent NodeCreated(node.Stereotype, node.ID))
+            If Dispatcher.CheckAccess() Then
+                RaiseEvent NodeCreated(node.Stereotype, node.ID)
+            Else
+                Dispatcher.BeginInvoke(Sub() RaiseEvent NodeCreated(node.Stereotype, node.ID))
+            End If
         End Sub
 
         Friend Sub RaiseEditNodeEvent(stereotype As String, nodeID As Integer)
@@ -260,8 +270,10 @@ Namespace EclipseBrowser
         Friend Sub RaiseNewActiveNodeEvent(node As EclipseNodeTreeViewModel)
             ListPane.DataContext = node
             GridViewColumns.SetCurrentTreeNode(NodeGridView, node)
-            If node.NodeType.CanBeActiveNode Then AsmActiveNode = node.EclipseNode(node.EclipseNodeID)
-            RaiseEvent NewActiveNode(node.Stereotype, node.EclipseNodeID)
+            If node.NodeType.CanBeActiveNode Then
+                AsmActiveNode = node.EclipseNode(node.EclipseNodeID)
+                RaiseEvent NewActiveNode(node.Stereotype, node.EclipseNodeID)
+            End If
         End Sub
 
         Friend Sub RaiseNewSelectedNodeEvent(nodeID As Integer)
@@ -391,9 +403,16 @@ Namespace EclipseBrowser
             Dim node = EclipseNodeTreeViewModel.CurrentlySelectedTreeNode
             If SelectedScheme Is Nothing OrElse node Is Nothing OrElse (MySearchTask IsNot Nothing AndAlso Not MySearchTask.IsCompleted) Then Return
             If node.ContainsSearchResults Then node = node.Parent
-            Dim search As New CurrentSearchViewModel(node, SelectedScheme)
+            Dim search As CurrentSearchViewModel
+            Try
+                search = New CurrentSearchViewModel(node, SelectedScheme)
+            Catch ex As Exception
+                MessageBox.Show("Error: " & ex.Message, "Search Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                Return
+            End Try
             MySearch = search
             search.SelectSearchNode()
+            GridViewColumns.SetColumnSource(NodeGridView)
             MySearchTask = Threading.Tasks.Task.Run(Sub() node.Search(search))
             MySearchTimer.Start()
         End Sub

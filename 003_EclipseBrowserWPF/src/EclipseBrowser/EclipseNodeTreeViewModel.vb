@@ -371,8 +371,8 @@ Namespace EclipseBrowser
 
                 End If
                 If MyIsSelected Then
-                    CurrentBrowser.RaiseNewActiveNodeEvent(Me)
                     AsmPreferencesViewModel.CurrentFolder = NodePath
+                    CurrentBrowser.RaiseNewActiveNodeEvent(Me)
                 End If
             End Set
         End Property

@@ -52,6 +52,8 @@ Namespace EclipseBrowser
                 Dim mArchiveViewModel As New ArchiveViewModel(MyNode, True, mArchiveWindow)
 
                 mArchiveViewModel.BackupIsTrueArchiveIsFalse = MyBackupIsTrueArchiveIsFalse
+                ' The constructor filled the backup setting; an archive reads its own folder.
+                If String.IsNullOrEmpty(mArchiveViewModel.DestinationFolder) Then mArchiveViewModel.DestinationFolder = MyNode.Parent.NodePath
 
                 'Start this milling....that's all you have to do here :)
                 mArchiveViewModel.StartCountingFiles()

@@ -188,7 +188,7 @@ Namespace EclipseBrowser
         ''' Rebuilds the columns for the selected tree node. It does nothing when no node is
         ''' selected.
         ''' </summary>
-        Private Sub SetColumnSource(ByVal obj As DependencyObject)
+        Friend Sub SetColumnSource(ByVal obj As DependencyObject)
             If EclipseNodeTreeViewModel.CurrentlySelectedTreeNode Is Nothing Then Return
 
             Dim n = EclipseNodeTreeViewModel.CurrentlySelectedTreeNode
@@ -215,8 +215,9 @@ Namespace EclipseBrowser
                     ' A search node shown without its search path takes its columns from its
                     ' parent's stereotype.
                     GetColumnSource(obj).Stereotype = If(n.Stereotype = "SEARCH", n.EclipseNodeParentStereoType, n.Stereotype)
+                    GetColumnSource(obj).RemoveTemporaryColumns()
                     If CurrentBrowser.ShowMarkedNodesList Then
-                        Dim v As XElement = <ColumnType Width="250" Label="Marked Node Path" Type="MarkedNodePath"/>
+                        Dim v As XElement = <ColumnType Width="250" Label="Marked Node Path" Type="MarkedNodePath" Temporary="True"/>
 
                         Dim vm As New EclipseColumnViewModel(New XElement(v))
                         GetColumnSource(obj).AddTemporaryColumnToBeginning(vm)

@@ -55,7 +55,8 @@ Namespace EclipseBrowser
 
     ''' <summary>
     ''' Parameter: the node whose list is exported, else the selected tree node. Search results
-    ''' export themselves; other lists give a header row and one row per child in the shown columns.
+    ''' export themselves; other lists give a header row and one row per shown node (the marked
+    ''' nodes while their list is shown) in the shown columns.
     ''' </summary>
     Friend MustInherit Class ExportListCommandBase
         Implements System.Windows.Input.ICommand
@@ -77,7 +78,7 @@ Namespace EclipseBrowser
             End If
             Try
                 Dim mColumns = GridViewColumnCollectionBehaviour.CurrentColumns.SourceCollection.Cast(Of EclipseColumnViewModel).ToList
-                Dim mRows = mNode.ListViewChildren
+                Dim mRows = If(CurrentBrowser.ShowMarkedNodesList, EclipseNodeViewModel.CurrentMarkedNodesCollection, mNode.ListViewChildren)
                 Dim mValues(mRows.Count, mColumns.Count - 1) As Object
                 For J As Integer = 0 To mColumns.Count - 1
                     mValues(0, J) = mColumns(J).HeaderText
@@ -97,8 +98,12 @@ Namespace EclipseBrowser
                 Case "CELLTYPE_Created" : Return node.Created.ToString
                 Case "CELLTYPE_Modified" : Return node.Modified.ToString
                 Case "CELLTYPE_Path", "CELLTYPE_MarkedNodeFilepath" : Return node.NodePath
-                Case "CELLTYPE_StaticData" : Return If(node.StaticData.ContainsKey(col.Key), node.StaticData(col.Key), "").ToString
-                Case Else : Return node.MetaDataValue("", col.MetaDataKey)
+                Case "CELLTYPE_StaticData"
+                    Dim value = If(node.StaticData.ContainsKey(col.Key), node.StaticData(col.Key), "")
+                    Return If(TypeOf value Is String(), String.Join(", ", DirectCast(value, String())), value.ToString)
+                Case Else
+                    Dim shown = node.MetaData
+                    Return If(shown.ContainsKey(col.MetaDataKey), shown(col.MetaDataKey), "")
             End Select
         End Function
 

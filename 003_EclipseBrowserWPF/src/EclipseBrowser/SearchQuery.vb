@@ -75,7 +75,8 @@ Namespace EclipseBrowser
             Dim t = Me.QueryEntryReturnNodeType
             For Each child In MyChildren
                 Dim childResult = child.GetDeepestQueryType()
-                If t Is Nothing OrElse Not t.IsPassedNodeParentTypeOfThisNode(childResult) Then
+                ' Entries of no type are skipped.
+                If childResult IsNot Nothing AndAlso (t Is Nothing OrElse Not t.IsPassedNodeParentTypeOfThisNode(childResult)) Then
                     t = childResult
                 End If
             Next
@@ -164,9 +165,17 @@ Namespace EclipseBrowser
         End Sub
 
         ''' <summary>
-        ''' When GetNodeOfType returns Nothing, the entry fails without reading any file.
+        ''' When GetNodeOfType returns Nothing, the entry fails without reading any file. An entry
+        ''' of no type (STEREOTYPE="ALL") is checked on the node and then on each parent in turn.
         ''' </summary>
         Protected Overrides Function DoSearch(node As EclipseNodeBaseClass) As Boolean
+            If MyEntryQueryReturnType Is Nothing Then
+                Do While node IsNot Nothing
+                    If MyFileType.Search(node, MyVariableType) Then Return True
+                    node = node.Parent
+                Loop
+                Return False
+            End If
             Dim n = node.GetNodeOfType(MyEntryQueryReturnType)
 
             If n IsNot Nothing AndAlso MyFileType.Search(n, MyVariableType) Then
@@ -232,7 +241,8 @@ Namespace EclipseBrowser
         Public Overrides Function Search(ByVal node As EclipseNodeBaseClass) As Boolean
             'if node is of same type or a parent type (=higher, closer to Model) from other return type than we don't need to do anything
             If MyDeepestType Is Nothing Then
-                MyDeepestType = GetDeepestQueryType()
+                ' With no entry of a type, the return type is used.
+                MyDeepestType = If(GetDeepestQueryType(), MyReturnType)
             End If
             ' When this holds, the return type replaces the deepest type in the stored field, so
             ' it also applies to every later call.
@@ -262,7 +272,7 @@ Namespace EclipseBrowser
         Public Function SearchChildren(ByVal node As EclipseNodeBaseClass) As Boolean
             'only check children if either the highest in value for the searchquery or for the node itself...
             'if not, no children can (or need to be!) tested
-            Return GetDeepestQueryType().IsPassedNodeParentTypeOfThisNode(node.NodeType) OrElse MyReturnType.IsPassedNodeParentTypeOfThisNode(node.NodeType)
+            Return If(GetDeepestQueryType(), MyReturnType).IsPassedNodeParentTypeOfThisNode(node.NodeType) OrElse MyReturnType.IsPassedNodeParentTypeOfThisNode(node.NodeType)
         End Function
     End Class
 
