@@ -56,11 +56,11 @@ Public Class C3DAnalogChannel
                 ' Frames past the end of the buffer keep their zero values.
                 If index + nBytesPerUnit > MyFile.MyC3DData.Length Then Exit For
                 If isFP Then
-                    MySamples(frame * ratio + s) = C3DFile.ToSingle(MyFile.MyC3DData, index)
+                    MySamples(frame * ratio + s) = MyFile.ToSingle(MyFile.MyC3DData, index)
                 ElseIf MyFile.AnalogFormat = EC3DAnalogFormats.Unsigned Then
-                    MySamples(frame * ratio + s) = BitConverter.ToUInt16(MyFile.MyC3DData, index)
+                    MySamples(frame * ratio + s) = MyFile.ToUInt16(MyFile.MyC3DData, index)
                 Else
-                    MySamples(frame * ratio + s) = BitConverter.ToInt16(MyFile.MyC3DData, index)
+                    MySamples(frame * ratio + s) = MyFile.ToInt16(MyFile.MyC3DData, index)
                 End If
             Next
         Next

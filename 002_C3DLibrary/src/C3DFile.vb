@@ -23,7 +23,7 @@ Public Class C3DFile
         ''' <param name="index"></param>
         ''' <param name="data"></param>
         ''' <remarks></remarks>
-        Public Sub New(ByRef index As Integer, ByRef data As Byte())
+        Public Sub New(ByRef index As Integer, ByRef data As Byte(), file As C3DFile)
             ' The name length byte, when above 128, means the entry is locked and the length is
             ' stored negated. For example, 251 means length 5 and locked.
             Dim nLength As Byte = data(index)
@@ -38,7 +38,7 @@ Public Class C3DFile
 
             ' nsize counts from the start of this 2-byte field to the next entry. The index jumps
             ' by it whatever the description length.
-            Dim nsize As UInt16 = BitConverter.ToUInt16(data, index)
+            Dim nsize As UInt16 = file.ToUInt16(data, index)
             nLength = data(index + 2)
             MyDescription = GetEncodedString(data, index + 3, nLength)
             index += nsize
@@ -132,6 +132,10 @@ Public Class C3DFile
     Private Class C3D_PARAM
         Inherits C3D_BASE
         Private MyGroupID As Byte
+        ''' <summary>
+        ''' The file being read, whose data format decodes the words and floats.
+        ''' </summary>
+        Private MyFile As C3DFile
 
         Public Sub SaveXML(ByRef parentXE As XElement)
             Dim MyXE As New XElement("PARAM")
@@ -155,7 +159,8 @@ Public Class C3DFile
             MyGroupID = groupID
         End Sub
 
-        Public Sub New(ByRef index As Integer, ByRef data As Byte())
+        Public Sub New(ByRef index As Integer, ByRef data As Byte(), file As C3DFile)
+            MyFile = file
             Dim nLength As Byte = data(index)
             If nLength > 128 Then
                 nLength = (256 - nLength)
@@ -166,7 +171,7 @@ Public Class C3DFile
             index += nLength + 2
             ' The constructor always ends at nEndIndex, taken from the 2-byte offset, however many
             ' bytes it consumed.
-            Dim nEndIndex As Integer = index + BitConverter.ToUInt16(data, index)
+            Dim nEndIndex As Integer = index + MyFile.ToUInt16(data, index)
             ' The element size byte is 255 for characters and 1, 2 or 4 for numbers. Any other
             ' value throws below.
             MyReadObjectSizeInBytes = data(index + 2)
@@ -298,11 +303,11 @@ Public Class C3DFile
                     ob = Convert.ToSByte(data(index))
                 End If
             ElseIf type Is GetType(UInt16) Then
-                ob = BitConverter.ToUInt16(data, index)
+                ob = MyFile.ToUInt16(data, index)
             ElseIf type Is GetType(Int16) Then
-                ob = BitConverter.ToInt16(data, index)
+                ob = MyFile.ToInt16(data, index)
             ElseIf type Is GetType(Single) Then
-                ob = C3DFile.ToSingle(data, index)
+                ob = MyFile.ToSingle(data, index)
             Else
                 Throw New System.Exception("ExtractValueAndAdjustIndex() UNKNOWN TYPE")
             End If
@@ -1039,10 +1044,9 @@ Public Class C3DFile
     Private MyVideoRateDivider As Integer
     Private MyBytesPerFrame As Integer
     ''' <summary>
-    ''' This is shared, so the format of the most recently loaded file applies to every instance,
-    ''' including ToSingle calls made for other files.
+    ''' The format of this file's floats and words, from its processor type byte.
     ''' </summary>
-    Private Shared MyDataFormat As EC3DDataFormats = EC3DDataFormats.PC
+    Private MyDataFormat As EC3DDataFormats = EC3DDataFormats.PC
 
     Private MyInvalidSubject As C3DSubject = New C3DSubject({0, -1}, Me)
     Private MyInvalidTrajectory As C3DTrajectory = New C3DTrajectory({0, -1}, Me)
@@ -1063,7 +1067,19 @@ Public Class C3DFile
 
     End Sub
 
-    Friend Shared Shadows Function ToSingle(ByRef data() As Byte, index As Integer) As Single
+    ''' <summary>
+    ''' 16-bit words are big-endian in MIPS files and little-endian in PC and DEC files.
+    ''' </summary>
+    Friend Function ToUInt16(ByRef data() As Byte, index As Integer) As UInt16
+        If MyDataFormat <> EC3DDataFormats.MIPS Then Return BitConverter.ToUInt16(data, index)
+        Return CUShort(data(index)) << 8 Or data(index + 1)
+    End Function
+
+    Friend Function ToInt16(ByRef data() As Byte, index As Integer) As Int16
+        Return BitConverter.ToInt16(BitConverter.GetBytes(ToUInt16(data, index)), 0)
+    End Function
+
+    Friend Shadows Function ToSingle(ByRef data() As Byte, index As Integer) As Single
         If MyDataFormat = EC3DDataFormats.PC Then Return BitConverter.ToSingle(data, index)
         ' DEC swaps the two 16-bit halves and MIPS reverses all four bytes.
         Dim nord As SByte() = New SByte() {2, 3, 0, 1}
@@ -1084,13 +1100,8 @@ Public Class C3DFile
                 End If
             End If
         End If
-        ' The converted bytes are written back into data, so the buffer is changed in place. For
-        ' DEC and MIPS files, a second call on the same offset reads bytes that are already
-        ' converted and gives a different value.
-        For i As Integer = 0 To 3
-            data(index + i) = newbytes(i)
-        Next
-        Return BitConverter.ToSingle(data, index)
+        ' The converted bytes are a copy, so data keeps the bytes as stored.
+        Return BitConverter.ToSingle(newbytes, 0)
     End Function
 
     ''' <summary>
@@ -1125,8 +1136,8 @@ Public Class C3DFile
             Dim i As Integer = (MyParamSectionStart - 1) * 512 'i = index of first Group/Parameter
             If i >= MyC3DData.Length Then Throw New System.Exception("NO PARAMETER SECTION IN C3D FILE!")
             ' This is the processor type byte of the parameter header: 84 is PC, 85 is DEC and 86
-            ' is MIPS. It must be set before the header Singles at offsets 12 and 20 are read,
-            ' because ToSingle depends on it.
+            ' is MIPS. It must be set before the header words and Singles are read, because
+            ' ToUInt16 and ToSingle depend on it.
             Select Case MyC3DData(i + 3)
                 Case 84
                     MyDataFormat = EC3DDataFormats.PC
@@ -1138,15 +1149,15 @@ Public Class C3DFile
                     Throw New System.Exception("UNKNOWN DATA FORMAT - INVALID C3D FILE")
             End Select
 
-            Dim dataBlocks As UInt16 = BitConverter.ToUInt16(MyC3DData, 2)
-            Dim framesWithNoData As UInt16 = BitConverter.ToUInt16(MyC3DData, 4)
-            MyStartFrame = BitConverter.ToUInt16(MyC3DData, 6)
-            MyEndFrame = BitConverter.ToUInt16(MyC3DData, 8)
+            Dim dataBlocks As UInt16 = ToUInt16(MyC3DData, 2)
+            Dim framesWithNoData As UInt16 = ToUInt16(MyC3DData, 4)
+            MyStartFrame = ToUInt16(MyC3DData, 6)
+            MyEndFrame = ToUInt16(MyC3DData, 8)
             MyVideoScale = ToSingle(MyC3DData, 12)
             ' Judging by its use, this word is the 1-based block where frame data starts. It must
             ' equal POINT:DATA_START, and parameter parsing stops before it.
-            Dim blocksInParameterSection As UInt16 = BitConverter.ToUInt16(MyC3DData, 16)
-            MyAnalogToVideoRatio = BitConverter.ToInt16(MyC3DData, 18)
+            Dim blocksInParameterSection As UInt16 = ToUInt16(MyC3DData, 16)
+            MyAnalogToVideoRatio = ToInt16(MyC3DData, 18)
             MyVideoRate = ToSingle(MyC3DData, 20)
 
             'parameter section start
@@ -1165,13 +1176,13 @@ Public Class C3DFile
                 ' ID bytes 128 to 255 are negated group IDs and mark groups. Bytes 1 to 127 are
                 ' parameters that carry their group's positive ID.
                 If MyC3DData(i + 1) >= 128 Then ' is a group
-                    Dim grp As New C3D_GROUP(i, MyC3DData)
+                    Dim grp As New C3D_GROUP(i, MyC3DData, Me)
                     ' Only 128 slots exist, so a file with more group records throws here and is
                     ' reported invalid.
                     MyC3DGroups(groupCount) = grp
                     groupCount += 1
                 Else ' is a parameter
-                    Dim par As New C3D_PARAM(i, MyC3DData)
+                    Dim par As New C3D_PARAM(i, MyC3DData, Me)
                     MyC3DParams.Add(par)
                     paramCount(par.GroupID) += 1
                 End If
@@ -1311,6 +1322,7 @@ Public Class C3DFile
 
 
     Public Function Save() As Boolean
+        Dim F As FileStream = Nothing
         Try
             ' These are set before measuring, DATA_START with a placeholder of the same size, so the
             ' measured size is the size written. Index {0, -1} stores each one as a single scalar.
@@ -1338,7 +1350,7 @@ Public Class C3DFile
 
             Me.SetParameterValue("POINT", "DATA_START", FirstDataBlockIndex, {0, -1})
 
-            Dim F As FileStream = File.Create(MyFilePath)
+            F = File.Create(MyFilePath)
             F.WriteByte(MyParamSectionStart)
             F.WriteByte(80)
 
@@ -1395,6 +1407,9 @@ Public Class C3DFile
             ' INVALID element.
             MyFileIsValid = False
             MyErrorMessage = "Error writing C3D file: " & MyFilePath & vbCrLf & vbCrLf & ex.Message
+        Finally
+            ' A failed save closes the file too, so it is not left locked.
+            If F IsNot Nothing Then F.Close()
         End Try
         Return False
 

@@ -39,6 +39,7 @@ Public Class C3DString
 
     Public Overrides Function FromString(str As String) As Boolean
         MyString = str
+        Return True
     End Function
 
 End Class

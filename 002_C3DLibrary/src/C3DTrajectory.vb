@@ -78,18 +78,18 @@ Public Class C3DTrajectory
         For frame As Integer = 0 To MyFile.EndFrame - MyFile.StartFrame
             For c As Integer = 0 To 2
                 If isFP Then
-                    MyRXYZ(c + 1)(frame) = C3DFile.ToSingle(MyFile.MyC3DData, index + c * 4)
+                    MyRXYZ(c + 1)(frame) = MyFile.ToSingle(MyFile.MyC3DData, index + c * 4)
                 Else
-                    MyRXYZ(c + 1)(frame) = BitConverter.ToInt16(MyFile.MyC3DData, index + c * 2) * factor
+                    MyRXYZ(c + 1)(frame) = MyFile.ToInt16(MyFile.MyC3DData, index + c * 2) * factor
                 End If
             Next
             If isFP Then
-                MyRXYZ(0)(frame) = C3DFile.ToSingle(MyFile.MyC3DData, index + 12)
+                MyRXYZ(0)(frame) = MyFile.ToSingle(MyFile.MyC3DData, index + 12)
                 ' The residual is read as a 16-bit word stored as a float, so 32768 and above wrap
                 ' like a signed short, e.g. 65535 becomes -1.
                 If MyRXYZ(0)(frame) >= 32768.0F Then MyRXYZ(0)(frame) -= 65536.0F
             Else
-                MyRXYZ(0)(frame) = BitConverter.ToInt16(MyFile.MyC3DData, index + 6)
+                MyRXYZ(0)(frame) = MyFile.ToInt16(MyFile.MyC3DData, index + 6)
             End If
             ' A positive residual keeps only its low byte, scaled: 515 (0x0203) becomes 3 *
             ' factor. Zero and negative residuals are left as they are.
@@ -359,12 +359,12 @@ Public Class C3DTrajectory
 
     ''' <summary>
     ''' Samples are evenly spaced and include both ends: times 0 to 1 with 5 samples give 0, 0.25,
-    ''' 0.5, 0.75, 1.
+    ''' 0.5, 0.75, 1. A single sample is taken at time1.
     ''' </summary>
     Public Function GetTimeNormalizedValuesBetween(time1 As Single, time2 As Single, sampleCnt As Integer, component As EC3DTrajectoryComponent) As C3DType()
         Dim ret(sampleCnt - 1) As C3DType
         For i As Integer = 0 To sampleCnt - 1
-            ret(i) = GetValueAt(time1 + (time2 - time1) * i / (sampleCnt - 1), component)
+            ret(i) = GetValueAt(time1 + (time2 - time1) * If(sampleCnt > 1, i / (sampleCnt - 1), 0), component)
         Next
         Return ret
     End Function

@@ -7,8 +7,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Opening, reading, editing, saving and exporting through C3DFile, then the rules and error
-''' paths they rest on. Every test writes its own file with C3DWriter. One class, so tests run
-''' one at a time (C3DFile keeps the float format of the last file opened in a shared field).
+''' paths they rest on. Every test writes its own file with C3DWriter.
 ''' </summary>
 Public Class C3DFileTests
     Private Shared Function Open(path As String) As C3DFile
@@ -171,6 +170,9 @@ Public Class C3DFileTests
             c3d.GetTrajectory(i).ExpandBoundingBox(bb)
         Next
         Assert.Equal("-100 5 30 100 30 30", bb.ToString())
+        Dim text As New C3DString("a")
+        Assert.True(text.FromString("b"))
+        Assert.Equal("b", text.ToString())
     End Sub
 
     <Fact>
@@ -209,13 +211,22 @@ Public Class C3DFileTests
         Assert.Contains(param, c3d.ErrorMessage)
     End Sub
 
-    <Fact>
-    Public Sub Open_DecFloats_ReadsValues()
-        Dim c3d = Open(C3DWriter.Sample(dec:=True), "dec")
+    ' DEC floats and big-endian MIPS words and floats, with the frames read after a PC file is
+    ' opened: each file keeps its own format.
+    <Theory>
+    <InlineData(True, False, True)>
+    <InlineData(False, True, True)>
+    <InlineData(False, True, False)>
+    Public Sub Open_DecAndMipsFiles_ReadValues(dec As Boolean, mips As Boolean, floating As Boolean)
+        Dim c3d = Open(C3DWriter.Sample(floating, dec, mips), "format")
+        Open(C3DWriter.Sample(), "formatpc")
+        Assert.Equal({1, 10, 2}, {c3d.StartFrame, c3d.EndFrame, c3d.AnalogToVideoRatio})
         Assert.Equal(100.0F, c3d.VideoRate)
         Assert.Equal("30 23 30", c3d.GetTrajectory("LASI").GetPointAt(3).ToString())
         Assert.Equal(0.08F, c3d.GetEvent(2).Time)
         Assert.Equal(-40.0F, c3d.GetForceplate(0).Origin(2))
+        Assert.Equal(New Short() {1, 2, 3, 4, 5, 6}, c3d.GetForceplate(0).AnalogChannelIndices)
+        Assert.Equal("0 -2 -4 -6", String.Join(" ", Entity(c3d.SaveAsXML(), "AnalogChannels", "Fx").Value.Split(" "c).Take(4)))
     End Sub
 
     ' Events are kept in time order; a start pairs with the next end, and equal start and end chain.

@@ -5,11 +5,13 @@ Imports System.Text
 ''' Writes small C3D files as the library reads them: a 512-byte header block, the parameter
 ''' section from block 2 (groups, each followed by its parameters) and then the frames, all in
 ''' 512-byte blocks. Points are X, Y, Z and the residual word per frame; analog samples follow
-''' per sub-frame and channel. Floats are PC or, with Dec, DEC format.
+''' per sub-frame and channel. Floats are PC or, with Dec, DEC format; with Mips, words and floats
+''' are big-endian.
 ''' </summary>
 Public Class C3DWriter
     Public Floating As Boolean = True
     Public Dec As Boolean = False
+    Public Mips As Boolean = False
     Private Const Scale As Single = 0.1F
     Private Const Rate As Single = 100
     Private Const FirstFrame As Short = 1
@@ -48,7 +50,7 @@ Public Class C3DWriter
         m.WriteByte(If(locked, CByte(256 - n.Length), CByte(n.Length)))
         m.WriteByte(0) ' group ID, set when written
         m.Write(n, 0, n.Length)
-        m.Write(BitConverter.GetBytes(CUShort(5 + dims.Length + data.Length + d.Length)), 0, 2)
+        m.Write(Word(5 + dims.Length + data.Length + d.Length), 0, 2)
         m.WriteByte(size)
         m.WriteByte(CByte(dims.Length))
         m.Write(dims, 0, dims.Length)
@@ -69,7 +71,7 @@ Public Class C3DWriter
     End Sub
 
     Public Sub IntegerParameter(group As String, name As String, ParamArray values As Short())
-        RawParameter(group, name, 2, {CByte(values.Length)}, values.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
+        RawParameter(group, name, 2, {CByte(values.Length)}, values.SelectMany(Function(v) Word(v)).ToArray())
     End Sub
 
     Public Sub FloatParameter(group As String, name As String, dims As Byte(), ParamArray values As Single())
@@ -77,12 +79,21 @@ Public Class C3DWriter
     End Sub
 
     ''' <summary>
-    ''' A float as stored: PC, or DEC (16-bit halves swapped, exponent 2 higher).
+    ''' A float as stored: PC, DEC (16-bit halves swapped, exponent 2 higher) or MIPS (bytes reversed).
     ''' </summary>
     Public Function EncodeFloat(v As Single) As Byte()
+        If Mips Then Return BitConverter.GetBytes(v).Reverse().ToArray()
         If Not Dec OrElse v = 0 Then Return BitConverter.GetBytes(v)
         Dim b As Byte() = BitConverter.GetBytes(v * 4)
         Return {b(2), b(3), b(0), b(1)}
+    End Function
+
+    ''' <summary>
+    ''' A 16-bit word as stored: low byte first, or high byte first with Mips.
+    ''' </summary>
+    Public Function Word(v As Integer) As Byte()
+        Dim b As Byte() = BitConverter.GetBytes(CUShort(v And &HFFFF))
+        Return If(Mips, b.Reverse().ToArray(), b)
     End Function
 
     ''' <summary>
@@ -92,28 +103,28 @@ Public Class C3DWriter
         Dim add = Sub(g As String, n As String, size As Byte, data As Byte())
                       If Not MyParams.Exists(Function(p) p.Group = g AndAlso p.Name = n) Then RawParameter(g, n, size, {}, data)
                   End Sub
-        add("POINT", "USED", 2, BitConverter.GetBytes(CShort(MyPoints.Count)))
+        add("POINT", "USED", 2, Word(MyPoints.Count))
         add("POINT", "SCALE", 4, EncodeFloat(If(Floating, -Scale, Scale)))
         add("POINT", "RATE", 4, EncodeFloat(Rate))
         add("POINT", "DATA_START", 2, {0, 0})
         If MyPoints.Count > 0 AndAlso Not MyParams.Exists(Function(p) p.Name = "LABELS" AndAlso p.Group = "POINT") Then StringParameter("POINT", "LABELS", MyPoints.Select(Function(p) p.Label).ToArray())
         If MyAnalog.Count > 0 Then
-            add("ANALOG", "USED", 2, BitConverter.GetBytes(CShort(MyAnalog.Count)))
+            add("ANALOG", "USED", 2, Word(MyAnalog.Count))
             If Not MyParams.Exists(Function(p) p.Name = "LABELS" AndAlso p.Group = "ANALOG") Then StringParameter("ANALOG", "LABELS", MyAnalog.Select(Function(p) p.Label).ToArray())
         End If
         Dim dataStart As Integer = 2 + (ParameterSection(0).Length + 511) \ 512
-        RawParameter("POINT", "DATA_START", 2, {}, BitConverter.GetBytes(CUShort(dataStart)))
+        RawParameter("POINT", "DATA_START", 2, {}, Word(dataStart))
 
         Dim f As New MemoryStream()
         Dim header(511) As Byte
         header(0) = 2 : header(1) = 80
-        BitConverter.GetBytes(CUShort(MyPoints.Count)).CopyTo(header, 2)
-        BitConverter.GetBytes(CUShort(MyAnalog.Count * Ratio)).CopyTo(header, 4)
-        BitConverter.GetBytes(CUShort(FirstFrame)).CopyTo(header, 6)
-        BitConverter.GetBytes(CUShort(FirstFrame + Frames - 1)).CopyTo(header, 8)
+        Word(MyPoints.Count).CopyTo(header, 2)
+        Word(MyAnalog.Count * Ratio).CopyTo(header, 4)
+        Word(FirstFrame).CopyTo(header, 6)
+        Word(FirstFrame + Frames - 1).CopyTo(header, 8)
         EncodeFloat(If(Floating, -Scale, Scale)).CopyTo(header, 12)
-        BitConverter.GetBytes(CUShort(dataStart)).CopyTo(header, 16)
-        BitConverter.GetBytes(Ratio).CopyTo(header, 18)
+        Word(dataStart).CopyTo(header, 16)
+        Word(Ratio).CopyTo(header, 18)
         EncodeFloat(Rate).CopyTo(header, 20)
         f.Write(header, 0, 512)
         Dim ps As Byte() = ParameterSection(dataStart - 2)
@@ -121,7 +132,7 @@ Public Class C3DWriter
         f.SetLength(512 * (dataStart - 1))
         f.Position = f.Length
         Dim put = Sub(v As Single, isWord As Boolean)
-                      Dim b As Byte() = If(Floating, EncodeFloat(v), BitConverter.GetBytes(CShort(If(isWord, v, Math.Round(v / Scale)))))
+                      Dim b As Byte() = If(Floating, EncodeFloat(v), Word(CInt(If(isWord, v, Math.Round(v / Scale)))))
                       f.Write(b, 0, b.Length)
                   End Sub
         For fr As Integer = 0 To Frames - 1
@@ -146,14 +157,14 @@ Public Class C3DWriter
     ''' </summary>
     Public Function ParameterSection(blocks As Integer) As Byte()
         Dim m As New MemoryStream()
-        m.Write({1, 80, CByte(blocks), If(Dec, CByte(85), CByte(84))}, 0, 4)
+        m.Write({1, 80, CByte(blocks), If(Dec, CByte(85), If(Mips, CByte(86), CByte(84)))}, 0, 4)
         For id As Integer = 1 To MyGroups.Count
             Dim g As String = MyGroups(id - 1)
             Dim n As Byte() = Encoding.UTF8.GetBytes(g)
             m.Write({If(MyLocked.Contains(g), CByte(256 - n.Length), CByte(n.Length)), CByte(256 - id)}, 0, 2)
             m.Write(n, 0, n.Length)
             Dim d As Byte() = Encoding.UTF8.GetBytes(If(GroupDescriptions.ContainsKey(g), GroupDescriptions(g), ""))
-            m.Write(BitConverter.GetBytes(CUShort(3 + d.Length)), 0, 2)
+            m.Write(Word(3 + d.Length), 0, 2)
             m.WriteByte(CByte(d.Length))
             m.Write(d, 0, d.Length)
             For Each p In MyParams.Where(Function(x) x.Group = g)
@@ -176,8 +187,8 @@ Public Class C3DWriter
     ''' per frame, one subject, three contexts, three events stored out of time order, two ANALYSIS
     ''' parameters and one force plate.
     ''' </summary>
-    Public Shared Function Sample(Optional floating As Boolean = True, Optional dec As Boolean = False) As C3DWriter
-        Dim w As New C3DWriter With {.Floating = floating, .Dec = dec, .Ratio = 2}
+    Public Shared Function Sample(Optional floating As Boolean = True, Optional dec As Boolean = False, Optional mips As Boolean = False) As C3DWriter
+        Dim w As New C3DWriter With {.Floating = floating, .Dec = dec, .Mips = mips, .Ratio = 2}
         Dim lasi As New List(Of Single), rasi As New List(Of Single), knee As New List(Of Single)
         For f As Integer = 1 To 10
             lasi.AddRange({10 * f, 20 + f, 30, 2})
@@ -205,7 +216,7 @@ Public Class C3DWriter
         w.IntegerParameter("EVENT_CONTEXT", "USED", 3)
         w.StringParameter("EVENT_CONTEXT", "LABELS", {"Left", "Right", "General"})
         w.IntegerParameter("EVENT_CONTEXT", "ICON_IDS", 0, 1, 2)
-        w.RawParameter("EVENT_CONTEXT", "COLOURS", 2, {3, 3}, New Short() {255, 0, 0, 0, 255, 0, 0, 0, 255}.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
+        w.RawParameter("EVENT_CONTEXT", "COLOURS", 2, {3, 3}, New Short() {255, 0, 0, 0, 255, 0, 0, 0, 255}.SelectMany(Function(v) w.Word(v)).ToArray())
         w.IntegerParameter("EVENT", "USED", 3)
         w.StringParameter("EVENT", "CONTEXTS", {"Left", "Left", "Left"})
         w.StringParameter("EVENT", "LABELS", {"Foot Strike", "Foot Strike", "Foot Off"})
@@ -225,7 +236,7 @@ Public Class C3DWriter
         w.IntegerParameter("FORCE_PLATFORM", "TYPE", 2)
         w.FloatParameter("FORCE_PLATFORM", "CORNERS", {3, 4, 1}, 0, 0, 0, 500, 0, 0, 500, 400, 0, 0, 400, 0)
         w.FloatParameter("FORCE_PLATFORM", "ORIGIN", {3, 1}, 1, 2, -40)
-        w.RawParameter("FORCE_PLATFORM", "CHANNEL", 2, {6, 1}, New Short() {1, 2, 3, 4, 5, 6}.SelectMany(Function(v) BitConverter.GetBytes(v)).ToArray())
+        w.RawParameter("FORCE_PLATFORM", "CHANNEL", 2, {6, 1}, New Short() {1, 2, 3, 4, 5, 6}.SelectMany(Function(v) w.Word(v)).ToArray())
         w.IntegerParameter("TRIAL", "ACTUAL_START_FIELD", 1, 0)
         w.IntegerParameter("TRIAL", "ACTUAL_END_FIELD", 10, 0)
         w.StringParameter("MANUFACTURER", "SOFTWARE", {"C3DWriter"})
