@@ -180,8 +180,8 @@ Friend Class ArchiveViewModel
             fileCount += Directory.GetFiles(currentFolder, filter).Length
         End If
         ' .BACKUPS files are taken out of the total because AddToArchive never counts them as
-        ' processed.
-        fileCount -= Directory.GetFiles(currentFolder, "*.BACKUPS").Length
+        ' processed. With a filter, only the item's own Name.BACKUPS is among the counted files.
+        fileCount -= Directory.GetFiles(currentFolder, If(String.IsNullOrEmpty(filter), "*.BACKUPS", Path.ChangeExtension(filter, ".BACKUPS"))).Length
     End Sub
 
     Public Sub StartCountingFiles()
@@ -210,23 +210,29 @@ Friend Class ArchiveViewModel
     End Sub
 
     Private Sub CountFilesThread()
-        If CreateIsTrueRestoreIsFalse Then
-            CountFiles(MyNode.NodePath, If(IsFolderNode, "", MyNode.Name & ".*"), MyFileCount)
-        Else
-            Dim destinationPath As String = Path.Combine(DestinationFolder, DestinationFilename)
-            If Directory.Exists(destinationPath) Then
-                CountFiles(destinationPath, "", MyFileCount)
-            ElseIf File.Exists(destinationPath) Then
-                Try
-                    Using za As ZipArchive = ZipFile.Open(destinationPath, ZipArchiveMode.Read)
-                        ' A restore from a zip counts entries, not files on disk. An unreadable
-                        ' zip leaves the count at zero.
-                        MyFileCount = za.Entries.Count
-                    End Using
-                Catch ex As Exception
-                End Try
+        ' A folder that can't be read or no longer exists ends the count with its message, as an
+        ' exception on this thread would end the program.
+        Try
+            If CreateIsTrueRestoreIsFalse Then
+                CountFiles(MyNode.NodePath, If(IsFolderNode, "", MyNode.Name & ".*"), MyFileCount)
+            Else
+                Dim destinationPath As String = Path.Combine(DestinationFolder, DestinationFilename)
+                If Directory.Exists(destinationPath) Then
+                    CountFiles(destinationPath, "", MyFileCount)
+                ElseIf File.Exists(destinationPath) Then
+                    Try
+                        Using za As ZipArchive = ZipFile.Open(destinationPath, ZipArchiveMode.Read)
+                            ' A restore from a zip counts entries, not files on disk. An unreadable
+                            ' zip leaves the count at zero.
+                            MyFileCount = za.Entries.Count
+                        End Using
+                    Catch ex As Exception
+                    End Try
+                End If
             End If
-        End If
+        Catch ex As Exception
+            SetErrorMessage(ex.Message)
+        End Try
         EndGUIUpdates()
     End Sub
 
@@ -251,10 +257,9 @@ Friend Class ArchiveViewModel
                 End If
             End If
         Next
-        ' Subject files are added under the current relative path on every call. They are counted
-        ' in neither FileCount nor ProcessedFileCount, so progress can end below the real number
-        ' of entries.
-        If IncludeSubjectFiles Then
+        ' Subject files are added once, under the top relative path. They are counted in neither
+        ' FileCount nor ProcessedFileCount, so progress can end below the real number of entries.
+        If IncludeSubjectFiles AndAlso currentFolder = SourceFolder Then
             For Each SubjectFile In MyNode.AssociatedNodes
                 If SubjectFile.NodeType.Stereotype = "SUBJECTFILE" Then
                     For Each fg In SubjectFile.AssociatedFiles
@@ -271,11 +276,14 @@ Friend Class ArchiveViewModel
         ' ".zip" is added here. Restore and the plain copy use DestinationFilename exactly as
         ' given.
         Dim destinationPath As String = Path.Combine(DestinationFolder, DestinationFilename & ".zip")
+        ' Set once this run has created the zip, and cleared when the source folder's deletion
+        ' starts: a failure removes only a zip of this run that is not the only copy.
+        Dim removeZipOnFailure As Boolean = False
         Try
             SetSuccessMessage(If(BackupIsTrueArchiveIsFalse, "Backup", "Archive") & " started...")
             MyProcessedFileCount = 0
-            MyIsArchiving = True
             Using za As ZipArchive = ZipFile.Open(destinationPath, ZipArchiveMode.Create)
+                removeZipOnFailure = True
                 ' For a folder node, the whole tree is zipped under a top folder named after the
                 ' node. For an item node, only the files named Name.* in its folder are zipped,
                 ' with no top folder.
@@ -303,6 +311,7 @@ Friend Class ArchiveViewModel
             Else
                 ' The source folder is deleted permanently, and only after the zip was written
                 ' without cancellation. The placeholder node then records where the zip went.
+                removeZipOnFailure = False
                 My.Computer.FileSystem.DeleteDirectory(SourceFolder, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
                 CreateArchivedNode(destinationPath)
             End If
@@ -310,8 +319,9 @@ Friend Class ArchiveViewModel
         Catch ex As Exception
             MyIsArchiving = False
             EndGUIUpdates()
-            ' Any failure, including cancellation, removes the zip at the destination path.
-            If File.Exists(destinationPath) Then File.Delete(destinationPath)
+            ' A failure, including cancellation, removes the zip this run wrote, unless the source
+            ' folder's deletion had begun.
+            If removeZipOnFailure AndAlso File.Exists(destinationPath) Then File.Delete(destinationPath)
             SetErrorMessage(If(BackupIsTrueArchiveIsFalse, "Backup", "Archive") & " Failed: " & ex.Message)
         End Try
     End Sub
@@ -319,7 +329,10 @@ Friend Class ArchiveViewModel
     Private Sub RestoreThread()
         ' Exits without any message if either part of the path is missing. The tree reload at the
         ' end is also skipped.
-        If String.IsNullOrEmpty(DestinationFolder) OrElse String.IsNullOrEmpty(DestinationFilename) Then Exit Sub
+        If String.IsNullOrEmpty(DestinationFolder) OrElse String.IsNullOrEmpty(DestinationFilename) Then
+            MyIsArchiving = False
+            Exit Sub
+        End If
         Dim sourcePath As String = Path.Combine(DestinationFolder, DestinationFilename)
         ' An ARCHIVED placeholder restores into its own path. A folder node restores into its
         ' parent, and an item node into its own path.
@@ -328,7 +341,6 @@ Friend Class ArchiveViewModel
         Try
             SetSuccessMessage("Restore Started...")
             MyProcessedFileCount = 0
-            MyIsArchiving = True
             If Not Directory.Exists(destinationPath) Then
                 Directory.CreateDirectory(destinationPath)
             End If
@@ -474,6 +486,9 @@ Friend Class ArchiveViewModel
                 ' A second call while a job is running clears the flag, so the same command acts
                 ' as cancel.
                 If Not MyIsArchiving Then
+                    ' The flag is set before the thread starts, so a second press or a cancel
+                    ' right away stops this job.
+                    MyIsArchiving = True
                     MyArchivingThread = New Thread(AddressOf ArchiveThread)
                     MyArchivingThread.Start()
                     MyUpdateGUITimer.Enabled = True
@@ -515,7 +530,8 @@ Friend Class ArchiveViewModel
                         My.Computer.FileSystem.CreateDirectory(archiveFolder)
                     End If
                     My.Computer.FileSystem.CopyDirectory(destinationPath, archiveFolder, FileIO.UIOption.AllDialogs, FileIO.UICancelOption.ThrowException)
-                    My.Computer.FileSystem.DeleteFile(MyNode.MetaDataFilePath)
+                    ' As for a zip, only an archived placeholder's metadata file is removed.
+                    If MyNode.NodeType.Stereotype = "ARCHIVED" Then My.Computer.FileSystem.DeleteFile(MyNode.MetaDataFilePath)
                     ' The prompt to delete the source folder appears only for archives, never for
                     ' backups.
                     If Not BackupIsTrueArchiveIsFalse AndAlso System.Windows.Forms.MessageBox.Show("Archive restored. Would you like to delete the archive folder?", "Delete folder?", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
@@ -535,6 +551,7 @@ Friend Class ArchiveViewModel
             ElseIf File.Exists(destinationPath) Then
                 Try
                     If Not MyIsArchiving Then
+                        MyIsArchiving = True
                         MyArchivingThread = New Thread(AddressOf RestoreThread)
                         MyArchivingThread.Start()
                         MyUpdateGUITimer.Enabled = True

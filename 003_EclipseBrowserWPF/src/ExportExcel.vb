@@ -61,7 +61,7 @@ Module ExportExcel
                             ' files use the current culture.
                             line += If(delimiter_is_comma, Value.ToString(System.Globalization.NumberFormatInfo.InvariantInfo), Value.ToString())
                         Else
-                            line += arr(Row, Col).ToString()
+                            line += If(delimiter_is_comma, CSVField(arr(Row, Col).ToString()), arr(Row, Col).ToString())
                         End If
 
                     Next
@@ -79,5 +79,13 @@ Module ExportExcel
 
 
     End Sub
+
+    ''' <summary>
+    ''' A CSV field: text that holds a comma, quote or line break is quoted, with its quotes doubled.
+    ''' </summary>
+    Function CSVField(text As String) As String
+        If text.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return text
+        Return """" & text.Replace("""", """""") & """"
+    End Function
 
 End Module

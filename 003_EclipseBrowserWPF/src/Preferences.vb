@@ -588,7 +588,8 @@ Module Preferences
         Public Sub New(ByRef xe As XElement)
             Try
                 MyPath = xe.@PATH
-                MyLastOpenenedTime = DateTime.Parse(xe.@LASTOPENED)
+                ' A missing or unreadable date is left at its minimum, so the scheme is still read.
+                DateTime.TryParse(xe.@LASTOPENED, MyLastOpenenedTime)
                 MyPreferenceScheme = If(xe.@SCHEME, "Default")
             Catch ex As Exception
                 'lazy parse

@@ -22,7 +22,7 @@ Friend Module SubjectMeasurementsModule
         FileName = IO.Path.Combine(FileName, "Fusion2ValnebexMap.xml")
 
         If IO.File.Exists(FileName) Then
-            Nodes = XDocument.Load(FileName).Descendants("FusionFieldMapping").Nodes
+            Nodes = XDocument.Load(FileName).Descendants("FusionFieldMapping").Elements
 
             For Each e As XElement In Nodes
                 With e

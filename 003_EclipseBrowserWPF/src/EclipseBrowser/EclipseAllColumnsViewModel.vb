@@ -156,8 +156,9 @@ Class EclipseAllColumnsViewModel
             Me.MyColumnLayoutXML = Nothing
 
 
-            ' Only a single match is used as is. Several matches fall through to the copy below.
-            If (slist.Count = 1) Then
+            ' The first match is used as is, so several matches (every scheme, with no database)
+            ' make no further copies.
+            If (slist.Count >= 1) Then
                 MyColumnLayoutXML = slist(0)
                 ' A layout with fewer than two columns is topped up from the defaults for this
                 ' stereotype, or else from the first default set.

@@ -766,6 +766,8 @@ Namespace EclipseBrowser
                     ' Registering the file lets MetaDataFilePath find it from now on.
                     AddFile(filename)
                 Catch ex As Exception
+                    ' The edit is not saved, so the user is told.
+                    MessageBox.Show("Error: " & ex.Message, "Save Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
 
             End If
@@ -775,7 +777,7 @@ Namespace EclipseBrowser
             Dim buffer As Integer = 1024
             Dim result As String
             result = New String(" "c, buffer)
-            Dim sr As StreamReader
+            Dim sr As StreamReader = Nothing
             ' Defaults are loaded first so that values in the file overwrite them. A missing or
             ' unreadable file leaves the node with the defaults only.
             MyMetaDataInformation = MyEclipseNodeType.GetDefaultMetaData()
@@ -811,9 +813,9 @@ Namespace EclipseBrowser
                     If line Is Nothing Then
                         Exit Do
                     End If
-                    ' A section header is any line with a "]" after its first character. The name
-                    ' is the trimmed text between the first "[" and the next "]".
-                    If (line.IndexOf("[") >= 0) AndAlso (line.IndexOf("]") > 0) Then
+                    ' A section header is a line that starts with "[" and holds a "]". The name is
+                    ' the trimmed text between the first "[" and the next "]".
+                    If line.TrimStart().StartsWith("[") AndAlso (line.IndexOf("]") > 0) Then
                         line = line.Substring(line.IndexOf("[") + 1)
                         line = line.Substring(0, line.IndexOf("]"))
                         line = line.Trim
@@ -840,9 +842,11 @@ Namespace EclipseBrowser
                         SetMetaDataValue(sectionName, key, value)
                     End If
                 Loop
-                sr.Close()
 
             Catch ex As Exception
+            Finally
+                ' The reader is closed after an error too, so the file is not kept open.
+                If sr IsNot Nothing Then sr.Close()
             End Try
 
         End Sub

@@ -45,14 +45,16 @@ Namespace EclipseBrowser
         End Property
 
         Friend Overrides Function Rename(newName As String) As Boolean
+            Dim oldName = Me.Name
             Try
                 ' Name is changed before the files are renamed. A failure in RenameAssociatedFiles
-                ' only yields False.
-                Dim oldName = Me.Name
+                ' gives the node and the files already renamed their old name back, and yields False.
                 Me.Name = newName
                 Me.RenameAssociatedFiles(oldName, newName)
                 Return True
             Catch ex As Exception
+                Me.Name = oldName
+                Me.RenameAssociatedFiles(newName, oldName)
                 Return False
             End Try
         End Function

@@ -167,11 +167,12 @@ Namespace EclipseBrowser
                                 ' Numbers are parsed with the current culture. CSV rewrites them
                                 ' with the invariant culture, so the decimal separator is always a
                                 ' point and can't clash with the comma. Tab text keeps the current
-                                ' culture.
-                                If Double.TryParse(Values(I, J).ToString, D) Then
+                                ' culture. An empty value gives an empty field, and CSV text is quoted
+                                ' where it holds a comma, quote or line break.
+                                If Double.TryParse(Values(I, J), D) Then
                                     sLine += If(bCSV, D.ToString(Globalization.NumberFormatInfo.InvariantInfo), D.ToString)
                                 Else
-                                    sLine += Values(I, J).ToString
+                                    sLine += If(bCSV, CSVField(If(Values(I, J), "")), Values(I, J))
                                 End If
                             Next
                             ASCIIWriter.WriteLine(sLine)

@@ -364,8 +364,8 @@ Namespace EclipseBrowser
                 If MyIsSelected Then
                     IsExpanded = True
                 Else
-                    ' Leaving a node clears its list selection.
-                    For Each node As EclipseNodeViewModel In ListViewChildren
+                    ' Leaving a node clears its list selection, also of children a filter hides.
+                    For Each node As EclipseNodeViewModel In MyListViewChildren
                         node.IsSelectedInList = False
                     Next
 
@@ -381,12 +381,15 @@ Namespace EclipseBrowser
                 Return MyIsExpanded
             End Get
             Set(value As Boolean)
-                If MyIsExpanded = value Then Exit Property
+                ' An expanded node whose children were never loaded goes on to load them.
+                If MyIsExpanded = value AndAlso (MyIsExpandedOnce OrElse Not value) Then Exit Property
                 MyIsExpanded = value
                 ' Expanding a node expands its ancestors in turn up to the root.
                 If value AndAlso Parent IsNot Nothing AndAlso Not Parent.IsExpanded Then Parent.IsExpanded = True
                 ' Children are loaded only on the first expansion. A later collapse and expand
-                ' keeps the loaded children, because file-system events keep them current.
+                ' keeps the loaded children, because file-system events keep them current. A load
+                ' skipped for search results clears the flag, so it is made on the next expansion
+                ' or selection.
                 If Not MyIsExpandedOnce Then
                     If value Then
                         MyIsExpandedOnce = True
@@ -426,7 +429,8 @@ Namespace EclipseBrowser
 
                     Case IO.WatcherChangeTypes.Renamed
                         Dim rn As RenamedEventArgs = e
-                        For Each node As EclipseNodeViewModel In ListViewChildren
+                        ' The children are copied on the UI thread, which changes them.
+                        For Each node As EclipseNodeViewModel In CurrentBrowser.Dispatcher.Invoke(Function() ListViewChildren.ToList())
                             If node.IsFolder AndAlso node.NodePath = rn.OldFullPath Then
                                 CurrentBrowser.Dispatcher.BeginInvoke(Sub() RenameNode(node, rn.Name))
                                 Exit Sub
@@ -445,42 +449,49 @@ Namespace EclipseBrowser
         ''' is created, and calls made while it is pending keep that mode.
         ''' </summary>
         Public Sub StartFileWatcher(bReloadArgument As Boolean)
-            If MyFileWatcherTimer Is Nothing Then
-                MyFileWatcherTimer = New Timer(100)
-                If bReloadArgument Then
-                    AddHandler MyFileWatcherTimer.Elapsed, AddressOf FileWatcherTimerElapsedReloadTrue
-                Else
-                    AddHandler MyFileWatcherTimer.Elapsed, AddressOf FileWatcherTimerElapsedReloadFalse
-                End If
+            ' Watcher threads and the timer's thread share the timer field, so they take turns.
+            SyncLock Me
+                If MyFileWatcherTimer Is Nothing Then
+                    MyFileWatcherTimer = New Timer(100)
+                    If bReloadArgument Then
+                        AddHandler MyFileWatcherTimer.Elapsed, AddressOf FileWatcherTimerElapsedReloadTrue
+                    Else
+                        AddHandler MyFileWatcherTimer.Elapsed, AddressOf FileWatcherTimerElapsedReloadFalse
+                    End If
 
-                MyFileWatcher.EnableRaisingEvents = True
-            Else
-                MyFileWatcherTimer.Stop()
-            End If
-            MyFileWatcherTimer.Start()
+                    MyFileWatcher.EnableRaisingEvents = True
+                Else
+                    MyFileWatcherTimer.Stop()
+                End If
+                MyFileWatcherTimer.Start()
+            End SyncLock
         End Sub
         ''' <summary>
         ''' Elapsed runs on a thread-pool thread. The timer is dropped so the next event creates a
         ''' fresh one, and the reload is marshalled to the UI dispatcher.
         ''' </summary>
         Private Sub FileWatcherTimerElapsedReloadTrue(source As Object, e As ElapsedEventArgs)
-            If MyFileWatcherTimer IsNot Nothing Then
-                Try
-                    MyFileWatcherTimer.Dispose()
-                    MyFileWatcherTimer = Nothing
-                Catch e2 As Exception
+            SyncLock Me
+                If MyFileWatcherTimer IsNot Nothing Then
+                    Try
+                        MyFileWatcherTimer.Dispose()
+                        MyFileWatcherTimer = Nothing
+                    Catch e2 As Exception
 
-                End Try
-            End If
+                    End Try
+                End If
+            End SyncLock
             CurrentBrowser.Dispatcher.BeginInvoke(Sub()
                                                       ReloadChildrenWithFileWatcher(True)
                                                   End Sub)
         End Sub
         Private Sub FileWatcherTimerElapsedReloadFalse(source As Object, e As ElapsedEventArgs)
-            If MyFileWatcherTimer IsNot Nothing Then
-                MyFileWatcherTimer.Dispose()
-                MyFileWatcherTimer = Nothing
-            End If
+            SyncLock Me
+                If MyFileWatcherTimer IsNot Nothing Then
+                    MyFileWatcherTimer.Dispose()
+                    MyFileWatcherTimer = Nothing
+                End If
+            End SyncLock
             CurrentBrowser.Dispatcher.BeginInvoke(Sub()
 
                                                       ReloadChildrenWithFileWatcher(False)
@@ -520,7 +531,8 @@ Namespace EclipseBrowser
                         ' other nodes that lose the same drive show no second dialog.
                         MyShowDriveDisconnectedDialog = False
                         MessageBox.Show("The drive """ & System.IO.Path.GetPathRoot(MyFileWatcher.Path) & """ is no longer available.", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
-                        CurrentBrowser.InitTreeView()
+                        ' This runs on a timer thread, so the tree is rebuilt on the UI thread.
+                        CurrentBrowser.Dispatcher.Invoke(Sub() CurrentBrowser.InitTreeView())
                         MyShowDriveDisconnectedDialog = True
                     End If
 
@@ -585,7 +597,10 @@ Namespace EclipseBrowser
         Public Sub ReloadChildrenWithFileWatcher(bReloadModel As Boolean)
             Try
                 ' Reloads are skipped while a node showing search results is selected.
-                If CurrentlySelectedTreeNode IsNot Nothing AndAlso CurrentlySelectedTreeNode.ContainsSearchResults Then Exit Sub
+                If CurrentlySelectedTreeNode IsNot Nothing AndAlso CurrentlySelectedTreeNode.ContainsSearchResults Then
+                    MyIsExpandedOnce = False
+                    Exit Sub
+                End If
 
                 ReloadChildren(bReloadModel)
                 RestartFileWatchers()
@@ -675,6 +690,8 @@ Namespace EclipseBrowser
                 End While
 
                 While iTree < MyTreeViewChildren.Count
+                    ' A removed folder's watchers are stopped with it.
+                    MyTreeViewChildren(iTree).StopFileWatchers()
                     MyTreeViewChildren.RemoveAt(iTree)
                 End While
                 For Each node In MyTreeViewChildren

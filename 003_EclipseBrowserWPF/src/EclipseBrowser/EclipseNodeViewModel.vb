@@ -317,6 +317,8 @@ Namespace EclipseBrowser
                                 End While
                                 metaValue &= numberPart
                             Catch ex As Exception
+                                ' A number that can't be raised is offered unchanged.
+                                metaValue &= numberPart
                             End Try
                         End If
                         Return metaValue

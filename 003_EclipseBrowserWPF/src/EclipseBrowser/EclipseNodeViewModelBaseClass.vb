@@ -49,6 +49,7 @@ Friend Class EclipseNodeViewModelBaseClass
     ''' A VB Declare with no Ansi/Unicode modifier marshals strings as ANSI.
     ''' </summary>
     Private Declare Function SHGetFileInfo Lib "shell32.dll" Alias "SHGetFileInfo" (ByVal pszPath As String, ByVal dwFileAttributes As Integer, ByRef psfi As SHFILEINFO, ByVal cbFileInfo As Integer, ByVal uFlags As Integer) As IntPtr
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 
     ''' <summary>
     ''' SHGFI_ICON requests an icon handle; OR'd with SHGFI_SMALLICON it asks for the small one.
@@ -274,14 +275,17 @@ Friend Class EclipseNodeViewModelBaseClass
                 Dim shfi = New SHFILEINFO
                 SHGetFileInfo(MyEclipseNode.NodePath, 0, shfi, Marshal.SizeOf(shfi), SHGFI_ICON Or SHGFI_SMALLICON)
 
-                ' Files that share a shell icon index get the same cached ImageSource.
+                ' Files that share a shell icon index get the same cached ImageSource. The image is
+                ' a copy, so the shell's icon handle is destroyed either way.
                 If MyIconToImageSourceMap.ContainsKey(shfi.iIcon) Then
+                    DestroyIcon(shfi.hIcon)
                     Return CType(MyIconToImageSourceMap(shfi.iIcon), ImageSource)
                 Else
                     MyIconToImageSourceMap.Add(shfi.iIcon, System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(
                                           shfi.hIcon,
                                           Int32Rect.Empty,
                                           BitmapSizeOptions.FromEmptyOptions()))
+                    DestroyIcon(shfi.hIcon)
 
                     Return CType(MyIconToImageSourceMap(shfi.iIcon), ImageSource)
                 End If

@@ -493,10 +493,11 @@ Namespace EclipseBrowser
         End Enum
 
         Friend Sub SetHTMLDocAndLinks(ByRef TextBrowser As Windows.Forms.WebBrowser, ByRef evHandler As System.Windows.Forms.HtmlElementEventHandler, format As ESearchItemFormat)
-            ' With no document loaded, nothing is done; otherwise the document is reopened and
-            ' each link found gets the click handler.
+            ' With no document loaded, nothing is done; otherwise the document is reopened with its
+            ' own text, which drops earlier handlers, and each link found gets the click handler.
             If TextBrowser.Document IsNot Nothing Then
-                TextBrowser.Document.OpenNew(True)
+                Dim html As String = TextBrowser.DocumentText
+                TextBrowser.Document.OpenNew(True).Write(html)
                 For Each element As HtmlElement In TextBrowser.Document.Links
                     AddHandler CType(element, HtmlElement).Click, evHandler
                 Next

@@ -67,19 +67,24 @@ Friend Class MarkedNodeObservableCollection
             For index As Integer = 0 To items.Length - 1
                 If items(index) IsNot Nothing Then items(index).IsMarked = False
             Next
-            MyFileWatcher = New System.IO.FileSystemWatcher
-            MyFileWatcher.IncludeSubdirectories = False
-            MyFileWatcher.NotifyFilter = (NotifyFilters.LastWrite Or NotifyFilters.FileName)
-            MyFileWatcher.Path = GetPublicDocumentsFolder(True)
-            MyFileWatcher.Filter = "CurrentlyMarkedNodes.xml"
-            AddHandler MyFileWatcher.Changed, New FileSystemEventHandler(AddressOf FileWatcherCallback)
-            AddHandler MyFileWatcher.Deleted, New FileSystemEventHandler(AddressOf FileWatcherDeletedCallback)
-            MyFileWatcher.EnableRaisingEvents = True
         Catch ex As Exception
 
         Finally
-            ' Any error is swallowed. If it happened before the watcher was recreated, no further
-            ' reloads occur.
+            ' Any error is swallowed. The watcher is recreated after an error too, so later changes
+            ' from other instances still reload.
+            Try
+                If MyFileWatcher Is Nothing Then
+                    MyFileWatcher = New System.IO.FileSystemWatcher
+                    MyFileWatcher.IncludeSubdirectories = False
+                    MyFileWatcher.NotifyFilter = (NotifyFilters.LastWrite Or NotifyFilters.FileName)
+                    MyFileWatcher.Path = GetPublicDocumentsFolder(True)
+                    MyFileWatcher.Filter = "CurrentlyMarkedNodes.xml"
+                    AddHandler MyFileWatcher.Changed, New FileSystemEventHandler(AddressOf FileWatcherCallback)
+                    AddHandler MyFileWatcher.Deleted, New FileSystemEventHandler(AddressOf FileWatcherDeletedCallback)
+                    MyFileWatcher.EnableRaisingEvents = True
+                End If
+            Catch ex As Exception
+            End Try
             MyIsInitializing = False
         End Try
     End Sub
@@ -97,8 +102,8 @@ Friend Class MarkedNodeObservableCollection
     End Sub
 
     Public Sub FileWatcherDeletedCallback(source As Object, e As FileSystemEventArgs)
-        ' A deleted file is rewritten from the in-memory list.
-        SaveXML()
+        ' A deleted file is rewritten from the in-memory list, on the UI thread that changes it.
+        Globals.CurrentBrowser.Dispatcher.BeginInvoke(Sub() SaveXML())
     End Sub
 
     Private Sub FileWatcherTimerCallback()
@@ -137,7 +142,8 @@ Friend Class MarkedNodeObservableCollection
                 Next
                 MyXML.Save(Path.Combine(GetPublicDocumentsFolder(True), "CurrentlyMarkedNodes.xml"))
             Catch ex As Exception
-                'Nothing to really do here
+                ' The marks are not saved, so the user is told.
+                MessageBox.Show("Error: " & ex.Message, "Marked Nodes Error", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End If
     End Sub
