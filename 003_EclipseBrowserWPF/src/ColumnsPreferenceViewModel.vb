@@ -276,7 +276,7 @@ Class MetaDataBaseType
             ' A base type without StaticValue children offers every known metadata key. In that
             ' case FixedMetaDataKeys is False and the key stays editable.
             If lst.Count = 0 Then
-                For Each key As String In EclipseBrowser.Globals.AsmAllMetaDataKeys
+                For Each key As String In EclipseBrowser.Globals.AllMetaDataKeys
                     lst.Add(New StaticValueViewModel(key))
                 Next
             End If

@@ -392,7 +392,7 @@ Friend Class PreferencesViewModel
             MyDBs.Add(new_db)
             ' Setting the selection on the global instance already triggers a save; the explicit
             ' Save below writes again.
-            EclipseBrowser.Globals.AsmPreferencesViewModel.CurrentlySelectedInList = new_db
+            EclipseBrowser.Globals.SharedPreferencesViewModel.CurrentlySelectedInList = new_db
             Save()
         Catch ex As Exception
 
@@ -483,7 +483,7 @@ Friend Class PreferencesViewModel
     End Property
     Public ReadOnly Property RemoveSchemeCommand() As System.Windows.Input.ICommand
         Get
-            Return New RemoveSchemeCommmand(Me)
+            Return New RemoveSchemeCommand(Me)
         End Get
     End Property
     ''' <summary>

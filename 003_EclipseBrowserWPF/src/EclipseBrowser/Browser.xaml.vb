@@ -42,8 +42,8 @@ Namespace EclipseBrowser
             DataTree.ItemsSource = MyRoots
             GridViewColumns.SetDisplayMarkedNodePath(NodeGridView, False)
             InitTreeView()
-            Dim folder = AsmPreferencesViewModel.CurrentFolder
-            If String.IsNullOrEmpty(folder) AndAlso AsmPreferencesViewModel.CurrentDB IsNot Nothing Then folder = AsmPreferencesViewModel.CurrentDB.FolderPath
+            Dim folder = SharedPreferencesViewModel.CurrentFolder
+            If String.IsNullOrEmpty(folder) AndAlso SharedPreferencesViewModel.CurrentDB IsNot Nothing Then folder = SharedPreferencesViewModel.CurrentDB.FolderPath
             SetCurrentFolder(folder, True)
             ' The first read of CurrentMarkedNodes loads the marked nodes from file.
             Dim marks = EclipseNodeViewModel.CurrentMarkedNodes
@@ -198,13 +198,13 @@ Namespace EclipseBrowser
         End Sub
 
         ''' <summary>
-        ''' Runs after the caller's reload, when a new node is queued in AsmNodeToBeRenamed.
+        ''' Runs after the caller's reload, when a new node is queued in NodeToBeRenamed.
         ''' </summary>
         Friend Sub ScrollIntoView(node As EclipseNodeViewModel)
             Dispatcher.BeginInvoke(Sub()
                                        NodeList.ScrollIntoView(node)
-                                       If AsmNodeToBeRenamed Is node Then
-                                           AsmNodeToBeRenamed = Nothing
+                                       If NodeToBeRenamed Is node Then
+                                           NodeToBeRenamed = Nothing
                                            node.IsSelectedInList = True
                                            node.StartEditingMetaData.Execute(NodeNameMetaDataKey)
                                        End If
@@ -232,7 +232,7 @@ Namespace EclipseBrowser
                 Dim report = EclipseNodeTreeViewModel.CurrentlySelectedTreeNode.ListViewSelection.Find(Function(n) n.Stereotype = ST_Report)
                 If report Is Nothing Then Return
                 If String.IsNullOrEmpty(ReportPolygonReportToFusionPath) Then InitializeFusion()
-                Process.Start(ReportPolygonReportToFusionPath, """" & report.NodePath & """ """ & AsmPreferencesViewModel.FusionFile & """")
+                Process.Start(ReportPolygonReportToFusionPath, """" & report.NodePath & """ """ & SharedPreferencesViewModel.FusionFile & """")
             Catch ex As Exception
                 MessageBox.Show("Error: " & ex.Message, "Export to Fusion", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
@@ -271,7 +271,7 @@ Namespace EclipseBrowser
             ListPane.DataContext = node
             GridViewColumns.SetCurrentTreeNode(NodeGridView, node)
             If node.NodeType.CanBeActiveNode Then
-                AsmActiveNode = node.EclipseNode(node.EclipseNodeID)
+                ActiveNode = node.EclipseNode(node.EclipseNodeID)
                 RaiseEvent NewActiveNode(node.Stereotype, node.EclipseNodeID)
             End If
         End Sub

@@ -40,7 +40,7 @@ Class EclipseAllColumnsViewModel
                         Dim SchemeXML = XDocument.Load(fle).Root
 
                         For Each col In SchemeXML.Elements("Column")
-                            If (Globals.AsmPreferencesViewModel.HasColumn(col.@NAME)) Then
+                            If (Globals.SharedPreferencesViewModel.HasColumn(col.@NAME)) Then
                                 ThisPreference.Add(New XElement(<Column Type=<%= col.@NAME %>></Column>))
                             End If
                         Next
@@ -152,7 +152,7 @@ Class EclipseAllColumnsViewModel
         Try
             ' An entry must match the stereotype and, when a database is open, its scheme name.
             ' With no database, every scheme of the stereotype matches.
-            Dim slist = From p In Me.MyAllColumnsLayoutXML.Descendants("Columns") Where p.@Stereotype = Me.Stereotype AndAlso (Globals.AsmPreferencesViewModel.CurrentDB Is Nothing OrElse p.@Scheme = Globals.AsmPreferencesViewModel.CurrentDB.Scheme.Name) Select p
+            Dim slist = From p In Me.MyAllColumnsLayoutXML.Descendants("Columns") Where p.@Stereotype = Me.Stereotype AndAlso (Globals.SharedPreferencesViewModel.CurrentDB Is Nothing OrElse p.@Scheme = Globals.SharedPreferencesViewModel.CurrentDB.Scheme.Name) Select p
             Me.MyColumnLayoutXML = Nothing
 
 
@@ -184,7 +184,7 @@ Class EclipseAllColumnsViewModel
                     ' Copies the first entry of the stereotype and tags it with the current
                     ' scheme, so the next lookup finds exactly one.
                     Me.MyColumnLayoutXML = New XElement(slist(0))
-                    If (Globals.AsmPreferencesViewModel.CurrentDB IsNot Nothing) Then MyColumnLayoutXML.@Scheme = Globals.AsmPreferencesViewModel.CurrentDB.Scheme.Name
+                    If (Globals.SharedPreferencesViewModel.CurrentDB IsNot Nothing) Then MyColumnLayoutXML.@Scheme = Globals.SharedPreferencesViewModel.CurrentDB.Scheme.Name
                     Me.MyAllColumnsLayoutXML.Add(MyColumnLayoutXML)
                     MyXMLNeedsSaving = True
 
@@ -203,7 +203,7 @@ Class EclipseAllColumnsViewModel
             ' Element order sets the column order. Labels not in CurrentlyDefinedColumns are
             ' skipped, and Type wins over Label.
             For Each columnxml In MyColumnLayoutXML.Descendants("Column")
-                For Each defcolx In Globals.AsmPreferencesViewModel.CurrentlyDefinedColumns
+                For Each defcolx In Globals.SharedPreferencesViewModel.CurrentlyDefinedColumns
                     If (defcolx.Label = If(columnxml.@Type, columnxml.@Label)) Then
                         ' These are the shared column objects, so the stereotype and width set
                         ' here stay on them.

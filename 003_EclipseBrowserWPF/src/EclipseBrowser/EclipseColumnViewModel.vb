@@ -66,7 +66,7 @@ Namespace EclipseBrowser
       Dim mnu As New MenuItem, txt As New TextBlock
       txt.Text = header
       mnu.Header = txt
-      For Each col As EclipseColumnViewModel In Globals.AsmPreferencesViewModel.CurrentlyDefinedColumns
+      For Each col As EclipseColumnViewModel In Globals.SharedPreferencesViewModel.CurrentlyDefinedColumns
         If col.BaseType.Editable Then
           Dim mi As New MenuItem
           Dim txtblock As New TextBlock

@@ -549,8 +549,8 @@ Namespace EclipseBrowser
                 End If
                 xKey = New XElement(<Key NAME=<%= key %>/>)
                 xSection.Add(xKey)
-                If Globals.AsmAllMetaDataKeys.IndexOf(key) < 0 Then
-                    Globals.AsmAllMetaDataKeys.Add(key)
+                If Globals.AllMetaDataKeys.IndexOf(key) < 0 Then
+                    Globals.AllMetaDataKeys.Add(key)
                 End If
             Else
                 xKey = keys(0)
@@ -675,8 +675,8 @@ Namespace EclipseBrowser
         Public Sub New(ByVal parentNode As EclipseNodeBaseClass)
             MyParentNode = parentNode
             ' IDs follow creation order. FindEclipseNode looks them up depth-first.
-            Globals.AsmNextID += 1
-            MyID = Globals.AsmNextID
+            Globals.NextID += 1
+            MyID = Globals.NextID
         End Sub
 
         Public Function CompareTo(ByVal other As EclipseNodeBaseClass) As Integer Implements IComparable(Of EclipseNodeBaseClass).CompareTo
@@ -803,7 +803,7 @@ Namespace EclipseBrowser
                     End Try
                 End While
 
-                Globals.AsmMetaDataReadCount += 1
+                Globals.MetaDataReadCount += 1
                 Dim sectionName = ""
                 Dim key = ""
                 Dim value = ""

@@ -483,7 +483,7 @@ Namespace EclipseBrowser
                 If OldName <> NewFolderPath Then
                     IO.Directory.Move(OldName, NewFolderPath)
                     ' For a database folder, the preferences are told the database path changed.
-                    If Me.MyEclipseNodeType.Stereotype = "ECLIPSEDATABASE" Then AsmPreferencesViewModel.RenameDB(OldName, NewFolderPath)
+                    If Me.MyEclipseNodeType.Stereotype = "ECLIPSEDATABASE" Then SharedPreferencesViewModel.RenameDB(OldName, NewFolderPath)
                 End If
                 Return True
             Catch ex As Exception

@@ -206,7 +206,7 @@ Namespace EclipseBrowser
                 Next
                 If result Is Nothing Then
                     result = New EclipseNodeSearchContainerViewModel(Me, New EclipseNodeSearchResultContainer(MyEclipseNode, sqvm.Name), sqvm)
-                    AsmCurrentSearchResultNodes.Add(result)
+                    CurrentSearchResultNodes.Add(result)
                     MyTreeViewChildren.Insert(0, result)
                 End If
                 Return result
@@ -338,13 +338,13 @@ Namespace EclipseBrowser
                     Dim registered As Boolean = False
                     ' The database path is compared case-insensitively so one file is not
                     ' registered twice.
-                    For Each db As EclipseDBViewModel In AsmPreferencesViewModel.RegisteredEclipseDatabases
+                    For Each db As EclipseDBViewModel In SharedPreferencesViewModel.RegisteredEclipseDatabases
                         If db.FullPath.ToLower = Me.MetaDataFilePath.ToLower Then
                             registered = True
                             Exit For
                         End If
                     Next
-                    If Not registered Then AsmPreferencesViewModel.AddDB(Me.MetaDataFilePath)
+                    If Not registered Then SharedPreferencesViewModel.AddDB(Me.MetaDataFilePath)
 
                 End If
 
@@ -371,7 +371,7 @@ Namespace EclipseBrowser
 
                 End If
                 If MyIsSelected Then
-                    AsmPreferencesViewModel.CurrentFolder = NodePath
+                    SharedPreferencesViewModel.CurrentFolder = NodePath
                     CurrentBrowser.RaiseNewActiveNodeEvent(Me)
                 End If
             End Set
@@ -665,7 +665,7 @@ Namespace EclipseBrowser
                         ' so the new node is scrolled to and queued for renaming only once.
                         If node.EclipseNodeID = MyCreatedNodeID Then
                             CurrentBrowser.ScrollIntoView(node)
-                            AsmNodeToBeRenamed = node
+                            NodeToBeRenamed = node
                             MyCreatedNodeID = Nothing
                         End If
                         If MyRenamingNodeID = node.EclipseNodeID Then

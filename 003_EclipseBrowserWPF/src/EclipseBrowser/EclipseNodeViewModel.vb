@@ -61,7 +61,7 @@ Namespace EclipseBrowser
             MyMainMenu.Add(New Separator())
             Dim databases As New List(Of EclipseDBViewModel)
             Dim registeredDb As EclipseDBViewModel
-            For Each registeredDb In Globals.AsmPreferencesViewModel.RegisteredEclipseDatabases
+            For Each registeredDb In Globals.SharedPreferencesViewModel.RegisteredEclipseDatabases
                 databases.Add(registeredDb)
             Next
             ' The registered databases are copied before sorting, so the registered collection
@@ -69,7 +69,7 @@ Namespace EclipseBrowser
             databases.Sort()
             For Each db As EclipseDBViewModel In databases
                 item = New MenuItem()
-                If db Is Globals.AsmPreferencesViewModel.CurrentDB Then
+                If db Is Globals.SharedPreferencesViewModel.CurrentDB Then
                     item.Header = New TextBlock With {.Text = "Active: " & db.NameAndPath}
                     item.FontWeight = FontWeights.ExtraBold
                 Else
@@ -347,7 +347,7 @@ Namespace EclipseBrowser
                             Try
                                 ' Children are reloaded only when no database is current or the
                                 ' current one forces a refresh.
-                                If Globals.AsmPreferencesViewModel.CurrentDB Is Nothing OrElse Globals.AsmPreferencesViewModel.CurrentDB.ForceRefresh Then
+                                If Globals.SharedPreferencesViewModel.CurrentDB Is Nothing OrElse Globals.SharedPreferencesViewModel.CurrentDB.ForceRefresh Then
                                     If MyParent IsNot Nothing Then
                                         MyParent.InvokeReloadChildren(True)
                                     End If
@@ -358,7 +358,7 @@ Namespace EclipseBrowser
                         End If
                     End If
                 Else
-                    column = Globals.AsmPreferencesViewModel.GetColumnCorrespondingToMetaDataKey(MyCurrentlyEditingMetaDataKey)
+                    column = Globals.SharedPreferencesViewModel.GetColumnCorrespondingToMetaDataKey(MyCurrentlyEditingMetaDataKey)
                     ' For a mutually exclusive column, any sibling already holding this value is
                     ' cleared first, so at most one node in the list keeps it. The current node is
                     ' set afterwards, so it ends up with the value even if the loop cleared it.
@@ -534,7 +534,7 @@ Namespace EclipseBrowser
                     End If
                     ' Fusion export appears only for REPORT nodes when a Fusion file is
                     ' configured.
-                    If Not String.IsNullOrEmpty(Globals.AsmPreferencesViewModel.FusionFile) AndAlso MyEclipseNode.NodeType.Stereotype = "REPORT" Then
+                    If Not String.IsNullOrEmpty(Globals.SharedPreferencesViewModel.FusionFile) AndAlso MyEclipseNode.NodeType.Stereotype = "REPORT" Then
                         If items.Last().GetType() IsNot GetType(Separator) Then
                             items.Add(New Separator())
                         End If
@@ -614,7 +614,7 @@ Namespace EclipseBrowser
         Public Overridable Sub Open()
             ' The host application names are compared case-insensitively. A node that opens in
             ' another host launches that host and returns without raising the edit event.
-            If MyEclipseNode.NodeType.OpensInHostApplication IsNot Nothing AndAlso MyEclipseNode.NodeType.OpensInHostApplication.Name.ToLower() <> Globals.AsmHostApplicationName.ToLower() Then
+            If MyEclipseNode.NodeType.OpensInHostApplication IsNot Nothing AndAlso MyEclipseNode.NodeType.OpensInHostApplication.Name.ToLower() <> Globals.HostApplicationName.ToLower() Then
                 MyEclipseNode.NodeType.OpensInHostApplication.OpenHostApp()
                 Return
             End If

@@ -162,7 +162,7 @@ Namespace EclipseBrowser
             mWindow.ShowDialog()
             If Not mWindow.OKClicked OrElse String.IsNullOrEmpty(mWindow.SchemeName) Then Exit Sub
             mTag.Desc = mWindow.SchemeName
-            AsmPreferencesViewModel.TagMapping(mTag.Tag) = mWindow.SchemeName
+            SharedPreferencesViewModel.TagMapping(mTag.Tag) = mWindow.SchemeName
         End Sub
 
     End Class

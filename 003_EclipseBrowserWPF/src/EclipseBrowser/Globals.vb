@@ -44,11 +44,11 @@ Namespace EclipseBrowser
         Public Const NexusFolder As String = "Nexus"
         Public Const NexusExecutable As String = "Nexus.exe"
 
-        Friend AsmHostApplicationName As String = ""
-        Friend AsmInitialFolder As String = "C:\"
-        Friend AsmNextID As Integer = 0
-        Friend AsmNodeToBeRenamed As EclipseNodeViewModel = Nothing
-        Friend AsmAllMetaDataKeys As New List(Of String)
+        Friend HostApplicationName As String = ""
+        Friend InitialFolder As String = "C:\"
+        Friend NextID As Integer = 0
+        Friend NodeToBeRenamed As EclipseNodeViewModel = Nothing
+        Friend AllMetaDataKeys As New List(Of String)
 
         ''' <summary>
         ''' The ANSI form copies into lpReturnedString, so callers must pass a string already nSize
@@ -69,18 +69,18 @@ Namespace EclipseBrowser
         Friend FALSE_STRING = (False).ToString
 
         'Global Timer / test function
-        Friend AsmTimer As ClockTimer
+        Friend GlobalTimer As ClockTimer
 
-        Friend AsmReadFusionXMLFile As Boolean = True
-        Friend AsmFusionXMLFilePath As String = String.Empty
-        Friend AsmFoundFusionDatabase As Boolean = False
+        Friend ReadFusionXMLFile As Boolean = True
+        Friend FusionXMLFilePath As String = String.Empty
+        Friend FoundFusionDatabase As Boolean = False
 
         Friend SearchSchemes As New ObjectModel.ObservableCollection(Of SearchQueryViewModel)
         Friend Const DefaultSearchSchemeName As String = "Untitled"
 
         Friend Function GetNextID() As Integer
             ' Starts at 0 and is kept between calls, so the first call returns 1. This counter is
-            ' separate from AsmNextID.
+            ' separate from NextID.
             Static ID As Integer = 0
             ID += 1
             Return ID
@@ -540,14 +540,14 @@ Namespace EclipseBrowser
         Friend Const SearchSchemeExt As String = ".SearchScheme"
 
         Friend CurrentBrowser As Browser
-        Friend AsmActiveNode As EclipseNodeBaseClass
+        Friend ActiveNode As EclipseNodeBaseClass
 
-        Friend AsmCurrentSearchResultNodes As New List(Of EclipseNodeSearchContainerViewModel)
-        Friend AsmListOfKeysThatCanHaveSubjectName As String() = {"SUBJECT_MEASUREMENTS"}
-        Friend AsmMetaDataReadCount As Integer = 0
+        Friend CurrentSearchResultNodes As New List(Of EclipseNodeSearchContainerViewModel)
+        Friend ListOfKeysThatCanHaveSubjectName As String() = {"SUBJECT_MEASUREMENTS"}
+        Friend MetaDataReadCount As Integer = 0
         Friend CurrentSearchNode As EclipseNodeBaseClass = Nothing
-        Friend AsmGoBackHistory As New List(Of String)
-        Friend AsmGoForwardsHistory As New List(Of String)
+        Friend GoBackHistory As New List(Of String)
+        Friend GoForwardsHistory As New List(Of String)
 
         Friend ContextStrings As String() = {"Left", "Right", ""}
         ''' <summary>
@@ -568,7 +568,7 @@ Namespace EclipseBrowser
 
         Friend Const PreferencesString As String = "Preferences"
 
-        Friend ReadOnly Property AsmPreferencesViewModel As PreferencesViewModel
+        Friend ReadOnly Property SharedPreferencesViewModel As PreferencesViewModel
             Get
                 ' Created on first access; every later access returns the same instance.
                 Static PrefsViewModel As PreferencesViewModel = Nothing

@@ -67,7 +67,7 @@ Module NodeAndFileTypes
                 Dim tags = From tag In xe...<Tag>
 
                 For Each EncodedTag In tags
-                    EncodedTag.@Desc = If(AsmPreferencesViewModel.TagMapping(EncodedTag.@Tag), EncodedTag.@Desc)
+                    EncodedTag.@Desc = If(SharedPreferencesViewModel.TagMapping(EncodedTag.@Tag), EncodedTag.@Desc)
                 Next
             Catch ex As Exception
 

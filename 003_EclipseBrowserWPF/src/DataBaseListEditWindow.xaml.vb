@@ -15,7 +15,7 @@ Friend Class ShowManageDatabasesDialog : Implements System.Windows.Input.IComman
     ''' dialog closes.
     ''' </summary>
     Public Sub Execute(parameter As Object) Implements System.Windows.Input.ICommand.Execute
-        Dim Dialog As New DataBaseListEditWindow With {.DataContext = EclipseBrowser.Globals.AsmPreferencesViewModel}
+        Dim Dialog As New DataBaseListEditWindow With {.DataContext = EclipseBrowser.Globals.SharedPreferencesViewModel}
         Dialog.ShowDialog()
 
         'Notify the node manager, so we can re-add the menu items

@@ -34,7 +34,7 @@ Class AddSchemeCommand : Implements System.Windows.Input.ICommand
     End Sub
 End Class
 
-Class RemoveSchemeCommmand : Implements System.Windows.Input.ICommand
+Class RemoveSchemeCommand : Implements System.Windows.Input.ICommand
     Private MyPVM As PreferencesViewModel
     Public Sub New(ByVal pvm As PreferencesViewModel)
         MyPVM = pvm
@@ -66,7 +66,7 @@ Class AddDBCommand : Implements System.Windows.Input.ICommand
 
             fbdialog.ShowNewFolderButton = True
             fbdialog.Description = "Please specify the root folder of the Database:"
-            fbdialog.SelectedPath = Globals.AsmPreferencesViewModel.CurrentFolder
+            fbdialog.SelectedPath = Globals.SharedPreferencesViewModel.CurrentFolder
 
             If (fbdialog.ShowDialog() = Windows.Forms.DialogResult.OK) Then
 
@@ -79,7 +79,7 @@ Class AddDBCommand : Implements System.Windows.Input.ICommand
                     System.IO.File.CreateText(TargetPath).Close()
                 End If
 
-                Globals.AsmPreferencesViewModel.AddDB(TargetPath)
+                Globals.SharedPreferencesViewModel.AddDB(TargetPath)
             End If
 
         Catch ex As Exception
@@ -98,7 +98,7 @@ Class RemoveDBCommand : Implements System.Windows.Input.ICommand
     Public Event CanExecuteChanged(sender As Object, e As EventArgs) Implements ICommand.CanExecuteChanged
 
     Public Sub Execute(parameter As Object) Implements ICommand.Execute
-        Globals.AsmPreferencesViewModel.RemoveDB(parameter)
+        Globals.SharedPreferencesViewModel.RemoveDB(parameter)
     End Sub
 End Class
 

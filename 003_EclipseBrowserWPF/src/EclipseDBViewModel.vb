@@ -52,7 +52,7 @@ Public Class EclipseDBViewModel : Implements IComparable, INotifyPropertyChanged
             MyXE.@ForceRefresh = value.ToString
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ForceRefresh"))
             ' Preferences are saved on every change.
-            EclipseBrowser.Globals.AsmPreferencesViewModel.Save() 'save prefs when changes
+            EclipseBrowser.Globals.SharedPreferencesViewModel.Save() 'save prefs when changes
         End Set
     End Property
 
@@ -90,21 +90,21 @@ Public Class EclipseDBViewModel : Implements IComparable, INotifyPropertyChanged
     Property Scheme As EclipseDBSchemeViewModel
         Get
 
-            For Each s As EclipseDBSchemeViewModel In EclipseBrowser.Globals.AsmPreferencesViewModel.DBSchemes
+            For Each s As EclipseDBSchemeViewModel In EclipseBrowser.Globals.SharedPreferencesViewModel.DBSchemes
                 If s.Name = MyXE.@SCHEME Then
                     Return s
                 End If
             Next
             ' An unmatched or missing scheme name falls back to the first scheme, so DBSchemes
             ' must not be empty.
-            Return CType(EclipseBrowser.Globals.AsmPreferencesViewModel.DBSchemes(0), EclipseDBSchemeViewModel)
+            Return CType(EclipseBrowser.Globals.SharedPreferencesViewModel.DBSchemes(0), EclipseDBSchemeViewModel)
         End Get
         Set(value As EclipseDBSchemeViewModel)
 
-            If value Is Nothing Then value = CType(EclipseBrowser.Globals.AsmPreferencesViewModel.DBSchemes(0), EclipseDBSchemeViewModel)
+            If value Is Nothing Then value = CType(EclipseBrowser.Globals.SharedPreferencesViewModel.DBSchemes(0), EclipseDBSchemeViewModel)
             ' Adds the scheme to the shared list when its name is not already there.
-            If EclipseBrowser.Globals.AsmPreferencesViewModel.DBSchemes.IndexOf(value.Name) < 0 Then
-                EclipseBrowser.Globals.AsmPreferencesViewModel.AddScheme(value)
+            If EclipseBrowser.Globals.SharedPreferencesViewModel.DBSchemes.IndexOf(value.Name) < 0 Then
+                EclipseBrowser.Globals.SharedPreferencesViewModel.AddScheme(value)
             End If
             If value IsNot Nothing Then
                 MyXE.@SCHEME = value.Name
@@ -168,7 +168,7 @@ Public Class SelectThisDBCommand : Implements System.Windows.Input.ICommand
     Public Sub Execute(parameter As Object) Implements System.Windows.Input.ICommand.Execute
         Dim EDB As EclipseDBViewModel = TryCast(parameter, EclipseDBViewModel)
         ' Current database is set before the folder changes.
-        EclipseBrowser.Globals.AsmPreferencesViewModel.CurrentDB = EDB
+        EclipseBrowser.Globals.SharedPreferencesViewModel.CurrentDB = EDB
         EclipseBrowser.Globals.CurrentBrowser.SetCurrentFolder(EDB.FolderPath, True)
     End Sub
 End Class

@@ -21,7 +21,7 @@ Friend Class ShowColumnTypeEditDialog : Implements System.Windows.Input.ICommand
     Public Event CanExecuteChanged(sender As Object, e As System.EventArgs) Implements System.Windows.Input.ICommand.CanExecuteChanged
 
     Public Sub Execute(parameter As Object) Implements System.Windows.Input.ICommand.Execute
-        Dim Dialog As New ColumnTypeEditWindow With {.DataContext = EclipseBrowser.Globals.AsmPreferencesViewModel}
+        Dim Dialog As New ColumnTypeEditWindow With {.DataContext = EclipseBrowser.Globals.SharedPreferencesViewModel}
         ' ShowDialog blocks until the window closes, so the menu is rebuilt only after all edits
         ' are done.
         Dialog.ShowDialog()
