@@ -40,7 +40,7 @@ Partial Class SearchQueryEntryViewModel
                         If searchitem.ID = MyXE.@ID.Substring(category.ID.Length, searchitem.ID.Length) Then
                             MySearchableItem = searchitem
                             MySearchableGroup = category
-                            If MySearchableItem.Type.Name = "TimeSeries" Then
+                            If MySearchableItem.Type.Name = EclipseBrowser.Globals.TYPENAME_TIMESERIES Then
                                 ' Events match on Name or OldName, so entries saved under an older
                                 ' event name still resolve. The setters below always write back
                                 ' Name.
@@ -55,9 +55,9 @@ Partial Class SearchQueryEntryViewModel
                                 ' there is also no start event, otherwise VALUE.
                                 If MyEndEvent.Name = "None" Then
                                     If MyStartEvent.Name = "None" Then
-                                        MyXE.@Func2 = "ALL"
+                                        MyXE.@Func2 = EclipseBrowser.Globals.FUNCTYPE_ALL
                                     Else
-                                        MyXE.@Func2 = "VALUE"
+                                        MyXE.@Func2 = EclipseBrowser.Globals.FUNCTYPE_VALUE
                                     End If
                                 End If
                                 Dim returnfunctionlist = (From p In SearchableItemDefinition.ReturnFunctions Where p.Func = MyXE.@Func1).Select(Function(p) p)
@@ -91,7 +91,7 @@ Partial Class SearchQueryEntryViewModel
     Public Overrides Function CreateSearchQuery() As EclipseBrowser.SearchQueryEntry
         Dim query As EclipseBrowser.SearchQueryEntry
         ' The first argument is a Boolean, True for AND and False for OR.
-        query = New EclipseBrowser.SearchQueryEntry(ANDorOR = "AND", MySearchableItem.Stereotype, MySearchableItem.Token, MySearchableItem.Component, MySearchableItem.Type.Name, MySearchableItem.Filetype, MySearchableItem.Unit, CStr(ComparisonCodeString), ComparisonValue, MyCycleFunction.Func, MyReturnFunction.Func, {MyStartEvent.Context, MyStartEvent.Label}, {MyEndEvent.Context, MyEndEvent.Label})
+        query = New EclipseBrowser.SearchQueryEntry(ANDorOR = EclipseBrowser.Globals.OPERATOR_AND, MySearchableItem.Stereotype, MySearchableItem.Token, MySearchableItem.Component, MySearchableItem.Type.Name, MySearchableItem.Filetype, MySearchableItem.Unit, CStr(ComparisonCodeString), ComparisonValue, MyCycleFunction.Func, MyReturnFunction.Func, {MyStartEvent.Context, MyStartEvent.Label}, {MyEndEvent.Context, MyEndEvent.Label})
         AddChildQueries(query)
         Return query
     End Function
@@ -120,10 +120,10 @@ Partial Class SearchQueryEntryViewModel
     Public Property [ANDorOR] As String
         Get
             ' A missing or unreadable AndOperator is read as AND.
-            Return If(EclipseBrowser.Globals.GetBoolean(MyXE.@AndOperator, True), "AND", "OR")
+            Return If(EclipseBrowser.Globals.GetBoolean(MyXE.@AndOperator, True), EclipseBrowser.Globals.OPERATOR_AND, EclipseBrowser.Globals.OPERATOR_OR)
         End Get
         Set(value As String)
-            If value = "AND" Then
+            If value = EclipseBrowser.Globals.OPERATOR_AND Then
                 MyXE.@AndOperator = EclipseBrowser.Globals.TRUE_STRING
             Else
                 MyXE.@AndOperator = EclipseBrowser.Globals.FALSE_STRING
@@ -219,16 +219,16 @@ Partial Class SearchQueryEntryViewModel
                 Dim d As Double
                 Dim dt As Date
                 Select Case SearchItem.Type.Name
-                    Case "Number", "TimeSeries"
+                    Case EclipseBrowser.Globals.TYPENAME_NUMBER, EclipseBrowser.Globals.TYPENAME_TIMESERIES
                         ' Both parses use the current culture.
                         If Double.TryParse(value, d) Then
                             MyXE.@ComparisonNumber = value
                         End If
-                    Case "DateTime"
+                    Case EclipseBrowser.Globals.TYPENAME_DATETIME
                         If DateTime.TryParse(value, dt) Then
                             MyXE.@ComparisonDate = value
                         End If
-                    Case "Text"
+                    Case EclipseBrowser.Globals.TYPENAME_TEXT
                         MyXE.@ComparisonString = value
                 End Select
             End If

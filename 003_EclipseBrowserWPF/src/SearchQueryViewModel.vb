@@ -36,8 +36,8 @@ Friend Class SearchQueryViewModel
         Get
             ' Renaming changes this path, and so where Save writes.
             Return Path.Combine(
-                Path.Combine(Globals.GetPublicDocumentsFolder(True), "SearchSchemes"),
-                Me.MyName & ".SearchScheme")
+                Path.Combine(Globals.GetPublicDocumentsFolder(True), Globals.SearchSchemeFolder),
+                Me.MyName & Globals.SearchSchemeExt)
         End Get
     End Property
 

@@ -33,8 +33,8 @@ MustInherit Class SearchQueryViewModelBase
         Get
             ' Filled once and shared. Callers get the same list instance.
             If MyOperators.Count = 0 Then
-                MyOperators.Add("AND")
-                MyOperators.Add("OR")
+                MyOperators.Add(EclipseBrowser.Globals.OPERATOR_AND)
+                MyOperators.Add(EclipseBrowser.Globals.OPERATOR_OR)
             End If
             Return MyOperators
         End Get

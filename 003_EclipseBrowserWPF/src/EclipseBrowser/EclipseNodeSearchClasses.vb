@@ -13,10 +13,10 @@ Namespace EclipseBrowser
 
         Public Overrides Function Search(node As EclipseNodeBaseClass, variable As SearchQueryVariableTypeBase) As Boolean
             For Each fileGroup In node.AssociatedFiles
-                If fileGroup.FileType.HasExtension(".mp") Then
+                If fileGroup.FileType.HasExtension(FILETYPE_MP) Then
                     ' The flag passed to GetValueFromFile is True only when the variable is
                     ' SUBJECTNAME.
-                    Return variable.IsMatch(GetValueFromFile(IO.Path.Combine(node.NodePath, fileGroup.Filename.Filename), MyVariableName = "SUBJECTNAME"))
+                    Return variable.IsMatch(GetValueFromFile(IO.Path.Combine(node.NodePath, fileGroup.Filename.Filename), MyVariableName = ST_Subjectname))
                 End If
             Next
             ' A node with no .mp file never matches.
@@ -31,10 +31,10 @@ Namespace EclipseBrowser
 
         Public Overrides Function Search(node As EclipseNodeBaseClass, variable As SearchQueryVariableTypeBase) As Boolean
             For Each fileGroup In node.AssociatedFiles
-                If fileGroup.FileType.HasExtension(".enf") Then
+                If fileGroup.FileType.HasExtension(FILETYPE_ENF) Then
                     ' The flag passed to GetValueFromFile is True only when the variable is
                     ' FILENAME.
-                    Return variable.IsMatch(GetValueFromFile(IO.Path.Combine(node.NodePath, fileGroup.Filename.Filename), MyVariableName = "FILENAME"))
+                    Return variable.IsMatch(GetValueFromFile(IO.Path.Combine(node.NodePath, fileGroup.Filename.Filename), MyVariableName = ST_Filename))
                 End If
             Next
             Return False
@@ -77,9 +77,9 @@ Namespace EclipseBrowser
 
         Public Overrides Function Search(node As EclipseNodeBaseClass, variable As SearchQueryVariableTypeBase) As Boolean
             For Each fileGroup In node.AssociatedFiles
-                If fileGroup.FileType.HasExtension(".c3d") Then
+                If fileGroup.FileType.HasExtension(FILETYPE_C3D) Then
                     'We also keep a static reference to the last open C3D file so it does not have to be opened every time
-                    If MyCurrentlyOpenC3D Is Nothing OrElse Not MyCurrentlyOpenC3D.FilePath = IO.Path.ChangeExtension(IO.Path.Combine(node.NodePath, fileGroup.Filename.Filename), ".c3d") Then
+                    If MyCurrentlyOpenC3D Is Nothing OrElse Not MyCurrentlyOpenC3D.FilePath = IO.Path.ChangeExtension(IO.Path.Combine(node.NodePath, fileGroup.Filename.Filename), FILETYPE_C3D) Then
                         ' Cleared first so that if the constructor throws, the old file is not
                         ' left cached under a name it no longer matches.
                         MyCurrentlyOpenC3D = Nothing
@@ -138,16 +138,16 @@ Namespace EclipseBrowser
                     Else
                         Try
                             Select Case MyVariableName
-                                Case "CREATIONTIME"
+                                Case C3D_SEARCH_CREATIONTIME
                                     'Comparisons against item filecreation
                                     Return variable.IsMatch(IO.File.GetCreationTime(MyCurrentlyOpenC3D.FilePath))
-                                Case "MODIFIEDTIME"
+                                Case C3D_SEARCH_MODIFIEDTIME
                                     'Comparisons against item file modification
                                     Return variable.IsMatch(IO.File.GetLastWriteTime(MyCurrentlyOpenC3D.FilePath))
-                                Case "CROPPEDLENGTHSAMPLES"
+                                Case C3D_SEARCH_CROPPEDLENGTHSAMPLES
                                     'Comparison against amount of frames
                                     Return variable.IsMatch(MyCurrentlyOpenC3D.EndFrame - MyCurrentlyOpenC3D.StartFrame + 1)
-                                Case "CROPPEDLENGTHSECONDS"
+                                Case C3D_SEARCH_CROPPEDLENGTHSECONDS
                                     'Comparison against amount of seconds
                                     Return variable.IsMatch((MyCurrentlyOpenC3D.EndFrame - MyCurrentlyOpenC3D.StartFrame + 1) / MyCurrentlyOpenC3D.VideoRate)
                                 Case Else
@@ -355,19 +355,19 @@ Namespace EclipseBrowser
         Public Sub New(comparisonOperator As String, comparisonValue As String, unit As String, cycleFunction As String, returnFunction As String)
             MyBase.New(comparisonOperator, comparisonValue, unit)
             Select Case returnFunction
-                Case "MAX" : MyReturnFunction = New FunctionMax
-                Case "MIN" : MyReturnFunction = New FunctionMin
-                Case "AVG" : MyReturnFunction = New FunctionAverage
-                Case "FIRST" : MyReturnFunction = New FunctionFirst
+                Case FUNCTYPE_MAX : MyReturnFunction = New FunctionMax
+                Case FUNCTYPE_MIN : MyReturnFunction = New FunctionMin
+                Case FUNCTYPE_AVG : MyReturnFunction = New FunctionAverage
+                Case FUNCTYPE_FIRST : MyReturnFunction = New FunctionFirst
                 Case Else : Throw New Exception("Unknown return function """ & returnFunction & """ in Search Query!")
             End Select
             Select Case cycleFunction
-                Case "MAX" : MyCycleFunction = New FunctionMax
-                Case "MIN" : MyCycleFunction = New FunctionMin
-                Case "AVG" : MyCycleFunction = New FunctionAverage
+                Case FUNCTYPE_MAX : MyCycleFunction = New FunctionMax
+                Case FUNCTYPE_MIN : MyCycleFunction = New FunctionMin
+                Case FUNCTYPE_AVG : MyCycleFunction = New FunctionAverage
                 ' ALL keeps the raw samples, but only those of the first cycle.
-                Case "ALL" : MyCycleFunction = Nothing
-                Case "VALUE" : MyCycleFunction = New FunctionFirst
+                Case FUNCTYPE_ALL : MyCycleFunction = Nothing
+                Case FUNCTYPE_VALUE : MyCycleFunction = New FunctionFirst
                 Case Else : Throw New Exception("Unknown return function """ & returnFunction & """ in Search Query!")
             End Select
         End Sub

@@ -154,7 +154,7 @@ Namespace EclipseBrowser
                     If SaveDialog.ShowDialog Then
                         ' The format follows the chosen file's extension, not the selected filter.
                         ' Anything other than .csv is written tab separated.
-                        Dim bCSV As Boolean = IO.Path.GetExtension(SaveDialog.FileName).ToLower = ".csv"
+                        Dim bCSV As Boolean = IO.Path.GetExtension(SaveDialog.FileName).ToLower = FILETYPE_CSV
                         ASCIIWriter = File.CreateText(SaveDialog.FileName)
                         Dim D As Double
                         For I As Integer = 0 To Values.GetLength(0) - 1
@@ -302,7 +302,7 @@ Namespace EclipseBrowser
                     Path.Insert(0, New EclipseNodeSearchPathViewModel(Node))
                     ' The ECLIPSEDATABASE node is the last ancestor added; if there is none, the
                     ' path runs to the top. The node itself is never included.
-                    If Node.Stereotype = "ECLIPSEDATABASE" Then Exit While
+                    If Node.Stereotype = ST_EclipseDB Then Exit While
                     Node = Node.Parent
                 End While
                 Return Path

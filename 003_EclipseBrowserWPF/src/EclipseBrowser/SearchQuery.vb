@@ -137,24 +137,24 @@ Namespace EclipseBrowser
             ' An unknown variable type or file type fails here at construction, not during a
             ' search. The match is case-sensitive, and file types include the leading dot.
             Select Case variableType
-                Case "Text"
+                Case TYPENAME_TEXT
                     MyVariableType = New SearchQueryVariableTypeString(comparisonOperator, comparisonValue)
-                Case "Number"
+                Case TYPENAME_NUMBER
                     MyVariableType = New SearchQueryVariableTypeNumber(comparisonOperator, comparisonValue, unit)
-                Case "DateTime"
+                Case TYPENAME_DATETIME
                     MyVariableType = New SearchQueryVariableTypeDate(comparisonOperator, comparisonValue)
-                Case "TimeSeries"
+                Case TYPENAME_TIMESERIES
                     MyVariableType = New SearchQueryVariableTypeTimeSeries(comparisonOperator, comparisonValue, unit, cycleFunction, returnFunction)
                 Case Else
                     Throw New Exception("Unknown variable type """ & variableType & """ in Search Query!")
             End Select
 
             Select Case fileType
-                Case ".c3d"
+                Case FILETYPE_C3D
                     MyFileType = New FileTypeC3D(variableName, variableComponent, startEvent, endEvent)
-                Case ".enf"
+                Case FILETYPE_ENF
                     MyFileType = New FileTypeENF(variableName)
-                Case ".mp"
+                Case FILETYPE_MP
                     MyFileType = New FileTypeMP(variableName)
                 Case Else
                     Throw New Exception("Unknown file type """ & fileType & """ in Search Query!")
