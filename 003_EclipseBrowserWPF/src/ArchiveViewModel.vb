@@ -47,7 +47,7 @@ Friend Class ArchiveViewModel
 
     Public ReadOnly Property IsTrial As Boolean
         Get
-            Return (MyNode.NodeType.Stereotype = "TRIAL")
+            Return (MyNode.NodeType.Stereotype = ST_Trial)
         End Get
     End Property
 
@@ -248,11 +248,11 @@ Friend Class ArchiveViewModel
             If Not MyIsArchiving Then Exit Sub
             ' The zip being written is skipped in case the destination lies inside the source.
             ' .BACKUPS files are skipped to match the count in CountFiles.
-            If filename <> Path.Combine(DestinationFolder, DestinationFilename & ".zip") AndAlso Path.GetExtension(filename).ToUpper <> ".BACKUPS" Then
+            If filename <> Path.Combine(DestinationFolder, DestinationFilename & FILETYPE_ZIP) AndAlso Path.GetExtension(filename).ToUpper <> ".BACKUPS" Then
                 ' The counter rises before the movie check, so excluded movies still advance
                 ' progress, just as CountFiles counts them.
                 MyProcessedFileCount += 1
-                If Not ExcludeMovies OrElse Not (Path.GetExtension(filename).ToLower = ".avi" Or Path.GetExtension(filename).ToLower = ".mpg" Or Path.GetExtension(filename).ToLower = ".mpeg") Then
+                If Not ExcludeMovies OrElse Not (Path.GetExtension(filename).ToLower = FILETYPE_AVI Or Path.GetExtension(filename).ToLower = FILETYPE_MPG Or Path.GetExtension(filename).ToLower = FILETYPE_MPEG) Then
                     ZipFileExtensions.CreateEntryFromFile(za, filename, Path.Combine(relativePath, Path.GetFileName(filename)))
                 End If
             End If
@@ -261,7 +261,7 @@ Friend Class ArchiveViewModel
         ' FileCount nor ProcessedFileCount, so progress can end below the real number of entries.
         If IncludeSubjectFiles AndAlso currentFolder = SourceFolder Then
             For Each SubjectFile In MyNode.AssociatedNodes
-                If SubjectFile.NodeType.Stereotype = "SUBJECTFILE" Then
+                If SubjectFile.NodeType.Stereotype = ST_Subject Then
                     For Each fg In SubjectFile.AssociatedFiles
                         For Each fn In fg.Filenames
                             ZipFileExtensions.CreateEntryFromFile(za, Path.Combine(fg.ParentNode.NodePath, fn.Filename), Path.Combine(relativePath, fn.Filename))
@@ -275,7 +275,7 @@ Friend Class ArchiveViewModel
     Private Sub ArchiveThread()
         ' ".zip" is added here. Restore and the plain copy use DestinationFilename exactly as
         ' given.
-        Dim destinationPath As String = Path.Combine(DestinationFolder, DestinationFilename & ".zip")
+        Dim destinationPath As String = Path.Combine(DestinationFolder, DestinationFilename & FILETYPE_ZIP)
         ' Set once this run has created the zip, and cleared when the source folder's deletion
         ' starts: a failure removes only a zip of this run that is not the only copy.
         Dim removeZipOnFailure As Boolean = False
@@ -336,7 +336,7 @@ Friend Class ArchiveViewModel
         Dim sourcePath As String = Path.Combine(DestinationFolder, DestinationFilename)
         ' An ARCHIVED placeholder restores into its own path. A folder node restores into its
         ' parent, and an item node into its own path.
-        Dim destinationPath As String = If(MyNode.NodeType.Stereotype = "ARCHIVED", MyNode.NodePath, If(IsFolderNode, MyNode.Parent.NodePath, MyNode.NodePath))
+        Dim destinationPath As String = If(MyNode.NodeType.Stereotype = ST_Archived, MyNode.NodePath, If(IsFolderNode, MyNode.Parent.NodePath, MyNode.NodePath))
         Dim RootPath As String = Nothing
         Try
             SetSuccessMessage("Restore Started...")
@@ -374,7 +374,7 @@ Friend Class ArchiveViewModel
             EndGUIUpdates()
             ' Deleting the placeholder's metadata file after a successful restore stops the tree
             ' from still showing the archived entry.
-            If MyNode.NodeType.Stereotype = "ARCHIVED" Then
+            If MyNode.NodeType.Stereotype = ST_Archived Then
                 My.Computer.FileSystem.DeleteFile(MyNode.MetaDataFilePath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
                 If System.Windows.Forms.MessageBox.Show("Archive restored. Would you like to delete the zip file?", "Delete zip?", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
                     Try
@@ -388,7 +388,7 @@ Friend Class ArchiveViewModel
             ' Cleanup of a failed or cancelled restore runs only for an ARCHIVED placeholder.
             ' Errors during cleanup are swallowed so that the original failure is the one
             ' reported.
-            If MyNode.NodeType.Stereotype = "ARCHIVED" Then
+            If MyNode.NodeType.Stereotype = ST_Archived Then
                 Try
                     Dim destinationFolder As String = Path.GetDirectoryName(RootPath)
                     ' If the first entry has no folder part, or no entry was reached and RootPath
@@ -447,7 +447,7 @@ Friend Class ArchiveViewModel
 
     Private Sub CreateArchivedNode(destinationPath As String)
         Dim targetNode As EclipseNodeTreeViewModel = MyNode.Parent
-        Dim CreatedNode As Integer = targetNode.CreateChild(NodeAndFileTypes.EclipseNodeTypes.Find(Function(item As EclipseNodeType) item.Stereotype = "ARCHIVED"), MyNode.Name)
+        Dim CreatedNode As Integer = targetNode.CreateChild(NodeAndFileTypes.EclipseNodeTypes.Find(Function(item As EclipseNodeType) item.Stereotype = ST_Archived), MyNode.Name)
         If CreatedNode > 0 Then
             With targetNode.EclipseNode(CreatedNode)
                 .MetaDataValue("", "PATH") = destinationPath
@@ -531,7 +531,7 @@ Friend Class ArchiveViewModel
                     End If
                     My.Computer.FileSystem.CopyDirectory(destinationPath, archiveFolder, FileIO.UIOption.AllDialogs, FileIO.UICancelOption.ThrowException)
                     ' As for a zip, only an archived placeholder's metadata file is removed.
-                    If MyNode.NodeType.Stereotype = "ARCHIVED" Then My.Computer.FileSystem.DeleteFile(MyNode.MetaDataFilePath)
+                    If MyNode.NodeType.Stereotype = ST_Archived Then My.Computer.FileSystem.DeleteFile(MyNode.MetaDataFilePath)
                     ' The prompt to delete the source folder appears only for archives, never for
                     ' backups.
                     If Not BackupIsTrueArchiveIsFalse AndAlso System.Windows.Forms.MessageBox.Show("Archive restored. Would you like to delete the archive folder?", "Delete folder?", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
