@@ -87,43 +87,43 @@ Namespace EclipseBrowser
                     End If
 
                     'The start and end events are a bit special, they come in lists, apart from that the procedure is the same
-                    Dim lstA1() As Single
-                    Dim lstZ1() As Single
-                    lstA1 = GetEvents(MyCurrentlyOpenC3D, MyStartEvent(0), MyStartEvent(1))
-                    lstZ1 = GetEvents(MyCurrentlyOpenC3D, MyEndEvent(0), MyEndEvent(1))
+                    Dim startTimes() As Single
+                    Dim endTimes() As Single
+                    startTimes = GetEvents(MyCurrentlyOpenC3D, MyStartEvent(0), MyStartEvent(1))
+                    endTimes = GetEvents(MyCurrentlyOpenC3D, MyEndEvent(0), MyEndEvent(1))
 
                     ' The end list is replaced as well, so end events are ignored whenever there
                     ' are no start events.
-                    If lstA1.Length = 0 Then
+                    If startTimes.Length = 0 Then
                         'When event timing fails, assume the whole file
-                        ReDim lstA1(0)
-                        ReDim lstZ1(0)
+                        ReDim startTimes(0)
+                        ReDim endTimes(0)
                         ' Frame 1 maps to time 0, e.g. StartFrame 101 at 100 Hz gives 1.0 s.
-                        lstA1(0) = (MyCurrentlyOpenC3D.StartFrame - 1) / MyCurrentlyOpenC3D.VideoRate
-                        lstZ1(0) = (MyCurrentlyOpenC3D.EndFrame - 1) / MyCurrentlyOpenC3D.VideoRate
+                        startTimes(0) = (MyCurrentlyOpenC3D.StartFrame - 1) / MyCurrentlyOpenC3D.VideoRate
+                        endTimes(0) = (MyCurrentlyOpenC3D.EndFrame - 1) / MyCurrentlyOpenC3D.VideoRate
                     End If
 
 
                     If MyComponent >= 1 Then
                         Dim lst As New List(Of Single())
-                        Dim A As C3DLibrary.C3DTrajectory = MyCurrentlyOpenC3D.GetTrajectory(MyVariableName)
-                        If A.IsValid Then
-                            For Each T1 In lstA1
+                        Dim trajectory As C3DLibrary.C3DTrajectory = MyCurrentlyOpenC3D.GetTrajectory(MyVariableName)
+                        If trajectory.IsValid Then
+                            For Each T1 In startTimes
                                 ' With no end events, each start event gives a single sample
                                 ' instead of a window.
-                                If lstZ1.Length > 0 Then
-                                    For Each T2 In lstZ1
+                                If endTimes.Length > 0 Then
+                                    For Each T2 In endTimes
                                         ' Each start is paired with the first later end only. For
                                         ' example, starts 1.0 and 2.1 with ends 2.1 and 3.2 give
                                         ' the windows 1.0–2.1 and 2.1–3.2. A start with no later
                                         ' end adds nothing.
                                         If T2 > T1 Then
-                                            lst.Add(A.GetValuesBetweenAsSingle(T1, T2, If(MyComponent = 1, C3DLibrary.EC3DTrajectoryComponent.X, If(MyComponent = 2, C3DLibrary.EC3DTrajectoryComponent.Y, C3DLibrary.EC3DTrajectoryComponent.Z))))
+                                            lst.Add(trajectory.GetValuesBetweenAsSingle(T1, T2, If(MyComponent = 1, C3DLibrary.EC3DTrajectoryComponent.X, If(MyComponent = 2, C3DLibrary.EC3DTrajectoryComponent.Y, C3DLibrary.EC3DTrajectoryComponent.Z))))
                                             Exit For
                                         End If
                                     Next
                                 Else
-                                    Dim v As C3DLibrary.C3DType = A.GetValueAt(T1, If(MyComponent = 1, C3DLibrary.EC3DTrajectoryComponent.X, If(MyComponent = 2, C3DLibrary.EC3DTrajectoryComponent.Y, C3DLibrary.EC3DTrajectoryComponent.Z)))
+                                    Dim v As C3DLibrary.C3DType = trajectory.GetValueAt(T1, If(MyComponent = 1, C3DLibrary.EC3DTrajectoryComponent.X, If(MyComponent = 2, C3DLibrary.EC3DTrajectoryComponent.Y, C3DLibrary.EC3DTrajectoryComponent.Z)))
                                     ' Samples that are not valid at an event time are dropped
                                     ' rather than added as NaN.
                                     If v.IsValid Then
