@@ -46,24 +46,24 @@ Namespace EclipseBrowser
         ''' </summary>
         Public Overridable Function Search(ByVal node As EclipseNodeBaseClass) As Boolean
             'technically, query result returns an OR condition...
-            'so returntype = false, then 
-            'first entry sets returntype to true or false, second entry just sets invidividual entries
+            'so bResult = false, then 
+            'first entry sets bResult to true or false, second entry just sets invidividual entries
             'could also work like an AND condition, so if first one is false, then not check any further...and vice versa
-            Dim returntype = DoSearch(node)
+            Dim bResult = DoSearch(node)
 
             For Each child In MyChildren
                 If ShouldInitialize(child) Then
-                    returntype = child.Search(node)
+                    bResult = child.Search(node)
                 Else
                     If child.AndOperatorReturnsTrue Then
-                        If returntype Then returntype = returntype And child.Search(node)
+                        If bResult Then bResult = bResult And child.Search(node)
                     Else
-                        returntype = returntype Or child.Search(node)
+                        bResult = bResult Or child.Search(node)
                     End If
                 End If
             Next
 
-            Return returntype
+            Return bResult
         End Function
 
         Protected Overridable Function DoSearch(ByVal node As EclipseNodeBaseClass) As Boolean
