@@ -27,9 +27,9 @@ Friend Class SearchQueryViewModel
     End Sub
 
     Public Function GetSearchQuery() As SearchQuery
-        Dim Results As New SearchQuery(ReturnNodeType)
-        AddChildQueries(Results)
-        Return Results
+        Dim query As New SearchQuery(ReturnNodeType)
+        AddChildQueries(query)
+        Return query
     End Function
 
     Public ReadOnly Property FullPath() As String
