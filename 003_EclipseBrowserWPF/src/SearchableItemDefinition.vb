@@ -170,10 +170,10 @@ Class SearchableItemDefinition
     Overloads Property Type As SearchableType
         Get
 
-            Dim strt As String = If(MyXE.@TYPE, MyXE.Parent.@TYPE)
-            If Not strt Is Nothing Then
+            Dim typeName As String = If(MyXE.@TYPE, MyXE.Parent.@TYPE)
+            If Not typeName Is Nothing Then
                 ' Returns Nothing when no catalogue type has a matching name.
-                Return SearchableTypes.Find(Function(item) item.Name = strt)
+                Return SearchableTypes.Find(Function(item) item.Name = typeName)
             Else
                 Return Nothing
             End If
