@@ -329,13 +329,13 @@ Namespace EclipseBrowser
 
         Public ReadOnly Property RelativeNodePath As ObservableCollection(Of EclipseNodeSearchPathViewModel)
             Get
-                Dim temp As EclipseNodeBaseClass = MyEclipseNode
+                Dim currentNode As EclipseNodeBaseClass = MyEclipseNode
                 Dim path As New List(Of EclipseNodeBaseClass)
                 ' The climb stops below the container's parent node, which is left out. It also
                 ' stops at the top if that node is never met.
-                While temp IsNot Nothing AndAlso Not MyParent.Parent.IsMyEclipseNode(temp)
-                    path.Insert(0, temp)
-                    temp = temp.Parent
+                While currentNode IsNot Nothing AndAlso Not MyParent.Parent.IsMyEclipseNode(currentNode)
+                    path.Insert(0, currentNode)
+                    currentNode = currentNode.Parent
                 End While
                 Dim treeRelativeNodePath As New ObservableCollection(Of EclipseNodeSearchPathViewModel)
                 ' The first breadcrumb's parent is the container's parent, which is where the
