@@ -447,9 +447,9 @@ Friend Class ArchiveViewModel
 
     Private Sub CreateArchivedNode(destinationPath As String)
         Dim targetNode As EclipseNodeTreeViewModel = MyNode.Parent
-        Dim CreatedNode As Integer = targetNode.CreateChild(NodeAndFileTypes.EclipseNodeTypes.Find(Function(item As EclipseNodeType) item.Stereotype = ST_Archived), MyNode.Name)
-        If CreatedNode > 0 Then
-            With targetNode.EclipseNode(CreatedNode)
+        Dim CreatedNodeID As Integer = targetNode.CreateChild(NodeAndFileTypes.EclipseNodeTypes.Find(Function(item As EclipseNodeType) item.Stereotype = ST_Archived), MyNode.Name)
+        If CreatedNodeID > 0 Then
+            With targetNode.EclipseNode(CreatedNodeID)
                 .MetaDataValue("", "PATH") = destinationPath
                 .MetaDataValue("", "TYPE") = MyNode.NodeType.Stereotype
             End With
