@@ -44,8 +44,8 @@ Partial Class SearchQueryEntryViewModel
                                 ' Events match on Name or OldName, so entries saved under an older
                                 ' event name still resolve. The setters below always write back
                                 ' Name.
-                                Dim starteventlist = (From p In SearchableItemDefinition.Events Where p.Name = MyXE.@StartEvent OrElse p.OldName = MyXE.@StartEvent).Select(Function(p) p)
-                                Dim endeventlist = (From p In SearchableItemDefinition.Events Where p.Name = MyXE.@EndEvent OrElse p.OldName = MyXE.@EndEvent).Select(Function(p) p)
+                                Dim starteventlist = From p In SearchableItemDefinition.Events Where p.Name = MyXE.@StartEvent OrElse p.OldName = MyXE.@StartEvent
+                                Dim endeventlist = From p In SearchableItemDefinition.Events Where p.Name = MyXE.@EndEvent OrElse p.OldName = MyXE.@EndEvent
                                 ' The parsed event replaces the Events(0) default only on exactly
                                 ' one match. No match or several matches keep the default.
                                 If starteventlist.Count = 1 Then MyStartEvent = starteventlist(0)
@@ -60,8 +60,8 @@ Partial Class SearchQueryEntryViewModel
                                         MyXE.@Func2 = EclipseBrowser.Globals.FUNCTYPE_VALUE
                                     End If
                                 End If
-                                Dim returnfunctionlist = (From p In SearchableItemDefinition.ReturnFunctions Where p.Func = MyXE.@Func1).Select(Function(p) p)
-                                Dim cyclefunctionlist = (From p In SearchableItemDefinition.CycleFunctions Where p.Func = MyXE.@Func2).Select(Function(p) p)
+                                Dim returnfunctionlist = From p In SearchableItemDefinition.ReturnFunctions Where p.Func = MyXE.@Func1
+                                Dim cyclefunctionlist = From p In SearchableItemDefinition.CycleFunctions Where p.Func = MyXE.@Func2
                                 If returnfunctionlist.Count = 1 Then MyReturnFunction = returnfunctionlist(0)
                                 If cyclefunctionlist.Count = 1 Then MyCycleFunction = cyclefunctionlist(0)
                             End If

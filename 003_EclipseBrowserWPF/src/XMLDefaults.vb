@@ -257,7 +257,7 @@ Module XMLDefaults
         ' key, or a MetaDataCode with no KeyStartsWith attribute, throws once the query is
         ' enumerated below.
         Dim items = From p In GlobalSettingsXML...<MetaDataCode> _
-                    Where CStr(key).StartsWith(p.@KeyStartsWith) AndAlso p.@Default = "True" _
+                    Where key.StartsWith(p.@KeyStartsWith) AndAlso p.@Default = "True" _
                     Select (p)
         ' The query is lazy, so Count runs it and items(0) runs it again. When several default
         ' codes match, only the first is used.

@@ -303,8 +303,8 @@ Namespace EclipseBrowser
                     ' and second. A non-numeric part throws InvalidCastException, and an
                     ' out-of-range part throws ArgumentOutOfRangeException. The result uses the
                     ' current culture's short formats, which drop the seconds.
-                    If result.ToString.Split(",").Length = 6 Then
-                        Dim datearray = result.ToString.Split(",")
+                    If result.Split(",").Length = 6 Then
+                        Dim datearray = result.Split(",")
                         Dim t As Date = New Date(datearray(0), datearray(1), datearray(2), datearray(3), datearray(4), datearray(5))
                         Return t.ToShortDateString & " " & t.ToShortTimeString()
                     Else
