@@ -17,8 +17,7 @@ Class StartArchivingCommand
     ''' on the call.
     ''' </summary>
     Public Sub Execute(ByVal parameter As Object) Implements ICommand.Execute
-        Dim ArchiveViewModel As ArchiveViewModel = CType(parameter, ArchiveViewModel)
-        ArchiveViewModel.StartArchiving()
+        CType(parameter, ArchiveViewModel).StartArchiving()
     End Sub
 
 
