@@ -112,8 +112,7 @@ Namespace EclipseBrowser
     ReadOnly Property XML As XElement
       Get
         ' Only the label is saved, as the Type attribute.
-        Dim xe As XElement = <Column Type=<%= Label %>/>
-        Return New XElement(xe)
+        Return New XElement(<Column Type=<%= Label %>/>)
       End Get
     End Property
 

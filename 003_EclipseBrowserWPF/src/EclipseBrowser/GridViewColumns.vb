@@ -175,7 +175,7 @@ Namespace EclipseBrowser
         ''' the same SourceCollection. DirectCast throws unless obj is a GridView.
         ''' </summary>
         Public Function GetColumnSource(ByVal obj As DependencyObject) As EclipseAllColumnsViewModel
-            Dim c = DirectCast(GetColumnCollectionBehaviour(obj), GridViewColumnCollectionBehaviour)
+            Dim c = GetColumnCollectionBehaviour(obj)
             If c Is Nothing Then
                 c = New GridViewColumnCollectionBehaviour(DirectCast(obj, GridView))
                 SetColumnCollectionBehaviour(obj, c)
