@@ -191,7 +191,7 @@ Class EclipseAllColumnsViewModel
                 End If
             End If
             If (MyColumnLayoutXML Is Nothing) Then
-                Dim newlist = From p In XMLDefaults.DefaultColumnLayoutXML.Elements("Columns") Where p.@Stereotype = "DEFAULT" Select p
+                Dim newlist = From p In XMLDefaults.DefaultColumnLayoutXML.Elements("Columns") Where p.@Stereotype = ST_Default Select p
                 Dim newrem = newlist(0)
                 Me.MyColumnLayoutXML = New XElement(<Columns Stereotype=<%= Stereotype %>></Columns>)
                 For Each col In newrem.Elements

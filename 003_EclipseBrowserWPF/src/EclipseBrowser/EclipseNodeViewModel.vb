@@ -146,14 +146,14 @@ Namespace EclipseBrowser
 
         Public ReadOnly Property IsArchived As Boolean
             Get
-                Return MyEclipseNode.NodeType.Stereotype = "ARCHIVED"
+                Return MyEclipseNode.NodeType.Stereotype = ST_Archived
             End Get
         End Property
 
         Public ReadOnly Property CanMark As Boolean
             Get
                 ' Only these five stereotypes can be marked.
-                If MyEclipseNode.Stereotype <> "TRIAL" AndAlso MyEclipseNode.Stereotype <> "SESSION" AndAlso MyEclipseNode.Stereotype <> "SUBJECT" AndAlso MyEclipseNode.Stereotype <> "PATIENT_CLASSIFICATION" AndAlso MyEclipseNode.Stereotype <> "ECLIPSEDATABASE" Then
+                If MyEclipseNode.Stereotype <> ST_Trial AndAlso MyEclipseNode.Stereotype <> ST_Session AndAlso MyEclipseNode.Stereotype <> ST_Patient AndAlso MyEclipseNode.Stereotype <> ST_PatientClassification AndAlso MyEclipseNode.Stereotype <> ST_EclipseDB Then
                     Return False
                 End If
                 Return True
@@ -171,7 +171,7 @@ Namespace EclipseBrowser
                 ' flag. Only TRIAL nodes store their own mark and join the marked collection.
                 ' Other markable stereotypes pass the change to MarkChildren instead.
                 If CanMark AndAlso IsMarked <> value Then
-                    If MyEclipseNode.Stereotype <> "TRIAL" Then
+                    If MyEclipseNode.Stereotype <> ST_Trial Then
                         MarkChildren(value)
                         RaisePropertyChanged("IsMarked")
                         Return
@@ -285,7 +285,7 @@ Namespace EclipseBrowser
 
         Public Property CurrentlyEditingMetaDataValue As String
             Get
-                If MyCurrentlyEditingMetaDataKey = "NODENAME" Then
+                If MyCurrentlyEditingMetaDataKey = NodeNameMetaDataKey Then
                     Return Name
                 Else
                     Dim metaValue As String = MyEclipseNode.MetaDataValue("", MyCurrentlyEditingMetaDataKey)
@@ -337,7 +337,7 @@ Namespace EclipseBrowser
                 Dim column As EclipseColumnViewModel
                 ' Renaming stops file watchers first and goes ahead only when the name actually
                 ' changes. The renamed ID is recorded only if Rename succeeds.
-                If MyCurrentlyEditingMetaDataKey = "NODENAME" Then
+                If MyCurrentlyEditingMetaDataKey = NodeNameMetaDataKey Then
                     oldName = MyEclipseNode.Name
                     If oldName <> value Then
                         StopFileWatchers()
@@ -491,7 +491,7 @@ Namespace EclipseBrowser
                         deleteItem = CreateMenuItem("Delete " & nodesByType(typeName).Count.ToString() & " " & typeName & If(nodesByType(typeName).Count > 1, "s", ""), New DeleteNodeCommand(nodesByType(typeName)))
                         items.Add(deleteItem)
                     Next
-                ElseIf MyEclipseNode.NodeType.Stereotype = "ARCHIVED" Then
+                ElseIf MyEclipseNode.NodeType.Stereotype = ST_Archived Then
                     ' selection(0) requires the list selection to hold at least one node.
                     items.Add(CreateMenuItem("Restore """ & Name & """", New RestoreNodeCommand(selection(0), "")))
                 Else
@@ -511,7 +511,7 @@ Namespace EclipseBrowser
                         items.Add(New Separator())
                     End If
                     items.Add(CreateMenuItem("Open """ & Name & """", New OpenThisNodeCommand(), Me))
-                    items.Add(CreateMenuItem("Rename """ & Name & """", New StartEditingMetaData(Me), "NODENAME"))
+                    items.Add(CreateMenuItem("Rename """ & Name & """", New StartEditingMetaData(Me), NodeNameMetaDataKey))
                     items.Add(CreateMenuItem("Delete """ & Name & """", New DeleteNodeCommand(selection)))
                     items.Add(New Separator())
                     If CanMark Then
@@ -534,7 +534,7 @@ Namespace EclipseBrowser
                     End If
                     ' Fusion export appears only for REPORT nodes when a Fusion file is
                     ' configured.
-                    If Not String.IsNullOrEmpty(Globals.SharedPreferencesViewModel.FusionFile) AndAlso MyEclipseNode.NodeType.Stereotype = "REPORT" Then
+                    If Not String.IsNullOrEmpty(Globals.SharedPreferencesViewModel.FusionFile) AndAlso MyEclipseNode.NodeType.Stereotype = ST_Report Then
                         If items.Last().GetType() IsNot GetType(Separator) Then
                             items.Add(New Separator())
                         End If
@@ -852,7 +852,7 @@ Namespace EclipseBrowser
             Get
                 ' Archived nodes show no file images. Other nodes update every image from the
                 ' associated files on each read.
-                If MyEclipseNode.NodeType.Stereotype = "ARCHIVED" Then
+                If MyEclipseNode.NodeType.Stereotype = ST_Archived Then
                     Return Nothing
                 Else
                     Dim associatedFileGroups As List(Of EclipseFileGroup) = MyEclipseNode.AssociatedFiles

@@ -206,7 +206,7 @@ Friend Class EclipseNodeViewModelBaseClass
     Friend ReadOnly Property Stereotype As String
         Get
             If MyEclipseNode Is Nothing Then
-                Return "UNKNOWN"
+                Return ST_Unknown
             Else
                 Return MyEclipseNode.Stereotype
             End If

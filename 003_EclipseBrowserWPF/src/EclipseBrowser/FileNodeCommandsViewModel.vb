@@ -182,7 +182,7 @@ Namespace EclipseBrowser
                 Dim mArchiveWindow As New ArchiveWindow
                 Dim mArchiveViewModel As New ArchiveViewModel(MyNode, False, mArchiveWindow)
                 'Set the archive type
-                mArchiveViewModel.BackupIsTrueArchiveIsFalse = (MyNode.Stereotype <> "ARCHIVED")
+                mArchiveViewModel.BackupIsTrueArchiveIsFalse = (MyNode.Stereotype <> ST_Archived)
                 ' The path is split into file name and folder, e.g. "D:\bak\n.zip" gives "n.zip"
                 ' and "D:\bak".
                 mArchiveViewModel.DestinationFilename = Path.GetFileName(MyBackupFilePath)

@@ -194,7 +194,7 @@ Namespace EclipseBrowser
             Dim n = EclipseNodeTreeViewModel.CurrentlySelectedTreeNode
             Try
                 If n.DisplaySearchPath Then
-                    GetColumnSource(obj).Stereotype = "SEARCH"
+                    GetColumnSource(obj).Stereotype = ST_Search
 
                     ' CType throws InvalidCastException when a node shows a search path but is not
                     ' a search container; the Catch below then handles it.
@@ -214,7 +214,7 @@ Namespace EclipseBrowser
                 Else
                     ' A search node shown without its search path takes its columns from its
                     ' parent's stereotype.
-                    GetColumnSource(obj).Stereotype = If(n.Stereotype = "SEARCH", n.EclipseNodeParentStereoType, n.Stereotype)
+                    GetColumnSource(obj).Stereotype = If(n.Stereotype = ST_Search, n.EclipseNodeParentStereoType, n.Stereotype)
                     GetColumnSource(obj).RemoveTemporaryColumns()
                     If CurrentBrowser.ShowMarkedNodesList Then
                         Dim v As XElement = <ColumnType Width="250" Label="Marked Node Path" Type="MarkedNodePath" Temporary="True"/>
@@ -226,7 +226,7 @@ Namespace EclipseBrowser
                 End If
             Catch ex As Exception
                 ' Any failure in either branch falls back to the DEFAULT stereotype.
-                GetColumnSource(obj).Stereotype = "DEFAULT"
+                GetColumnSource(obj).Stereotype = ST_Default
             End Try
 
         End Sub
