@@ -1,6 +1,5 @@
 Imports System.Windows
 Imports System.Windows.Media
-Imports EclipseFileAccess
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Windows.Input
