@@ -128,8 +128,8 @@ Namespace EclipseBrowser
     Friend Class CycleMetaDataCommand : Implements ICommand
         Private MyNode As EclipseNodeViewModel
 
-        Sub New(obj As EclipseNodeViewModel)
-            MyNode = obj
+        Sub New(node As EclipseNodeViewModel)
+            MyNode = node
         End Sub
 
         ''' <summary>
@@ -144,47 +144,47 @@ Namespace EclipseBrowser
 
         Public Sub Execute(parameter As Object) Implements ICommand.Execute
             If TypeOf parameter Is EclipseColumnViewModel Then
-                Dim BVM As EclipseColumnViewModel = parameter
-                Dim Values As ObservableCollection(Of MetaDataValueViewModel) = BVM.Values
+                Dim Col As EclipseColumnViewModel = parameter
+                Dim Values As ObservableCollection(Of MetaDataValueViewModel) = Col.Values
                 ' With no listed values, only checkbox columns react: the current flag, read with
                 ' False as fallback, is negated and saved as text. Errors are swallowed, so a
                 ' failed toggle leaves the value as it was.
                 If Values.Count < 1 Then
                     Try
-                        If BVM.BaseType.DisplayType = "CELLTYPE_CheckBox" Then
+                        If Col.BaseType.DisplayType = "CELLTYPE_CheckBox" Then
                             'One value checkbox, just toggles.
-                            MyNode.SetMetaData(BVM.MetaDataKey, (Not GetBoolean(MyNode.MetaDataValue("", BVM.MetaDataKey), False)).ToString)
+                            MyNode.SetMetaData(Col.MetaDataKey, (Not GetBoolean(MyNode.MetaDataValue("", Col.MetaDataKey), False)).ToString)
                         End If
                     Catch ex As Exception
                     End Try
                 Else
-                    Dim DefaultMetaData As Dictionary(Of String, String) = MyNode.MetaData
+                    Dim NodeMetaData As Dictionary(Of String, String) = MyNode.MetaData
                     Dim CurrentMetaValue As String
                     ' A missing key starts from the first listed value. If that value is empty,
                     ' the key's default is written and the cycle stops there.
-                    If Not DefaultMetaData.ContainsKey(BVM.MetaDataKey) Then
+                    If Not NodeMetaData.ContainsKey(Col.MetaDataKey) Then
                         CurrentMetaValue = Values(0).Value
                         If String.IsNullOrEmpty(CurrentMetaValue) Then 'Need to handled defaulted metadata, set a value just in case.
-                            MyNode.SetMetaData(BVM.MetaDataKey, XMLDefaults.GetDefaultValue(BVM.MetaDataKey))
+                            MyNode.SetMetaData(Col.MetaDataKey, XMLDefaults.GetDefaultValue(Col.MetaDataKey))
                             Return
                         End If
                     Else
-                        CurrentMetaValue = DefaultMetaData(BVM.MetaDataKey)
+                        CurrentMetaValue = NodeMetaData(Col.MetaDataKey)
                     End If
                     ' Moves to the value after the current one, wrapping to the first after the
                     ' last. Example: with A, B, C, B becomes C and C becomes A.
                     For J As Integer = 0 To Values.Count - 1
                         If Values(J).Value = CurrentMetaValue Then
                             If J = Values.Count - 1 Then '0 or more than 1 values, increment to following value, wrapping around.
-                                MyNode.SetMetaData(BVM.MetaDataKey, Values(0).Value)
+                                MyNode.SetMetaData(Col.MetaDataKey, Values(0).Value)
                             Else
-                                MyNode.SetMetaData(BVM.MetaDataKey, Values(J + 1).Value)
+                                MyNode.SetMetaData(Col.MetaDataKey, Values(J + 1).Value)
                             End If
                             Return
                         End If
                     Next
                     ' A current value that is not in the list resets to the first one.
-                    MyNode.SetMetaData(BVM.MetaDataKey, Values(0).Value)
+                    MyNode.SetMetaData(Col.MetaDataKey, Values(0).Value)
                 End If
             End If
         End Sub
@@ -211,8 +211,8 @@ Namespace EclipseBrowser
     Friend Class StopEditingMetaData : Implements ICommand
 
         Private MyNode As EclipseNodeViewModel
-        Sub New(obj As EclipseNodeViewModel)
-            MyNode = obj
+        Sub New(node As EclipseNodeViewModel)
+            MyNode = node
         End Sub
 
         Public Function CanExecute(parameter As Object) As Boolean Implements ICommand.CanExecute
