@@ -9,8 +9,8 @@ Friend Class EclipseNodeTemplateViewModel
     Private MyEclipseNodeType As EclipseNodeType
     Private MyCommand As CreateNodeCommand
 
-    Public Sub New(eclipseNode As EclipseNodeType)
-        MyEclipseNodeType = eclipseNode
+    Public Sub New(nodeType As EclipseNodeType)
+        MyEclipseNodeType = nodeType
         ' One command per template; CreateNewCommand returns this same instance every time.
         MyCommand = New CreateNodeCommand(MyEclipseNodeType)
     End Sub

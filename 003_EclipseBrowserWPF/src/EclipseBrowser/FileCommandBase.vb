@@ -13,9 +13,9 @@ Namespace EclipseBrowser
         ''' <summary>
         ''' Asks the menu item's own label followed by "?". Returns True only on Yes.
         ''' </summary>
-        Protected Function AskConfirmation(ByVal mi As Controls.MenuItem, ByVal header As String) As Boolean
+        Protected Function AskConfirmation(ByVal mi As Controls.MenuItem, ByVal caption As String) As Boolean
 
-            If System.Windows.MessageBox.Show((If(TypeOf mi.Header Is Controls.TextBlock, TryCast(mi.Header, Controls.TextBlock).Text, mi.Header.ToString)) & "?", header, MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
+            If System.Windows.MessageBox.Show((If(TypeOf mi.Header Is Controls.TextBlock, TryCast(mi.Header, Controls.TextBlock).Text, mi.Header.ToString)) & "?", caption, MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
                 Return True
             Else
                 Return False
