@@ -65,11 +65,11 @@ Class EclipseAllColumnsViewModel
 
         ' Matches the Type attribute against Label. Only the first match is removed, so duplicate
         ' entries remain.
-        Dim sa = From p In Me.MyColumnLayoutXML.Elements("Column")
+        Dim matches = From p In Me.MyColumnLayoutXML.Elements("Column")
                Where p.@Type = col.Label
                Select p
-        If (sa.Count > 0) Then
-            sa(0).Remove()
+        If (matches.Count > 0) Then
+            matches(0).Remove()
             MyXMLNeedsSaving = True
         End If
 
@@ -87,21 +87,21 @@ Class EclipseAllColumnsViewModel
     Public Sub Replace(thisColumn As EclipseColumnViewModel, withThisColumn As EclipseColumnViewModel)
 
         If (thisColumn Is withThisColumn) Then Exit Sub
-        ' The query is deferred, so each sa(0) searches again. After the insert it still finds the
+        ' The query is deferred, so each matches(0) searches again. After the insert it still finds the
         ' old element, because that is the first with the matching Type.
-        Dim sa = From p In Me.MyColumnLayoutXML.Elements("Column")
+        Dim matches = From p In Me.MyColumnLayoutXML.Elements("Column")
                Where p.@Type = thisColumn.Label
                Select p
-        If (sa.Count > 0) Then
+        If (matches.Count > 0) Then
             Call RemoveWithoutUpdate(withThisColumn)
 
             ' Either branch places the new element exactly where the old one stands.
-            If (sa(0).PreviousNode Is Nothing) Then
-                sa(0).AddBeforeSelf(withThisColumn.XML)
+            If (matches(0).PreviousNode Is Nothing) Then
+                matches(0).AddBeforeSelf(withThisColumn.XML)
             Else
-                sa(0).PreviousNode.AddAfterSelf(withThisColumn.XML)
+                matches(0).PreviousNode.AddAfterSelf(withThisColumn.XML)
             End If
-            sa(0).Remove()
+            matches(0).Remove()
             MyXMLNeedsSaving = True
             Call Initialize()
 
@@ -114,13 +114,13 @@ Class EclipseAllColumnsViewModel
         ' If refCol has no entry, col is still removed and not re-added.
         Call RemoveWithoutUpdate(col)
 
-        Dim sa = From p In Me.MyColumnLayoutXML.Elements("Column")
+        Dim matches = From p In Me.MyColumnLayoutXML.Elements("Column")
                Where p.@Type = refCol.Label
                Select p
 
-        If (sa.Count > 0) Then
+        If (matches.Count > 0) Then
 
-            sa(0).AddAfterSelf(col.XML)
+            matches(0).AddAfterSelf(col.XML)
         End If
         MyXMLNeedsSaving = True
         Call Initialize()
@@ -192,9 +192,9 @@ Class EclipseAllColumnsViewModel
             End If
             If (MyColumnLayoutXML Is Nothing) Then
                 Dim newlist = From p In XMLDefaults.DefaultColumnLayoutXML.Elements("Columns") Where p.@Stereotype = ST_Default Select p
-                Dim newrem = newlist(0)
+                Dim defaultColumns = newlist(0)
                 Me.MyColumnLayoutXML = New XElement(<Columns Stereotype=<%= Stereotype %>></Columns>)
-                For Each col In newrem.Elements
+                For Each col In defaultColumns.Elements
                     MyColumnLayoutXML.Add(New XElement(col))
                 Next
                 Me.MyAllColumnsLayoutXML.Add(MyColumnLayoutXML)
