@@ -45,10 +45,8 @@ Friend Class EclipseFileType
   End Property
   Default Public ReadOnly Property Tag(ByVal tagString As String) As EclipseFileTag
     Get
-      Dim XEs As IEnumerable(Of XElement)
       Dim allXE As IEnumerable(Of XElement)
-      XEs = From xe In MyXE.Elements("Tag") Where xe.@Tag = tagString
-      allXE = XEs.Select(Function(p) p)
+      allXE = From xe In MyXE.Elements("Tag") Where xe.@Tag = tagString
 
       ' Returns Nothing when the tag is absent or defined more than once.
       If allXE.Count = 1 Then

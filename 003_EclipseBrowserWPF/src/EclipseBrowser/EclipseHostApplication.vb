@@ -58,11 +58,11 @@ Class EclipseHostApplication
             End If
 
 
-            Process.Start(System.IO.Path.Combine(New String() {System.IO.Path.Combine(Directory, MyXE.@Executable)}))
+            Process.Start(System.IO.Path.Combine(Directory, MyXE.@Executable))
 
         Catch ex1 As System.SystemException
             ' System errors, such as a missing executable, show the path that was tried.
-            MessageBox.Show((ex1.Message & (vbCrLf & System.IO.Path.Combine(Directory, MyXE.@Executable))), MyXE.@Name & " Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex1.Message & vbCrLf & System.IO.Path.Combine(Directory, MyXE.@Executable), MyXE.@Name & " Error", MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex2 As Exception
             MessageBox.Show("Unable to detect path to " & MyXE.@Name, MyXE.@Name & "Error", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try

@@ -633,14 +633,12 @@ Namespace EclipseBrowser
                     Try
                         node = Array.Find(b, Function(item As EclipseNodeViewModel) item.IsMyEclipseNode(nodeDB))
                         If node Is Nothing Then
-                            Dim mwnode As Object
                             If Not nodeDB.IsFolder Then
 
-                                mwnode = New EclipseNodeListViewModel(Me, nodeDB)
+                                node = New EclipseNodeListViewModel(Me, nodeDB)
                             Else
-                                mwnode = New EclipseNodeTreeViewModel(Me, nodeDB)
+                                node = New EclipseNodeTreeViewModel(Me, nodeDB)
                             End If
-                            node = mwnode
                             If nodeDB.IsFolder Then MyTreeViewChildren.Insert(iTree, node)
                             MyListViewChildren.Insert(iList, node)
                             ' fst stays True only when exactly one new node appeared in this pass.

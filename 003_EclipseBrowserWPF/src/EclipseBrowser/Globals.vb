@@ -499,7 +499,7 @@ Namespace EclipseBrowser
                 Dim html As String = TextBrowser.DocumentText
                 TextBrowser.Document.OpenNew(True).Write(html)
                 For Each element As HtmlElement In TextBrowser.Document.Links
-                    AddHandler CType(element, HtmlElement).Click, evHandler
+                    AddHandler element.Click, evHandler
                 Next
             End If
         End Sub
