@@ -29,7 +29,7 @@ Class EclipseHostApplication
 
 
         Dim Directory = My.Computer.FileSystem.SpecialDirectories.ProgramFiles
-        Directory = System.IO.Path.Combine(Directory, "Valnebex")
+        Directory = System.IO.Path.Combine(Directory, ValnebexFolder)
 
 
         Try

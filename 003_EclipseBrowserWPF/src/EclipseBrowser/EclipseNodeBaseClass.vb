@@ -283,9 +283,9 @@ Namespace EclipseBrowser
                 Return MyStaticDataDictionary
             End If
             MyStaticDataDictionary = New Dictionary(Of String, Object)
-            If IO.File.Exists(Path.Combine(NodePath, Name & ".vsk")) Then
-                Dim vskXdoc = XDocument.Load(Path.Combine(NodePath, Name & ".vsk")).Root
-                Dim xStatics = From t In XMLDefaults.EclipseColumnBaseTypes.Descendants(XName.Get("ColumnBaseType", "")) Where t.@FileExtension = ".vsk" Select t
+            If IO.File.Exists(Path.Combine(NodePath, Name & FILETYPE_VSK)) Then
+                Dim vskXdoc = XDocument.Load(Path.Combine(NodePath, Name & FILETYPE_VSK)).Root
+                Dim xStatics = From t In XMLDefaults.EclipseColumnBaseTypes.Descendants(XName.Get("ColumnBaseType", "")) Where t.@FileExtension = FILETYPE_VSK Select t
                 ' Column NAMEs must be unique across both files, because Dictionary.Add throws on
                 ' a repeat.
                 If xStatics.Count >= 1 Then
@@ -302,21 +302,21 @@ Namespace EclipseBrowser
 
             End If
 
-            If IO.File.Exists(Path.Combine(NodePath, Name & ".c3d")) Then
-                Dim C3DFile = New C3DLibrary.C3DFile(Path.Combine(NodePath, Name & ".c3d"))
-                Dim xStatics = From t In XMLDefaults.EclipseColumnBaseTypes.Descendants(XName.Get("ColumnBaseType", "")) Where t.@FileExtension = ".c3d" Select t
+            If IO.File.Exists(Path.Combine(NodePath, Name & FILETYPE_C3D)) Then
+                Dim C3DFile = New C3DLibrary.C3DFile(Path.Combine(NodePath, Name & FILETYPE_C3D))
+                Dim xStatics = From t In XMLDefaults.EclipseColumnBaseTypes.Descendants(XName.Get("ColumnBaseType", "")) Where t.@FileExtension = FILETYPE_C3D Select t
                 If xStatics.Count >= 1 Then
                     For Each xcolumn In xStatics(0).Elements
                         Select Case xcolumn.@TYPE
-                            Case "Double"
+                            Case DATATYPE_DOUBLE
                                 ' Element 0 of the parameter is read, and the last argument is the
                                 ' value used for its type when it is absent.
                                 MyStaticDataDictionary.Add(xcolumn.@NAME, C3DFile.GetParameterValue(xcolumn.@GROUP, xcolumn.@PARAMETER, 0, Double.NaN))
-                            Case "Integer"
+                            Case DATATYPE_INTEGER
                                 MyStaticDataDictionary.Add(xcolumn.@NAME, C3DFile.GetParameterValue(xcolumn.@GROUP, xcolumn.@PARAMETER, 0, 0))
-                            Case "String"
+                            Case DATATYPE_STRING
                                 MyStaticDataDictionary.Add(xcolumn.@NAME, C3DFile.GetParameterValue(xcolumn.@GROUP, xcolumn.@PARAMETER, 0, ""))
-                            Case "StringArray"
+                            Case DATATYPE_STRINGARRAY
                                 Dim length = C3DFile.GetParameterLength(xcolumn.@GROUP, xcolumn.@PARAMETER)
                                 ' A parameter of length zero adds no entry for the column.
                                 If length > 0 Then
@@ -701,13 +701,13 @@ Namespace EclipseBrowser
 
             Dim cmp As Integer = 0
             Select Case NodeType.SortBy
-                Case "NODENAME"
+                Case NodeNameMetaDataKey
                     cmp = first.Name.CompareTo(last.Name)
-                Case "NODEFILES"
+                Case NodeFilesMetaDataKey
                     cmp = first.Name.CompareTo(last.Name)
-                Case "NODECREATED"
+                Case NodeCreatedMetaDataKey
                     cmp = first.CreatedTime.CompareTo(last.CreatedTime)
-                Case "NODEMODIFIED"
+                Case NodeModifiedMetaDataKey
                     cmp = first.ModifiedTime.CompareTo(last.ModifiedTime)
                 Case "SEARCHEDDATA"
                     cmp = first.FoundValue(NodeType.SortByIndex).CompareTo(last.FoundValue(NodeType.SortByIndex))
@@ -719,7 +719,7 @@ Namespace EclipseBrowser
                     cmp = first.MetaDataValue("", first.NodeType.SortBy & f).CompareTo(last.MetaDataValue("", last.NodeType.SortBy & s))
             End Select
             ' Ties are broken by name in ascending order, even for descending sorts.
-            If (cmp = 0) AndAlso (Not (NodeType.SortBy = "NODENAME")) Then
+            If (cmp = 0) AndAlso (Not (NodeType.SortBy = NodeNameMetaDataKey)) Then
                 cmp = Name.CompareTo(other.Name)
             End If
             Return cmp
@@ -881,7 +881,7 @@ Namespace EclipseBrowser
                     If Not (IsFolder AndAlso IsFileAssociatedWithAnotherNode(foundFile.Path, Me)) Then
                         ' A session keeps files whose extension is in SubjectExtensionList under
                         ' their old name.
-                        If Stereotype <> "SESSION" OrElse Not SubjectExtensionList.Contains(Path.GetExtension(foundFile.Path).ToLower) Then
+                        If Stereotype <> ST_Session OrElse Not SubjectExtensionList.Contains(Path.GetExtension(foundFile.Path).ToLower) Then
                             Dim elements = Path.GetFileName(foundFile.Path).Split("."c)
                             ' Only the first dot-separated part is replaced. For example, old.a.b
                             ' becomes new.a.b, while old2.b is skipped.

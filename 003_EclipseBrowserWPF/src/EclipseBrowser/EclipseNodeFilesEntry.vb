@@ -125,7 +125,7 @@ Namespace EclipseBrowser
 
         Public Overrides ReadOnly Property Stereotype As String
             Get
-                Return "SEARCH"
+                Return ST_Search
             End Get
         End Property
 
@@ -437,12 +437,12 @@ Namespace EclipseBrowser
                 Next
 
                 For Each AChild In MyChildren
-                    If AChild.Stereotype = "TRIAL" Then
+                    If AChild.Stereotype = ST_Trial Then
                         Dim foundC3d = False
                         For Each EclipseFile In AChild.AssociatedFiles
                             ' A trial without an associated file whose first extension is ".c3d"
                             ' gets its marker statistics cleared.
-                            If EclipseFile.FileType.Extensions.Length > 0 AndAlso EclipseFile.FileType.Extensions(0) = ".c3d" Then
+                            If EclipseFile.FileType.Extensions.Length > 0 AndAlso EclipseFile.FileType.Extensions(0) = FILETYPE_C3D Then
                                 foundC3d = True
                                 Exit For
                             End If
@@ -483,7 +483,7 @@ Namespace EclipseBrowser
                 If OldName <> NewFolderPath Then
                     IO.Directory.Move(OldName, NewFolderPath)
                     ' For a database folder, the preferences are told the database path changed.
-                    If Me.MyEclipseNodeType.Stereotype = "ECLIPSEDATABASE" Then SharedPreferencesViewModel.RenameDB(OldName, NewFolderPath)
+                    If Me.MyEclipseNodeType.Stereotype = ST_EclipseDB Then SharedPreferencesViewModel.RenameDB(OldName, NewFolderPath)
                 End If
                 Return True
             Catch ex As Exception

@@ -154,7 +154,7 @@ Namespace EclipseBrowser
             If node Is Me Then Return True
             ' The walk stops at a database node, so a node outside this database is never reported
             ' as an ancestor.
-            If Me.Stereotype = "ECLIPSEDATABASE" Then Return False
+            If Me.Stereotype = ST_EclipseDB Then Return False
             Return Parent.IsPassedNodeAncestor(node)
         End Function
         ''' <summary>
@@ -187,7 +187,7 @@ Namespace EclipseBrowser
                 ' The stereotype is read through the first child, and "UNKNOWN" is returned when
                 ' there are no children.
                 If MyEclipseNode.Children.Count > 0 Then Return MyEclipseNode.Children(0).Parent.Stereotype
-                Return "UNKNOWN"
+                Return ST_Unknown
             End Get
         End Property
 
@@ -332,9 +332,9 @@ Namespace EclipseBrowser
                     CurrentlySelectedTreeNode = Me
                 End If
 
-                If Stereotype = "UNKNOWN" Then
+                If Stereotype = ST_Unknown Then
                     MyEclipseNode.Update()
-                ElseIf Stereotype = "ECLIPSEDATABASE" Then
+                ElseIf Stereotype = ST_EclipseDB Then
                     Dim registered As Boolean = False
                     ' The database path is compared case-insensitively so one file is not
                     ' registered twice.

@@ -88,7 +88,7 @@ Friend Class EclipseNodeType
     ImageName = Globals.GetString(xe.@Image, "")
     HasFolder = Globals.GetBoolean(xe.@HasFolder, False)
     Colour = NodeAndFileTypes.ConvertSpaceSeparatedColourToColor(Globals.GetString(xe.@Colour, "255 255 255"))
-    SortBy = Globals.GetString(xe.@SortBy, "NODENAME")
+    SortBy = Globals.GetString(xe.@SortBy, NodeNameMetaDataKey)
     ' Set after SortBy so the configured direction overrides any toggle the SortBy setter made.
     SortAscending = Globals.GetBoolean(xe.@SortAscending, True)
     CanExpand = Globals.GetBoolean(xe.@CanExpand, True)

@@ -580,8 +580,8 @@ Namespace EclipseBrowser
         End Property
 
 
-        Friend SubjectExtensionList As String() = {".mp", ".vsk"}
-        Friend TrialExtensionList As String() = {".c3d", ".x2d", ".x1d", ".vad", ".tvd"}
+        Friend SubjectExtensionList As String() = {FILETYPE_MP, FILETYPE_VSK}
+        Friend TrialExtensionList As String() = {FILETYPE_C3D, FILETYPE_X2D, FILETYPE_X1D, FILETYPE_VAD, FILETYPE_TVD}
 
         'dictionary of all image sources
         Friend ImageSources As New Dictionary(Of String, ImageSource)

@@ -38,7 +38,7 @@ Friend Class MarkedNodeObservableCollection
             ' zero-length array.
             Dim items(MyMarkedNodes.Count - 1) As EclipseNodeViewModel
             MyMarkedNodes.CopyTo(items, 0)
-            Dim FileName As String = Path.Combine(GetPublicDocumentsFolder(True), "CurrentlyMarkedNodes.xml")
+            Dim FileName As String = Path.Combine(GetPublicDocumentsFolder(True), MarkedNodesFilename)
             If File.Exists(FileName) Then
                 MyXML = XDocument.Load(FileName).Root
                 For Each xe As XElement In (From p In MyXML.Descendants("MarkedNode") Select p)
@@ -78,7 +78,7 @@ Friend Class MarkedNodeObservableCollection
                     MyFileWatcher.IncludeSubdirectories = False
                     MyFileWatcher.NotifyFilter = (NotifyFilters.LastWrite Or NotifyFilters.FileName)
                     MyFileWatcher.Path = GetPublicDocumentsFolder(True)
-                    MyFileWatcher.Filter = "CurrentlyMarkedNodes.xml"
+                    MyFileWatcher.Filter = MarkedNodesFilename
                     AddHandler MyFileWatcher.Changed, New FileSystemEventHandler(AddressOf FileWatcherCallback)
                     AddHandler MyFileWatcher.Deleted, New FileSystemEventHandler(AddressOf FileWatcherDeletedCallback)
                     MyFileWatcher.EnableRaisingEvents = True
@@ -140,7 +140,7 @@ Friend Class MarkedNodeObservableCollection
                     ' Reload matches this attribute against each view model's MetaDataFilePath.
                     MyXML.Add(<MarkedNode MarkedNodePath=<%= vm.MetaDataFilePath %>/>)
                 Next
-                MyXML.Save(Path.Combine(GetPublicDocumentsFolder(True), "CurrentlyMarkedNodes.xml"))
+                MyXML.Save(Path.Combine(GetPublicDocumentsFolder(True), MarkedNodesFilename))
             Catch ex As Exception
                 ' The marks are not saved, so the user is told.
                 MessageBox.Show("Error: " & ex.Message, "Marked Nodes Error", MessageBoxButton.OK, MessageBoxImage.Error)
