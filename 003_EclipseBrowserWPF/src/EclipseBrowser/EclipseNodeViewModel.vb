@@ -35,7 +35,7 @@ Namespace EclipseBrowser
                 ' shared by every node.
                 If MyMarkedNodes Is Nothing Then
                     MyMarkedNodes = New MarkedNodeObservableCollection()
-                    MyMarkedNodes.InitalizeFromFile()
+                    MyMarkedNodes.InitializeFromFile()
                 End If
                 Return MyMarkedNodes
             End Get

@@ -16,7 +16,7 @@ Friend Class MarkedNodeObservableCollection
     Private MyFileWatcherTimer As System.Timers.Timer = Nothing
     Private MyTimerMutex As New Mutex
 
-    Public Sub InitalizeFromFile()
+    Public Sub InitializeFromFile()
         Try
             ' Dropping the timer lets the next Changed event start a fresh one, since the callback
             ' only creates a timer when none exists.
@@ -94,7 +94,7 @@ Friend Class MarkedNodeObservableCollection
         'you watch the XML file change on the disk.
         If MyFileWatcherTimer Is Nothing Then
             ' A 50 ms delay folds a burst of Changed events into a single reload;
-            ' InitalizeFromFile disposes the timer.
+            ' InitializeFromFile disposes the timer.
             MyFileWatcherTimer = New System.Timers.Timer(50)
             AddHandler MyFileWatcherTimer.Elapsed, AddressOf FileWatcherTimerCallback
             MyFileWatcherTimer.Start()
@@ -108,7 +108,7 @@ Friend Class MarkedNodeObservableCollection
 
     Private Sub FileWatcherTimerCallback()
         ' Elapsed runs on a thread-pool thread, so the reload is marshalled to the UI dispatcher.
-        Globals.CurrentBrowser.Dispatcher.BeginInvoke(Sub() InitalizeFromFile())
+        Globals.CurrentBrowser.Dispatcher.BeginInvoke(Sub() InitializeFromFile())
     End Sub
 
     Public ReadOnly Property MarkedNodes As ObservableCollection(Of EclipseNodeViewModel)
