@@ -654,11 +654,11 @@ Namespace EclipseBrowser
                     Return result
                 End If
 
-                Dim answer2 = From e In MyMetaDataInformation.Elements(XName.Get("Section", "")) Where e.@NAME = Section Select e
+                Dim matchingSections = From e In MyMetaDataInformation.Elements(XName.Get("Section", "")) Where e.@NAME = Section Select e
 
-                If answer2.Count >= 1 Then
-                    Dim a3 = From t In answer2(0).Elements(XName.Get("Key", "")) Select t
-                    For Each item In a3
+                If matchingSections.Count >= 1 Then
+                    Dim sectionKeys = From t In matchingSections(0).Elements(XName.Get("Key", "")) Select t
+                    For Each item In sectionKeys
                         result += item.@NAME & ";"
                     Next
                 End If
@@ -774,9 +774,9 @@ Namespace EclipseBrowser
         End Sub
 
         Public Sub ReadMetaData()
-            Dim buffer As Integer = 1024
-            Dim result As String
-            result = New String(" "c, buffer)
+            Dim bufferSize As Integer = 1024
+            Dim buffer As String
+            buffer = New String(" "c, bufferSize)
             Dim sr As StreamReader = Nothing
             ' Defaults are loaded first so that values in the file overwrite them. A missing or
             ' unreadable file leaves the node with the defaults only.
@@ -830,8 +830,8 @@ Namespace EclipseBrowser
                         ' 1024-character buffer, and only the returned count of characters is
                         ' kept.
                         If (value.Contains("�")) Then
-                            Dim returnsize = GetPrivateProfileString(sectionName, key, "", result, buffer, MetaDataFilePath)
-                            value = result.Substring(0, returnsize)
+                            Dim returnsize = GetPrivateProfileString(sectionName, key, "", buffer, bufferSize, MetaDataFilePath)
+                            value = buffer.Substring(0, returnsize)
                         End If
                         key = key.Trim
                         value = value.Trim
@@ -887,11 +887,11 @@ Namespace EclipseBrowser
                             ' becomes new.a.b, while old2.b is skipped.
                             If elements(0) = oldName Then
                                 elements(0) = newName
-                                Dim pieces As String = String.Join(".", elements)
-                                File.Move(foundFile.Path, Path.Combine(Path.GetDirectoryName(foundFile.Path), pieces))
+                                Dim newFilename As String = String.Join(".", elements)
+                                File.Move(foundFile.Path, Path.Combine(Path.GetDirectoryName(foundFile.Path), newFilename))
                                 Dim g = MyEclipseFiles.Find(Function(item) item.FindFile(foundFile.Name) IsNot Nothing)
                                 If g IsNot Nothing Then
-                                    g.FindFile(foundFile.Name).Rename(foundFile.Name, pieces)
+                                    g.FindFile(foundFile.Name).Rename(foundFile.Name, newFilename)
                                 End If
                             End If
                         End If
