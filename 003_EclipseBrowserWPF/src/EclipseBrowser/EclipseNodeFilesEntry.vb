@@ -409,13 +409,13 @@ Namespace EclipseBrowser
                     End If
                 Next
 
-                Dim dirInfo = FastDirectorySearch.FastDirectoryEnumerator.EnumerateFiles(Me.NodePath)
-                For Each Sdir In dirInfo
+                Dim folderFiles = FastDirectorySearch.FastDirectoryEnumerator.EnumerateFiles(Me.NodePath)
+                For Each foundFile In folderFiles
                     ' Files already belonging to a group are not processed again.
-                    Dim Xmatch = MyEclipseFiles.Find(Function(item) item.FindFile(Sdir.Name) IsNot Nothing)
+                    Dim Xmatch = MyEclipseFiles.Find(Function(item) item.FindFile(foundFile.Name) IsNot Nothing)
                     If Xmatch Is Nothing Then
-                        If Not EclipseFileGroup.IsValid(Sdir.Name) Then Continue For
-                        Dim ReadFile = New EclipseFileGroup(Sdir.Name, Me)
+                        If Not EclipseFileGroup.IsValid(foundFile.Name) Then Continue For
+                        Dim ReadFile = New EclipseFileGroup(foundFile.Name, Me)
                         ' Skips unrecognised files and types that own a folder, since those appear
                         ' as folder nodes.
                         If ReadFile.FileType Is Nothing OrElse ReadFile.FileType.NodeType Is Nothing OrElse ReadFile.FileType.NodeType.HasFolder Then Continue For
@@ -477,13 +477,13 @@ Namespace EclipseBrowser
             End Try
 
             Try
-                Dim OldName = NodePath
-                Dim NewFolderPath = IO.Path.Combine(IO.Path.GetDirectoryName(OldName), newName)
+                Dim OldFolderPath = NodePath
+                Dim NewFolderPath = IO.Path.Combine(IO.Path.GetDirectoryName(OldFolderPath), newName)
                 ' When the new name gives the same path, nothing is moved.
-                If OldName <> NewFolderPath Then
-                    IO.Directory.Move(OldName, NewFolderPath)
+                If OldFolderPath <> NewFolderPath Then
+                    IO.Directory.Move(OldFolderPath, NewFolderPath)
                     ' For a database folder, the preferences are told the database path changed.
-                    If Me.MyEclipseNodeType.Stereotype = ST_EclipseDB Then SharedPreferencesViewModel.RenameDB(OldName, NewFolderPath)
+                    If Me.MyEclipseNodeType.Stereotype = ST_EclipseDB Then SharedPreferencesViewModel.RenameDB(OldFolderPath, NewFolderPath)
                 End If
                 Return True
             Catch ex As Exception
