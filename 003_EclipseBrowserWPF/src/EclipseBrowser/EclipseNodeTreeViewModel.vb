@@ -164,16 +164,16 @@ Namespace EclipseBrowser
         ''' rereading.
         ''' </summary>
         Public Sub SortChildrenByColumn(col As EclipseColumnViewModel)
-            Dim b = False
+            Dim bTrialListed = False
             For Each node In MyListViewChildren
-                If node.NodeType Is NodeAndFileTypes.TrialNodeType Then b = True
+                If node.NodeType Is NodeAndFileTypes.TrialNodeType Then bTrialListed = True
                 If node.IsSelectedInList Then
                     node.NodeType.SortBy = col.MetaDataKey
                     ReloadChildren(False)
                     Exit Sub
                 End If
             Next
-            If b Then
+            If bTrialListed Then
                 NodeAndFileTypes.TrialNodeType.SortBy = col.MetaDataKey
                 ReloadChildren(False)
             ElseIf MyListViewChildren.Count > 0 Then
@@ -620,8 +620,8 @@ Namespace EclipseBrowser
                 ' This snapshot of the current list children is searched for an existing view
                 ' model. Moves on the live collection during the loop then do not affect the
                 ' lookup.
-                Dim b(MyListViewChildren.Count - 1) As EclipseNodeViewModel
-                MyListViewChildren.CopyTo(b, 0)
+                Dim listChildrenSnapshot(MyListViewChildren.Count - 1) As EclipseNodeViewModel
+                MyListViewChildren.CopyTo(listChildrenSnapshot, 0)
 
                 Dim iTree As Integer = 0
                 Dim iList As Integer = 0
@@ -631,7 +631,7 @@ Namespace EclipseBrowser
                 ' positions 0 and 1 and list positions 0, 1 and 2.
                 For Each nodeDB As EclipseNodeBaseClass In MyEclipseNode.Children
                     Try
-                        node = Array.Find(b, Function(item As EclipseNodeViewModel) item.IsMyEclipseNode(nodeDB))
+                        node = Array.Find(listChildrenSnapshot, Function(item As EclipseNodeViewModel) item.IsMyEclipseNode(nodeDB))
                         If node Is Nothing Then
                             If Not nodeDB.IsFolder Then
 
@@ -651,13 +651,13 @@ Namespace EclipseBrowser
                                 fst = False
                             End If
                         Else
-                            Dim tmpIndex As Integer
+                            Dim currentIndex As Integer
                             If nodeDB.IsFolder Then
-                                tmpIndex = MyTreeViewChildren.IndexOf(node)
-                                If iTree <> tmpIndex Then MyTreeViewChildren.Move(tmpIndex, iTree)
+                                currentIndex = MyTreeViewChildren.IndexOf(node)
+                                If iTree <> currentIndex Then MyTreeViewChildren.Move(currentIndex, iTree)
                             End If
-                            tmpIndex = MyListViewChildren.IndexOf(node)
-                            If tmpIndex <> iList Then MyListViewChildren.Move(tmpIndex, iList)
+                            currentIndex = MyListViewChildren.IndexOf(node)
+                            If currentIndex <> iList Then MyListViewChildren.Move(currentIndex, iList)
                         End If
                         ' MyCreatedNodeID is set by CreateNewChild and cleared on its first match,
                         ' so the new node is scrolled to and queued for renaming only once.
