@@ -59,8 +59,8 @@ Class EclipseFileImage
             Me.FileColor = ConvertSpaceSeparatedColourToColor(.@FileColor)
 
             ' The query runs against the file types already loaded when this image is built.
-            Dim parents = From win In EclipseFileTypes
-                          Where win.FileType.Equals(.@FileTypeCode)
+            Dim parents = From ft In EclipseFileTypes
+                          Where ft.FileType.Equals(.@FileTypeCode)
 
             ' FileType is set only when exactly one file type has this code. With zero or several
             ' matches it stays Nothing.

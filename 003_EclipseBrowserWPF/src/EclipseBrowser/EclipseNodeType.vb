@@ -105,11 +105,11 @@ Friend Class EclipseNodeType
 
         For Each S In A
           S = S.Trim()
-          Dim _o As EclipseNodeType
+          Dim foundType As EclipseNodeType
           ' Only types already in EclipseNodeTypes can be found; names with no match are skipped
           ' without notice.
-          _o = NodeAndFileTypes.EclipseNodeTypes.Find(Function(item) item.Stereotype = S)
-          If _o IsNot Nothing Then HierarchicalParents.Add(_o)
+          foundType = NodeAndFileTypes.EclipseNodeTypes.Find(Function(item) item.Stereotype = S)
+          If foundType IsNot Nothing Then HierarchicalParents.Add(foundType)
         Next
       End If
 
@@ -120,9 +120,9 @@ Friend Class EclipseNodeType
 
         For Each S In A
           S = S.Trim()
-          Dim _o As EclipseNodeType
-          _o = NodeAndFileTypes.EclipseNodeTypes.Find(Function(item) item.Stereotype = S)
-          If _o IsNot Nothing Then AssociatedNodes.Add(_o)
+          Dim foundType As EclipseNodeType
+          foundType = NodeAndFileTypes.EclipseNodeTypes.Find(Function(item) item.Stereotype = S)
+          If foundType IsNot Nothing Then AssociatedNodes.Add(foundType)
         Next
       End If
 

@@ -31,17 +31,17 @@ Module NodeAndFileTypes
 #Region "Helper Functions"
 
     ''' <summary>
-    ''' Parses "R G B" separated by single spaces, despite the parameter name; "255 128 0" gives
+    ''' Parses "R G B" separated by single spaces; "255 128 0" gives
     ''' orange and any fourth part is ignored. Nothing, fewer than three parts, a doubled space or a
     ''' value over 255 all give white.
     ''' </summary>
-    Friend Function ConvertSpaceSeparatedColourToColor(ByVal commaSeparated As String) As Color
+    Friend Function ConvertSpaceSeparatedColourToColor(ByVal spaceSeparated As String) As Color
         Try
-            If commaSeparated Is Nothing Then
+            If spaceSeparated Is Nothing Then
                 Return Color.FromRgb(255, 255, 255)
             End If
 
-            Dim splitStr As String() = commaSeparated.Split(" ")
+            Dim splitStr As String() = spaceSeparated.Split(" ")
             Return Color.FromRgb(Convert.ToByte(splitStr(0)), Convert.ToByte(splitStr(1)), Convert.ToByte(splitStr(2)))
         Catch ex As Exception
             Return Color.FromRgb(255, 255, 255)
