@@ -185,10 +185,10 @@ Namespace EclipseBrowser
                 If currentSearchObject.Query.SearchChildren(Me) Then
                     ' Children are only loaded on demand. A folder that is still empty after
                     ' expanding is scanned again on the next search.
-                    If myChildren.Count = 0 Then
+                    If MyChildren.Count = 0 Then
                         Expand()
                     End If
-                    For Each comp In myChildren
+                    For Each comp In MyChildren
                         foundComp = comp.Search(currentSearchObject)
                         ' A child that reports itself as the result is passed over. Only a deeper
                         ' result stops the loop here.
