@@ -1149,14 +1149,14 @@ Public Class C3DFile
                     Throw New System.Exception("UNKNOWN DATA FORMAT - INVALID C3D FILE")
             End Select
 
-            Dim dataBlocks As UInt16 = ToUInt16(MyC3DData, 2)
-            Dim framesWithNoData As UInt16 = ToUInt16(MyC3DData, 4)
+            Dim pointCount As UInt16 = ToUInt16(MyC3DData, 2)
+            Dim analogSamplesPerFrame As UInt16 = ToUInt16(MyC3DData, 4)
             MyStartFrame = ToUInt16(MyC3DData, 6)
             MyEndFrame = ToUInt16(MyC3DData, 8)
             MyVideoScale = ToSingle(MyC3DData, 12)
             ' Judging by its use, this word is the 1-based block where frame data starts. It must
             ' equal POINT:DATA_START, and parameter parsing stops before it.
-            Dim blocksInParameterSection As UInt16 = ToUInt16(MyC3DData, 16)
+            Dim firstDataBlock As UInt16 = ToUInt16(MyC3DData, 16)
             MyAnalogToVideoRatio = ToInt16(MyC3DData, 18)
             MyVideoRate = ToSingle(MyC3DData, 20)
 
@@ -1172,7 +1172,7 @@ Public Class C3DFile
             Array.Clear(paramCount, 0, 128)
             ' Entries are read until one has ID byte 0 or the data start block is reached. Each
             ' constructor moves i past its own entry through the ByRef index.
-            While MyC3DData(i + 1) <> 0 AndAlso i < 512 * (blocksInParameterSection - 1)
+            While MyC3DData(i + 1) <> 0 AndAlso i < 512 * (firstDataBlock - 1)
                 ' ID bytes 128 to 255 are negated group IDs and mark groups. Bytes 1 to 127 are
                 ' parameters that carry their group's positive ID.
                 If MyC3DData(i + 1) >= 128 Then ' is a group
@@ -1277,16 +1277,16 @@ Public Class C3DFile
 
             MyBytesPerFrame = (MyTrajectories.Length * 4 + MyAnalogChannels.Length * MyAnalogToVideoRatio) * nBytesPerUnit
 
-            Dim nPointDataStart As Integer = GetParameterValue("POINT", "DATA_START", 0, blocksInParameterSection)
-            If nPointDataStart <> blocksInParameterSection Then Throw New System.Exception("POINT:DATA_START value does not match the header information")
+            Dim nPointDataStart As Integer = GetParameterValue("POINT", "DATA_START", 0, firstDataBlock)
+            If nPointDataStart <> firstDataBlock Then Throw New System.Exception("POINT:DATA_START value does not match the header information")
 
 
-            If blocksInParameterSection >= 0 Then
+            If firstDataBlock >= 0 Then
                 ' These are offsets within the first frame: all trajectories at 4 units each, then
                 ' one unit per analog channel. For example, with data start block 11, 2
                 ' trajectories and integers, the trajectories sit at 5120 and 5128 and the first
                 ' channel at 5136.
-                i = 512 * (blocksInParameterSection - 1)
+                i = 512 * (firstDataBlock - 1)
                 For Each t1 In MyTrajectories
                     t1.DataStartIndex = i
                     i += nBytesPerUnit * 4
