@@ -1082,9 +1082,9 @@ Public Class C3DFile
     Friend Shadows Function ToSingle(ByRef data() As Byte, index As Integer) As Single
         If MyDataFormat = EC3DDataFormats.PC Then Return BitConverter.ToSingle(data, index)
         ' DEC swaps the two 16-bit halves and MIPS reverses all four bytes.
-        Dim nord As SByte() = New SByte() {2, 3, 0, 1}
-        Dim vax As SByte() = New SByte() {3, 2, 1, 0}
-        Dim target As SByte() = If(MyDataFormat = EC3DDataFormats.DEC, nord, vax)
+        Dim decOrder As SByte() = New SByte() {2, 3, 0, 1}
+        Dim mipsOrder As SByte() = New SByte() {3, 2, 1, 0}
+        Dim target As SByte() = If(MyDataFormat = EC3DDataFormats.DEC, decOrder, mipsOrder)
         Dim newbytes() As Byte = New Byte(3) {}
         For i As Integer = 0 To 3
             newbytes(target(i)) = data(index + i)
