@@ -138,15 +138,15 @@ Public Class C3DFile
         Private MyFile As C3DFile
 
         Public Sub SaveXML(ByRef parentXE As XElement)
-            Dim MyXE As New XElement("PARAM")
-            MyXE.@Name = MyName
+            Dim paramXE As New XElement("PARAM")
+            paramXE.@Name = MyName
             If String.IsNullOrEmpty(MyDescription) = False Then
-                MyXE.@Description = MyDescription
+                paramXE.@Description = MyDescription
             End If
             If MyValues.Length > 0 Then
-                MyXE.@Value = If(MyDimensionCount = 0, MyValues(0).ToString, C3DConstants.ObjectArrayToString(MyValues))
+                paramXE.@Value = If(MyDimensionCount = 0, MyValues(0).ToString, C3DConstants.ObjectArrayToString(MyValues))
             End If
-            parentXE.Add(MyXE)
+            parentXE.Add(paramXE)
         End Sub
 
 
@@ -1017,23 +1017,23 @@ Public Class C3DFile
             If TypeOf ob Is Int16() Then Return ob
         Catch ex As Exception
         End Try
-        Dim a As Integer = 0
+        Dim nFirst As Integer = 0
         For i As Integer = 0 To index(1) - 1
             If MyForcePlates(i).PlateType = 3 Then
-                a += 8
+                nFirst += 8
             Else
-                a += 6
+                nFirst += 6
             End If
         Next
-        Dim l As Integer = 6
-        If MyForcePlates(index(1)).PlateType = 3 Then l = 8
-        Dim arr(l - 1) As Int16
-        For i As Integer = a To a + l - 1
+        Dim nCount As Integer = 6
+        If MyForcePlates(index(1)).PlateType = 3 Then nCount = 8
+        Dim arr(nCount - 1) As Int16
+        For i As Integer = nFirst To nFirst + nCount - 1
             Dim ob = GetParameterValue("FORCE_PLATFORM", "CHANNEL", i, -1)
             If TypeOf ob Is Int16() Then
                 Return ob
             Else
-                arr(i - a) = CType(ob, Int16)
+                arr(i - nFirst) = CType(ob, Int16)
             End If
         Next
         Return arr
@@ -1166,7 +1166,7 @@ Public Class C3DFile
             Dim iProcessorType As Byte = MyC3DData(i + 3)
             i += 4
 
-            Dim MyC3DParams As New List(Of C3D_PARAM)
+            Dim allParams As New List(Of C3D_PARAM)
             Dim groupCount As Integer = 0
             Dim paramCount(0 To 127) As Integer
             Array.Clear(paramCount, 0, 128)
@@ -1183,7 +1183,7 @@ Public Class C3DFile
                     groupCount += 1
                 Else ' is a parameter
                     Dim par As New C3D_PARAM(i, MyC3DData, Me)
-                    MyC3DParams.Add(par)
+                    allParams.Add(par)
                     paramCount(par.GroupID) += 1
                 End If
             End While
@@ -1197,7 +1197,7 @@ Public Class C3DFile
             ' The counts are cleared because the second pass indexes them by position in
             ' MyC3DGroups, not by ID. A parameter whose group ID has no group record is dropped.
             Array.Clear(paramCount, 0, 128)
-            For Each par In MyC3DParams
+            For Each par In allParams
                 Dim nId As Integer = Array.IndexOf(MyC3DGroups, par.GroupID)
                 If nId >= 0 Then
                     MyC3DGroups(nId).MyC3DParams(paramCount(nId)) = par
@@ -1223,8 +1223,8 @@ Public Class C3DFile
             Dim t As Integer = GetParameterLength("POINT", "TYPE_GROUPS")
             ReDim MyTypeGroups(t - 1)
             For ii As Integer = 0 To t - 1
-                Dim sun As String() = CType(GetParameterValue("POINT", "TYPE_GROUPS", ii, Nothing), String())
-                If sun IsNot Nothing Then MyTypeGroups(ii) = New C3DTypeGroup(sun(1), sun(0), Me)
+                Dim typeGroupNames As String() = CType(GetParameterValue("POINT", "TYPE_GROUPS", ii, Nothing), String())
+                If typeGroupNames IsNot Nothing Then MyTypeGroups(ii) = New C3DTypeGroup(typeGroupNames(1), typeGroupNames(0), Me)
             Next
 
 
@@ -1264,9 +1264,9 @@ Public Class C3DFile
             ' exactly 100.
             If MyCameraRate / MyVideoRateDivider <> MyVideoRate Then Throw New System.Exception("TRIAL:CAMERA_RATE parameter does not match the header")
 
-            Dim PointDataFormatS As String = GetParameterValue("ANALOG", "FORMAT", 0, "SIGNED").ToString()
+            Dim AnalogFormatString As String = GetParameterValue("ANALOG", "FORMAT", 0, "SIGNED").ToString()
             ' Any value other than "UNSIGNED", including a missing parameter, means signed.
-            MyAnalogFormat = If(PointDataFormatS <> "UNSIGNED", EC3DAnalogFormats.SIGNED, EC3DAnalogFormats.UNSIGNED)
+            MyAnalogFormat = If(AnalogFormatString <> "UNSIGNED", EC3DAnalogFormats.SIGNED, EC3DAnalogFormats.UNSIGNED)
             ' A negative scale means 4-byte floats; otherwise values are 2-byte integers. The
             ' frame size computed next is (trajectories * 4 + channels * AnalogToVideoRatio) *
             ' this. For example, 10 trajectories and 8 channels at ratio 10 with integers give (40
