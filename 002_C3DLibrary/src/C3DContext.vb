@@ -31,12 +31,12 @@ Public Class C3DContext
     Public ReadOnly Property Colour As Color
         Get
             'Extract the RGB colour of the context
-            Dim Temp() As Int16 = MyFile.GetParameterValue(GroupName, "COLOURS", MyIndex, Nothing)
+            Dim ColourValues() As Int16 = MyFile.GetParameterValue(GroupName, "COLOURS", MyIndex, Nothing)
             ' A context without a stored colour is shown as white.
-            If Temp Is Nothing Then Return Color.White
+            If ColourValues Is Nothing Then Return Color.White
             ' The first three values are red, green and blue. Color.FromArgb throws if any of them
             ' is outside 0 to 255.
-            Return Color.FromArgb(Temp(0), Temp(1), Temp(2))
+            Return Color.FromArgb(ColourValues(0), ColourValues(1), ColourValues(2))
         End Get
     End Property
 

@@ -44,9 +44,9 @@ Public Class C3DEvent
     Public Sub New(ByRef file As C3DFile, ByVal ev As C3DAddEvent)
         MyBase.New(file)
         'Add the context to C3D (possible the context is already present)
-        Dim Seconds As Long = CLng(ev.Time) \ 60
-        Dim SubSeconds As Single = (ev.Time - Seconds * 60)
-        Dim Times() As Single = {CSng(Seconds), CSng(SubSeconds)}
+        Dim Minutes As Long = CLng(ev.Time) \ 60
+        Dim Seconds As Single = (ev.Time - Minutes * 60)
+        Dim Times() As Single = {CSng(Minutes), Seconds}
 
         ' Every EVENT parameter is a parallel list, and this entry's position is set by CONTEXTS.
         ' Each later append must land at that same position, or the event's fields would belong to
@@ -122,10 +122,10 @@ Public Class C3DEvent
 
     Public ReadOnly Property Time As Single
         Get
-            Dim Temp() As Single = MyFile.GetParameterValue(GroupName, "TIMES", MyIndex, Nothing)
-            If Temp Is Nothing Then Return 0
+            Dim Times() As Single = MyFile.GetParameterValue(GroupName, "TIMES", MyIndex, Nothing)
+            If Times Is Nothing Then Return 0
             ' Example: {2, 5.7} gives 125.7 s. An event without TIMES reports 0.
-            Return 60.0 * Temp(0) + Temp(1)
+            Return 60.0 * Times(0) + Times(1)
         End Get
     End Property
 
