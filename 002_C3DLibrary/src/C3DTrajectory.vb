@@ -292,11 +292,11 @@ Public Class C3DTrajectory
     Public Function GetValueAt(time As Single, component As EC3DTrajectoryComponent) As C3DType
         If Not ReadData() Then Return C3DType.Unknown
         ' Index is 1 + time * rate - StartFrame, in hundredths. With rate 100, StartFrame 1 and
-        ' time 0.255: tmp 2550, idx 25, rem 50, which is halfway between indexes 25 and 26.
-        Dim tmp As Integer = CInt((1 + time * MyFile.VideoRate - MyFile.StartFrame) * 100)
-        Dim idx As Integer = tmp \ 100
-        Dim [rem] As Integer = tmp Mod 100
-        If tmp >= 0 AndAlso idx < MyRXYZ(0).Length Then
+        ' time 0.255: hundredths 2550, idx 25, rem 50, which is halfway between indexes 25 and 26.
+        Dim hundredths As Integer = CInt((1 + time * MyFile.VideoRate - MyFile.StartFrame) * 100)
+        Dim idx As Integer = hundredths \ 100
+        Dim [rem] As Integer = hundredths Mod 100
+        If hundredths >= 0 AndAlso idx < MyRXYZ(0).Length Then
             If [rem] = 0 Then Return CreateTrajectoryComponent(component, idx)
             ' Interpolation needs a following frame, so a fractional time after the last frame
             ' gives Unknown.

@@ -21,17 +21,17 @@ Public Class C3DTypeGroup
 
 
         'Gather the points in this typegroup
-        Dim Gathered(1) As Integer
+        Dim PartCount(1) As Integer
         Dim TotalPoints As Integer = 0
-        Dim NA As Integer
+        Dim PartLength As Integer
         Do
             ' The labels may be split over several parameters: the first has no suffix and later
             ' ones are numbered from 2, e.g. MARKERS, MARKERS2, MARKERS3. Counting stops at the
             ' first one that is empty or missing.
-            NA = MyFile.GetParameterLength("POINT", MyPluralName & If(Gathered(0) <= 0, "", (Gathered(0) + 1).ToString()))
-            TotalPoints = TotalPoints + NA
-            If NA = 0 Then Exit Do
-            Gathered(0) += 1
+            PartLength = MyFile.GetParameterLength("POINT", MyPluralName & If(PartCount(0) <= 0, "", (PartCount(0) + 1).ToString()))
+            TotalPoints = TotalPoints + PartLength
+            If PartLength = 0 Then Exit Do
+            PartCount(0) += 1
         Loop
 
         ' With no labels at all, TotalPoints is 0 and this gives an empty array.
