@@ -88,7 +88,6 @@ Public Class C3DAnalogChannel
         For i As Integer = 0 To MySamples.Length - 1
             values(i) = (MySamples(i) - offset) * scale
         Next
-        Dim r As XElement = <AnalogChannel Unit=<%= MyFile.GetParameterValue(GroupName, "UNITS", MyIndex, "").ToString() %>><%= C3DConstants.SingleArrayToString(values) %></AnalogChannel>
-        Return New XElement(r)
+        Return New XElement(<AnalogChannel Unit=<%= MyFile.GetParameterValue(GroupName, "UNITS", MyIndex, "").ToString() %>><%= C3DConstants.SingleArrayToString(values) %></AnalogChannel>)
     End Function
 End Class

@@ -42,7 +42,6 @@ Public Class C3DContext
 
     Protected Overrides Function CreateXML() As XElement
         ' RGB is written as the packed ARGB integer, so white becomes -1.
-        Dim r As XElement = <Context IconID=<%= IconID %> RGB=<%= Colour.ToArgb() %>/>
-        Return New XElement(r)
+        Return New XElement(<Context IconID=<%= IconID %> RGB=<%= Colour.ToArgb() %>/>)
     End Function
 End Class

@@ -104,8 +104,7 @@ Public Class C3DEvent
     End Function
 
     Protected Overrides Function CreateXML() As XElement
-        Dim r As XElement = <Event Time=<%= Time %> Label=<%= Label %> Context=<%= Context.Name %> Subject=<%= Subject.Name %> GenericFlag=<%= GenericFlag %>/>
-        Return New XElement(r)
+        Return New XElement(<Event Time=<%= Time %> Label=<%= Label %> Context=<%= Context.Name %> Subject=<%= Subject.Name %> GenericFlag=<%= GenericFlag %>/>)
     End Function
 
     Friend Overrides Function Clone(index As Integer()) As C3DBase

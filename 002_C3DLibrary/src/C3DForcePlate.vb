@@ -32,8 +32,7 @@ Public Class C3DForcePlate
     End Property
 
     Protected Overrides Function CreateXML() As XElement
-        Dim r As XElement = <ForcePlate Type=<%= PlateType %> Corners=<%= C3DConstants.SingleArrayToString(Corners) %> Origin=<%= C3DConstants.SingleArrayToString(Origin) %> ChannelIndices=<%= C3DConstants.ShortArrayToString(AnalogChannelIndices) %>/>
-        Return New XElement(r)
+        Return New XElement(<ForcePlate Type=<%= PlateType %> Corners=<%= C3DConstants.SingleArrayToString(Corners) %> Origin=<%= C3DConstants.SingleArrayToString(Origin) %> ChannelIndices=<%= C3DConstants.ShortArrayToString(AnalogChannelIndices) %>/>)
     End Function
 
 

@@ -101,8 +101,7 @@ Public Class C3DParameter
     End Property
 
     Protected Overrides Function CreateXML() As XElement
-        Dim r As XElement = <Parameter Context=<%= Context.Name %> Subject=<%= Subject.Name %> Unit=<%= Unit %> Value=<%= Value %>/>
-        Return New XElement(r)
+        Return New XElement(<Parameter Context=<%= Context.Name %> Subject=<%= Subject.Name %> Unit=<%= Unit %> Value=<%= Value %>/>)
     End Function
 
     ''' <summary>

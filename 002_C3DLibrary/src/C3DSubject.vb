@@ -35,7 +35,6 @@ Public Class C3DSubject
     End Property
 
     Protected Overrides Function CreateXML() As XElement
-        Dim r As XElement = <Subject MarkerSet=<%= MarkerSet %> LabelPrefix=<%= LabelPrefix %>/>
-        Return New XElement(r)
+        Return New XElement(<Subject MarkerSet=<%= MarkerSet %> LabelPrefix=<%= LabelPrefix %>/>)
     End Function
 End Class
