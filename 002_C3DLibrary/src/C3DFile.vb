@@ -239,7 +239,6 @@ Public Class C3DFile
                         ReDim MyValues(0)
                         MyValues(0) = ExtractValueAndAdjustIndex(index, data, nType)
                     Case 1
-                        ReDim MyValues(MyDimensionSizes(0) - 1)
                         'read array and store to MyValues
                         ReDim MyValues(MyDimensionSizes(0) - 1)
                         For nId1 As Integer = 0 To MyDimensionSizes(0) - 1
@@ -399,7 +398,7 @@ Public Class C3DFile
                 Next
 
             Else
-                SaveUInt16(file, MyDimensionCount + +Me.ElementCount * nBytesPerObject + GetEncodedBytesLength(MyDescription) + 5)
+                SaveUInt16(file, MyDimensionCount + Me.ElementCount * nBytesPerObject + GetEncodedBytesLength(MyDescription) + 5)
                 file.WriteByte(nBytesPerObject)
                 file.WriteByte(Convert.ToByte(MyDimensionCount))
                 If MyValues.Length = 0 Then
