@@ -1056,7 +1056,7 @@ Public Class C3DFile
     Private MyInvalidForceplate As C3DForcePlate = New C3DForcePlate({0, -1}, Me)
     Private MyInvalidPARAM As C3D_PARAM = New C3D_PARAM()
 
-    Private Shadows Sub ReadGroup(ByRef arr As Array, ByRef item As C3DBase)
+    Private Sub ReadGroup(ByRef arr As Array, ByRef item As C3DBase)
         ' The array length comes from the group's USED parameter, or 0 when it is missing. Item i
         ' is cloned with location {i \ 255, i Mod 255}, so item 300 maps to {1, 45}.
         arr = Array.CreateInstance(item.GetType, CType(GetParameterValue(item.GroupName, "USED", 0, 0), Integer))
@@ -1078,7 +1078,7 @@ Public Class C3DFile
         Return BitConverter.ToInt16(BitConverter.GetBytes(ToUInt16(data, index)), 0)
     End Function
 
-    Friend Shadows Function ToSingle(ByRef data() As Byte, index As Integer) As Single
+    Friend Function ToSingle(ByRef data() As Byte, index As Integer) As Single
         If MyDataFormat = EC3DDataFormats.PC Then Return BitConverter.ToSingle(data, index)
         ' DEC swaps the two 16-bit halves and MIPS reverses all four bytes.
         Dim decOrder As SByte() = New SByte() {2, 3, 0, 1}
@@ -1265,7 +1265,7 @@ Public Class C3DFile
 
             Dim AnalogFormatString As String = GetParameterValue("ANALOG", "FORMAT", 0, "SIGNED").ToString()
             ' Any value other than "UNSIGNED", including a missing parameter, means signed.
-            MyAnalogFormat = If(AnalogFormatString <> "UNSIGNED", EC3DAnalogFormats.SIGNED, EC3DAnalogFormats.UNSIGNED)
+            MyAnalogFormat = If(AnalogFormatString <> "UNSIGNED", EC3DAnalogFormats.Signed, EC3DAnalogFormats.Unsigned)
             ' A negative scale means 4-byte floats; otherwise values are 2-byte integers. The
             ' frame size computed next is (trajectories * 4 + channels * AnalogToVideoRatio) *
             ' this. For example, 10 trajectories and 8 channels at ratio 10 with integers give (40
