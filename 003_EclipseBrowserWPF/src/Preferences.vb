@@ -486,7 +486,7 @@ Module Preferences
         Implements IComparable
 
         Private MyPath As String ' Database.ENFPath
-        Private MyLastOpenenedTime As DateTime = DateTime.MinValue
+        Private MyLastOpenedTime As DateTime = DateTime.MinValue
         Private MyPreferenceScheme As String = "Default" 'Database.PreferenceScheme
         Public Shared Function Find(ByVal path As String) As EclipseDatabase
             Return OldRegisteredEclipseDatabases.Find(Function(item As EclipseDatabase) item.MyPath = path)
@@ -576,11 +576,11 @@ Module Preferences
 
         Public ReadOnly Property LastOpened() As DateTime
             Get
-                Return MyLastOpenenedTime
+                Return MyLastOpenedTime
             End Get
         End Property
         Public Sub SetTimeStamp()
-            MyLastOpenenedTime = DateTime.Now
+            MyLastOpenedTime = DateTime.Now
         End Sub
         Public Sub New(p As String)
             MyPath = p
@@ -589,7 +589,7 @@ Module Preferences
             Try
                 MyPath = xe.@PATH
                 ' A missing or unreadable date is left at its minimum, so the scheme is still read.
-                DateTime.TryParse(xe.@LASTOPENED, MyLastOpenenedTime)
+                DateTime.TryParse(xe.@LASTOPENED, MyLastOpenedTime)
                 MyPreferenceScheme = If(xe.@SCHEME, "Default")
             Catch ex As Exception
                 'lazy parse
@@ -597,7 +597,7 @@ Module Preferences
         End Sub
 
         Public Function WriteXML() As XElement
-            Dim xe = <EclipseDatabase PATH=<%= MyPath %> LASTOPENED=<%= MyLastOpenenedTime.ToString %> SCHEME=<%= MyPreferenceScheme %>/>
+            Dim xe = <EclipseDatabase PATH=<%= MyPath %> LASTOPENED=<%= MyLastOpenedTime.ToString %> SCHEME=<%= MyPreferenceScheme %>/>
             Return New XElement(xe)
         End Function
 
@@ -618,9 +618,9 @@ Module Preferences
             If b IsNot Nothing Then
                 ' Newest LastOpened sorts first, so Sort() puts the most recently opened database
                 ' at the front. Anything that is not an EclipseDatabase compares equal.
-                If b.MyLastOpenenedTime > MyLastOpenenedTime Then
+                If b.MyLastOpenedTime > MyLastOpenedTime Then
                     Return 1
-                ElseIf b.MyLastOpenenedTime < MyLastOpenenedTime Then
+                ElseIf b.MyLastOpenedTime < MyLastOpenedTime Then
                     Return -1
                 End If
             End If
