@@ -52,7 +52,7 @@ Class ColumnsPreferenceViewModel
             Width = EclipseBrowser.Globals.GetInteger(MyXE.@Width, 100)
             'Note: Width can be temporarely changed by  ColumnChooser
             'Hover over a column header of the ColumData to get (and set) the Width.
-            Width = CInt(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Valnebex\Eclipse\Preferences", Me.ReferenceStereotype & "_" & Me.Label, Width))
+            Width = CInt(My.Computer.Registry.GetValue(REG_VALNEBEX_LOCATION, Me.ReferenceStereotype & "_" & Me.Label, Width))
             ' A stored width below 10 is ignored in favour of the XML width, which defaults to
             ' 100.
             If Width < 10 Then
@@ -62,7 +62,7 @@ Class ColumnsPreferenceViewModel
         Set(value As Integer)
             MyXE.@Width = value.ToString
             ' Writes the width to both the XML and the registry, so the next read returns it.
-            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Valnebex\Eclipse\Preferences", Me.ReferenceStereotype & "_" & Me.Label, value)
+            My.Computer.Registry.SetValue(REG_VALNEBEX_LOCATION, Me.ReferenceStereotype & "_" & Me.Label, value)
         End Set
     End Property
     Public ReadOnly Property IsTemporary As Boolean

@@ -84,7 +84,7 @@ Module Preferences
 
 #Region "Properties"
     Public Function GetProgramDataFolder() As String
-        Return Path.Combine(Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "Valnebex"), "Eclipse")
+        Return Path.Combine(Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), Globals.ValnebexFolder), Globals.EclipseFolder)
     End Function
 
 #Region "Loading/Savings Functions"
@@ -95,7 +95,7 @@ Module Preferences
     Public Sub InitializeFusion()
         SubjectMeasurementsModule.LoadXMLMapFile()
         Dim filepath = Globals.GetPublicDocumentsFolder(False)
-        filepath = Path.Combine(filepath, "Eclipse")
+        filepath = Path.Combine(filepath, Globals.EclipseFolder)
         filepath = Path.Combine(filepath, SubjectMeasurementsModule.PolygonAdapterFilename)
         ' The bare filename resolves against the current working directory, so it takes priority
         ' over the installed copy. If neither exists, the path stays unchanged.

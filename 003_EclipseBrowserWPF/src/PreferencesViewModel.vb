@@ -21,8 +21,8 @@ Friend Class PreferencesViewModel
     Private MyCurrentSelection As ColumnsPreferenceViewModel = Nothing
     Private MyRegisteredDBXE As XElement
     Private MyColumnTypesXE As XElement
-    Private MyRegisteredEclipseDatabasesFilename As String = Path.Combine(Globals.GetPublicDocumentsFolder(True), "RegisteredEclipseDatabases.xml")
-    Private MyColumnTypesFilename As String = Path.Combine(EclipseBrowser.Globals.GetPublicDocumentsFolder(True), "EclipseColumnTypes.xml")
+    Private MyRegisteredEclipseDatabasesFilename As String = Path.Combine(Globals.GetPublicDocumentsFolder(True), RegisteredEclipseDatabasesFilename)
+    Private MyColumnTypesFilename As String = Path.Combine(EclipseBrowser.Globals.GetPublicDocumentsFolder(True), EclipseBrowser.Globals.EclipseColumnTypesFilename)
     Private Const EnterLabelDefaultString As String = "ENTER LABEL"
     Private Const EnterHeaderTextDefaultString As String = "ENTER HEADER TEXT"
 
@@ -495,7 +495,7 @@ Friend Class PreferencesViewModel
             If MySchemes.Count = 0 Then
                 ' rebuild the schemes collections
                 Try
-                    Dim schemes = From p In XDocument.Load(Path.Combine(EclipseBrowser.Globals.GetPublicDocumentsFolder(True), "RegisteredEclipseDatabases.xml")).Root.Descendants("EclipseDatabase")
+                    Dim schemes = From p In XDocument.Load(Path.Combine(EclipseBrowser.Globals.GetPublicDocumentsFolder(True), RegisteredEclipseDatabasesFilename)).Root.Descendants("EclipseDatabase")
                     For Each db As XElement In schemes
                         If db.@SCHEME IsNot Nothing AndAlso MySchemes.IndexOf(db.@SCHEME) < 0 Then
                             MySchemes.Add(New EclipseDBSchemeViewModel(db.@SCHEME))

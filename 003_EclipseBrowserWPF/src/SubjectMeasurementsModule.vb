@@ -18,7 +18,7 @@ Friend Module SubjectMeasurementsModule
         Dim Nodes As IEnumerable
 
         FileName = Globals.GetPublicDocumentsFolder(False)
-        FileName = IO.Path.Combine(FileName, "Eclipse")
+        FileName = IO.Path.Combine(FileName, Globals.EclipseFolder)
         FileName = IO.Path.Combine(FileName, "Fusion2ValnebexMap.xml")
 
         If IO.File.Exists(FileName) Then
