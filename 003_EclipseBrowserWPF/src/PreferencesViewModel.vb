@@ -41,8 +41,7 @@ Friend Class PreferencesViewModel
             ' Only old columns whose TYPE matches no existing ColumnType Type go on to be
             ' transferred.
             Dim Candidates = From p In MyColumnTypesXE.Descendants("ColumnType") Where p.@Type = C.@TYPE
-            Dim Candidate = From p In Candidates
-            If Candidate.Count = 0 Then
+            If Candidates.Count = 0 Then
               ' The Transferred flag is saved to the old file before the column is added, so each
               ' old column is considered only once. This holds even when its TYPE maps to no key
               ' or a later step fails.
@@ -88,9 +87,8 @@ Friend Class PreferencesViewModel
                 ' its Label, which prevents adding a duplicate.
                 Dim W As Boolean = False
                 Dim Candidates2 = From p In MyColumnTypesXE.Descendants("ColumnType") Where p.@Key = Key
-                Dim Candidate2 = From p In Candidates2
-                If Candidate2.Count > 0 Then
-                  For Each pp As XElement In Candidate2
+                If Candidates2.Count > 0 Then
+                  For Each pp As XElement In Candidates2
                     If pp.@Label = C.@NAME Then
                       W = True
                     End If
@@ -104,8 +102,7 @@ Friend Class PreferencesViewModel
                     ' Every force plate column takes the child elements of the default FP1 entry,
                     ' whatever its own FP number.
                     Dim Defaults = From p In XMLDefaults.EclipseColumnDefaultTypes.Descendants("ColumnType") Where p.@Key = "FP1"
-                    Dim Candidates4 = From p In Defaults
-                    For Each m In Candidates4(0).Elements
+                    For Each m In Defaults(0).Elements
                       Y.Add(m)
                     Next
                   ElseIf C.Elements("ColumnValue").Count > 0 Then
@@ -135,8 +132,7 @@ Friend Class PreferencesViewModel
     ''' </summary>
     Public Function HasColumn(ByVal columnIdentifier As String) As Boolean
         Dim Candidates = From p In MyColumnTypesXE.Descendants("ColumnType") Where p.@Label = columnIdentifier
-        Dim Candidate = From p In Candidates
-        If Candidate.Count > 0 Then
+        If Candidates.Count > 0 Then
             Return True
         Else
             Return False
@@ -176,11 +172,10 @@ Friend Class PreferencesViewModel
                 ' when exactly one saved entry has the same Label. It is removed from x so the
                 ' loop below appends only the saved entries that match no default.
                 For Each c As XElement In XMLDefaults.EclipseColumnDefaultTypes.Elements
-                    Dim X2 = From p In x.Elements Where p.@Label = c.@Label
-                    Dim Candidate2 = From p In X2
-                    If Candidate2.Count = 1 Then
-                        MyColumnTypesXE.Add(Candidate2(0))
-                        Candidate2(0).Remove()
+                    Dim Candidates = From p In x.Elements Where p.@Label = c.@Label
+                    If Candidates.Count = 1 Then
+                        MyColumnTypesXE.Add(Candidates(0))
+                        Candidates(0).Remove()
                     Else
                         MyColumnTypesXE.Add(c)
                     End If
@@ -267,10 +262,9 @@ Friend Class PreferencesViewModel
     Public Property TagMapping(ByVal key As String) As String
         Get
             Try
-                Dim eclform = From p In MyRegisteredDBXE.Descendants("TagMapping") Where p.@Key = key
-                Dim Candidate4 = From p In eclform
-                If Candidate4.Count > 0 Then
-                    Return Candidate4(0).@Value
+                Dim TagMappings = From p In MyRegisteredDBXE.Descendants("TagMapping") Where p.@Key = key
+                If TagMappings.Count > 0 Then
+                    Return TagMappings(0).@Value
                 Else
                     Return Nothing
                 End If
@@ -281,8 +275,7 @@ Friend Class PreferencesViewModel
         End Get
         Set(ByVal value As String)
             Try
-                Dim eclform = From p In MyRegisteredDBXE.Descendants("TagMapping") Where p.@Key = key
-                Dim TagMappings = From p In eclform
+                Dim TagMappings = From p In MyRegisteredDBXE.Descendants("TagMapping") Where p.@Key = key
                 If TagMappings.Count > 0 Then
                     TagMappings(0).@Value = value
                 Else
