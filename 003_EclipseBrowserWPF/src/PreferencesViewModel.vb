@@ -83,38 +83,37 @@ Friend Class PreferencesViewModel
                   Description = "The patient's pathology"
               End Select
               If Key <> "" Then
-                ' W becomes True when a column with the same Key already carries this old NAME as
-                ' its Label, which prevents adding a duplicate.
-                Dim W As Boolean = False
+                ' LabelExists becomes True when a column with the same Key already carries this old
+                ' NAME as its Label, which prevents adding a duplicate.
+                Dim LabelExists As Boolean = False
                 Dim Candidates2 = From p In MyColumnTypesXE.Descendants("ColumnType") Where p.@Key = Key
                 If Candidates2.Count > 0 Then
                   For Each pp As XElement In Candidates2
                     If pp.@Label = C.@NAME Then
-                      W = True
+                      LabelExists = True
                     End If
                   Next
                 End If
-                If Not W Then
-                  Dim X As XElement = <ColumnType Width=<%= C.@WIDTH %> Label=<%= C.@NAME %> Description=<%= Description %> Key=<%= Key %> Type="Metadata Free"></ColumnType>
-                  Dim Y As New XElement(X)
+                If Not LabelExists Then
+                  Dim NewColumnXE As New XElement(<ColumnType Width=<%= C.@WIDTH %> Label=<%= C.@NAME %> Description=<%= Description %> Key=<%= Key %> Type="Metadata Free"></ColumnType>)
                   If Transferring Then
-                    Y.@Type = "Metadata Button"
+                    NewColumnXE.@Type = "Metadata Button"
                     ' Every force plate column takes the child elements of the default FP1 entry,
                     ' whatever its own FP number.
                     Dim Defaults = From p In XMLDefaults.EclipseColumnDefaultTypes.Descendants("ColumnType") Where p.@Key = "FP1"
                     For Each m In Defaults(0).Elements
-                      Y.Add(m)
+                      NewColumnXE.Add(m)
                     Next
                   ElseIf C.Elements("ColumnValue").Count > 0 Then
-                    Y.@Type = "Metadata List"
+                    NewColumnXE.@Type = "Metadata List"
                     For Each v As XElement In C.Elements("ColumnValue")
                       ' The colour is written as "A R G B" in decimal, so Transparent gives "0 255
                       ' 255 255".
                       Dim Clr As System.Drawing.Color = System.Drawing.Color.Transparent
-                      Y.Add(New XElement(<MetaDataValue Value=<%= If(v.@VALUE, "") %> Colour=<%= Clr.A.ToString & " " & Clr.R.ToString & " " & Clr.G.ToString & " " & Clr.B.ToString %>></MetaDataValue>))
+                      NewColumnXE.Add(New XElement(<MetaDataValue Value=<%= If(v.@VALUE, "") %> Colour=<%= Clr.A.ToString & " " & Clr.R.ToString & " " & Clr.G.ToString & " " & Clr.B.ToString %>></MetaDataValue>))
                     Next
                   End If
-                  MyColumnTypesXE.Add(Y)
+                  MyColumnTypesXE.Add(NewColumnXE)
                 End If
               End If
             End If
@@ -201,9 +200,9 @@ Friend Class PreferencesViewModel
         MyColumnTypesXE.Save(MyColumnTypesFilename)
         ' Descendants finds ColumnType elements at any depth, and an element that fails to build a
         ' column is skipped.
-        For Each x2 As XElement In From p In MyColumnTypesXE.Descendants("ColumnType")
+        For Each ColumnTypeXE As XElement In From p In MyColumnTypesXE.Descendants("ColumnType")
             Try
-                MyColumns.Add(New EclipseColumnViewModel(x2))
+                MyColumns.Add(New EclipseColumnViewModel(ColumnTypeXE))
             Catch ex As Exception
 
             End Try
@@ -421,11 +420,11 @@ Friend Class PreferencesViewModel
 
             ' Database entries are rebuilt from MyDBs, while TagMapping elements and root
             ' attributes are kept.
-            Dim Defaults = From p In MyRegisteredDBXE.Descendants("EclipseDatabase")
-            ' Each Defaults(i) re-runs the query, and removing from the end keeps the lower
-            ' indexes valid.
-            For i As Integer = Defaults.Count - 1 To 0 Step -1
-                Defaults(i).Remove()
+            Dim DatabaseElements = From p In MyRegisteredDBXE.Descendants("EclipseDatabase")
+            ' Each DatabaseElements(i) re-runs the query, and removing from the end keeps the
+            ' lower indexes valid.
+            For i As Integer = DatabaseElements.Count - 1 To 0 Step -1
+                DatabaseElements(i).Remove()
             Next
 
             For Each db As EclipseDBViewModel In MyDBs
