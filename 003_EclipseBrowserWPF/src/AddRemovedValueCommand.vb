@@ -8,8 +8,8 @@ Class AddValueCommand
 
     Event CanExecuteChanged As EventHandler Implements Windows.Input.ICommand.CanExecuteChanged
 
-    Sub New(cpvm As Object)
-        MyViewModel = cpvm
+    Sub New(viewModel As Object)
+        MyViewModel = viewModel
     End Sub
     ''' <summary>
     ''' Always enabled; CanExecuteChanged is never raised.
@@ -28,8 +28,8 @@ Class RemoveValueCommand
     Dim MyViewModel As Object
     Event CanExecuteChanged As EventHandler Implements Windows.Input.ICommand.CanExecuteChanged
 
-    Sub New(cpvm As Object)
-        MyViewModel = cpvm
+    Sub New(viewModel As Object)
+        MyViewModel = viewModel
     End Sub
 
     Public Function CanExecute(parameter As Object) As Boolean Implements Windows.Input.ICommand.CanExecute

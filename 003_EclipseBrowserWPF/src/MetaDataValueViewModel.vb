@@ -66,14 +66,14 @@ Class EditColourCommand
         Return True
     End Function
     Sub Execute(parameter As Object) Implements Windows.Input.ICommand.Execute
-        Dim pvm As MetaDataValueViewModel = TryCast(parameter, MetaDataValueViewModel)
-        If Not pvm Is Nothing Then
+        Dim mvv As MetaDataValueViewModel = TryCast(parameter, MetaDataValueViewModel)
+        If Not mvv Is Nothing Then
             Dim dlg As New Windows.Forms.ColorDialog
-            dlg.Color = Drawing.Color.FromArgb(pvm.Colour.A, pvm.Colour.R, pvm.Colour.G, pvm.Colour.B)
+            dlg.Color = Drawing.Color.FromArgb(mvv.Colour.A, mvv.Colour.R, mvv.Colour.G, mvv.Colour.B)
             ' Only OK writes back. Cancelling leaves the colour unchanged.
             Select Case dlg.ShowDialog
                 Case Windows.Forms.DialogResult.OK
-                    pvm.Colour = System.Windows.Media.Color.FromArgb(dlg.Color.A, dlg.Color.R, dlg.Color.G, dlg.Color.B)
+                    mvv.Colour = System.Windows.Media.Color.FromArgb(dlg.Color.A, dlg.Color.R, dlg.Color.G, dlg.Color.B)
             End Select
         End If
 
