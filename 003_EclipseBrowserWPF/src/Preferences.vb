@@ -135,11 +135,9 @@ Module Preferences
 
             'CREATE NEW SETTINGS FILE IN DOCUMENTS FOLDER
             'CONTAINS LOTS OF SETTINGS NOW
-            Dim pXe = <EclipseGlobalSettings></EclipseGlobalSettings>
-            xe = New XElement(pXe)
+            xe = New XElement(<EclipseGlobalSettings></EclipseGlobalSettings>)
 
-            Dim eXe = <EclipsePreferences></EclipsePreferences>
-            Dim exe2 As New XElement(eXe)
+            Dim exe2 As New XElement(<EclipsePreferences></EclipsePreferences>)
 
             'see if old preferences file can be imported if it exists, otherwise just half generate needed default.
             If File.Exists(Path.Combine(GetProgramDataFolder, DefaultPrefsFilename)) Then
@@ -276,8 +274,7 @@ Module Preferences
         End Function
 
         Public Function WriteXML() As XElement
-            Dim xe = <ColumnValue VALUE=<%= MyValue %> COLOUR=<%= Globals.Colour2Integer(MyColour) %>/>
-            Return New XElement(xe)
+            Return New XElement(<ColumnValue VALUE=<%= MyValue %> COLOUR=<%= Globals.Colour2Integer(MyColour) %>/>)
         End Function
 
     End Class
@@ -399,8 +396,7 @@ Module Preferences
             End Try
         End Sub
         Public Function WriteXML() As XElement
-            Dim xe = <<%= ColumnKey %> TYPE=<%= Type.ToString %> NAME=<%= MyName %> WIDTH=<%= MyWidth.ToString %> MUTUALLYEXCLUSIVE=<%= MyValuesAreMutuallyExclusiveInSession.ToString %>></>
-            Dim nxe = New XElement(xe)
+            Dim nxe = New XElement(<<%= ColumnKey %> TYPE=<%= Type.ToString %> NAME=<%= MyName %> WIDTH=<%= MyWidth.ToString %> MUTUALLYEXCLUSIVE=<%= MyValuesAreMutuallyExclusiveInSession.ToString %>></>)
             For Each v In MyValues
                 nxe.Add(v.WriteXML)
             Next
@@ -454,8 +450,7 @@ Module Preferences
             End If
         End Sub
         Public Function WriteXML() As XElement
-            Dim xe = <Path KEY=<%= Key %> PATH=<%= MyPath %>/>
-            Return New XElement(xe)
+            Return New XElement(<Path KEY=<%= Key %> PATH=<%= MyPath %>/>)
         End Function
     End Class
 
@@ -538,15 +533,13 @@ Module Preferences
         End Sub
 
         Public Shared Sub SaveColumnLayout(schemeName As String)
-            Dim exml = <EclipsePreferences></EclipsePreferences>
-            Dim xe As New XElement(exml)
+            Dim xe As New XElement(<EclipsePreferences></EclipsePreferences>)
             ' Writes the same layout that InitializeColumnLayout reads, so attribute and element
             ' names must stay in step with it.
             For Each column In ColumnLayoutArray
                 xe.Add(column.WriteXML)
             Next
-            Dim vxe = <C3DVersionStrings Version1=<%= C3DVersionStrings(0) %> Version2=<%= C3DVersionStrings(1) %> Version3=<%= C3DVersionStrings(2) %> Version4=<%= C3DVersionStrings(3) %>/>
-            xe.Add(vxe)
+            xe.Add(<C3DVersionStrings Version1=<%= C3DVersionStrings(0) %> Version2=<%= C3DVersionStrings(1) %> Version3=<%= C3DVersionStrings(2) %> Version4=<%= C3DVersionStrings(3) %>/>)
 
             Try
                 xe.Save(GetPrefsFilePath(schemeName))
@@ -597,8 +590,7 @@ Module Preferences
         End Sub
 
         Public Function WriteXML() As XElement
-            Dim xe = <EclipseDatabase PATH=<%= MyPath %> LASTOPENED=<%= MyLastOpenedTime.ToString %> SCHEME=<%= MyPreferenceScheme %>/>
-            Return New XElement(xe)
+            Return New XElement(<EclipseDatabase PATH=<%= MyPath %> LASTOPENED=<%= MyLastOpenedTime.ToString %> SCHEME=<%= MyPreferenceScheme %>/>)
         End Function
 
         Public Overrides Function Equals(obj As Object) As Boolean

@@ -379,8 +379,7 @@ Friend Class PreferencesViewModel
     End Sub
     Public Sub AddDB(ByVal ENFPath As String)
         Try
-            Dim dbx As XElement = <EclipseDatabase PATH=<%= ENFPath %> LASTOPENED=<%= Now.ToString %>/>
-            Dim new_db As New EclipseDBViewModel(New XElement(dbx))
+            Dim new_db As New EclipseDBViewModel(New XElement(<EclipseDatabase PATH=<%= ENFPath %> LASTOPENED=<%= Now.ToString %>/>))
             MyDBs.Add(new_db)
             ' Setting the selection on the global instance already triggers a save; the explicit
             ' Save below writes again.
