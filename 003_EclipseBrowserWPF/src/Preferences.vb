@@ -137,7 +137,7 @@ Module Preferences
             'CONTAINS LOTS OF SETTINGS NOW
             xe = New XElement(<EclipseGlobalSettings></EclipseGlobalSettings>)
 
-            Dim exe2 As New XElement(<EclipsePreferences></EclipsePreferences>)
+            Dim defaultSchemeXE As New XElement(<EclipsePreferences></EclipsePreferences>)
 
             'see if old preferences file can be imported if it exists, otherwise just half generate needed default.
             If File.Exists(Path.Combine(GetProgramDataFolder, DefaultPrefsFilename)) Then
@@ -158,10 +158,10 @@ Module Preferences
 
                 'Get data that belongs in regular preference file
                 For Each c In From d In prefsXE.Descendants(ColumnKey)
-                    exe2.Add(c)
+                    defaultSchemeXE.Add(c)
                 Next
                 For Each c In From d In prefsXE.Descendants("NodeType")
-                    exe2.Add(c)
+                    defaultSchemeXE.Add(c)
                 Next
 
             End If
@@ -174,7 +174,7 @@ Module Preferences
                 'empty files as they are default values (will work out a minimal default later)
             End Try
             Try
-                exe2.Save(Preferences.GetPrefsFilePath("Default"))
+                defaultSchemeXE.Save(Preferences.GetPrefsFilePath("Default"))
             Catch ex As Exception
                 'empty files as they are default values (will work out a minimal default later)
             End Try
