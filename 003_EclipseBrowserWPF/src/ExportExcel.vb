@@ -37,7 +37,7 @@ Module ExportExcel
             ' Open a file for output 
 
             Dim SFD = New Microsoft.Win32.SaveFileDialog
-            SFD.AddExtension() = True
+            SFD.AddExtension = True
             SFD.Filter = "Comma separated values files (*.csv)|*.csv|Tab separated ASCII files (*.txt)|*.txt"
             ' ShowDialog returns a Nullable Boolean; Cancel gives False and nothing is written.
             If SFD.ShowDialog() Then
