@@ -72,7 +72,7 @@ Class AddDBCommand : Implements System.Windows.Input.ICommand
 
                 ' The marker file is named after the selected folder itself, so C:\Data\Run1 gives
                 ' C:\Data\Run1\Run1.enf, and AddDB receives that file path rather than the folder.
-                Dim TargetPath As String = System.IO.Path.Combine(fbdialog.SelectedPath, System.IO.Path.GetFileName(fbdialog.SelectedPath) & ".enf")
+                Dim TargetPath As String = System.IO.Path.Combine(fbdialog.SelectedPath, System.IO.Path.GetFileName(fbdialog.SelectedPath) & Globals.FILETYPE_ENF)
                 If Not System.IO.File.Exists(TargetPath) Then
                     ' Creates an empty marker and releases the handle at once. An existing marker
                     ' is left untouched.

@@ -371,7 +371,7 @@ Friend Class PreferencesViewModel
                 Exit For
             End If
         Next
-        Dim FullName = Path.Combine(newName, Path.GetFileNameWithoutExtension(newName) & ".enf")
+        Dim FullName = Path.Combine(newName, Path.GetFileNameWithoutExtension(newName) & Globals.FILETYPE_ENF)
         If File.Exists(FullName) Then
             AddDB(FullName)
         End If
