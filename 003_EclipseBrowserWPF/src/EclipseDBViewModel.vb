@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Windows
-Imports C3D = C3DLibrary.C3D
 Imports System.Windows.Controls
 
 ''' <summary>
