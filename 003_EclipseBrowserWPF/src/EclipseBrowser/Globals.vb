@@ -1,4 +1,3 @@
-Imports ExtensionMethodsCollection
 Imports System.Text
 Imports System.IO
 Imports System.Windows.Forms
